@@ -1,0 +1,560 @@
+Imports System.Net
+Imports System.Net.Http
+Imports ISH.BLL.Documents
+Imports ISH.BLL.WebApiBase
+Imports ISH.PM.Runtime.ClientInterface
+Imports ISH.XMLStructure
+
+Namespace WebFunctions
+    Public Class Dokumente
+
+#Region "Client_Dokument"
+        <WebDataType>
+        Public Class Client_Dokument
+            Public Property rkvId As String
+
+            Public Property Cat As Integer
+
+            Public Property Wid As Integer
+
+            Public Property DatumDokument As Nullable(Of Date)
+
+            Public Property DatumBeginn As Nullable(Of Date)
+
+            Public Property DatumEnde As Nullable(Of Date)
+
+            Public Property DatumErinnerung As Nullable(Of Date)
+
+            Public Property Email1 As String
+
+            Public Property Email2 As String
+
+            Public Property Email3 As String
+
+            Public Property Person1 As String
+
+            Public Property LaufzeitVon As Nullable(Of Date)
+
+            Public Property LaufzeitBis As Nullable(Of Date)
+
+            Public Property Schlagworte As String
+
+            Public Property Schlagworte2 As String
+
+            Public Property Bezeichnung As String
+
+            Public Property Kurzinfo As String
+
+            Public Property AktenZeichen As String
+
+            Public Property Firma As Nullable(Of Integer)
+
+        End Class
+#End Region
+
+        <WebFunction("dokumente", requestType:=WebFunction.RequestTypes.GET)>
+        Public Shared Function GetDokumenteHinzufuegenDaten(ds As ISHDataSource, security As Secure.Interface.SecurityProviderBase) As Object
+            Dim res As New DokumenteHinzufuegen
+            res.LoadData(ds)
+            Return res
+        End Function
+
+        <WebFunction("dokumente", requestType:=WebFunction.RequestTypes.POST)>
+        Public Shared Function UploadBaudoku(
+                                  ds As ISHDataSource,
+                                  security As Secure.Interface.SecurityProviderBase,
+                                  doc As Client_Dokument,
+                                  file As StreamContent,
+                                  isHid As Boolean,
+                                  Optional changedate As String = Nothing) As Integer
+
+            Dim chd As Nullable(Of Date) = Nothing
+            If Not String.IsNullOrWhiteSpace(changedate) AndAlso changedate.Length = 14 Then
+                chd = ISH.BLL.FMCommon.FromX14Date(changedate)
+            End If
+
+            Return UploadDocument(ds, security, doc, file, isHid, chd)
+        End Function
+
+        <WebFunction("dokumente", requestType:=WebFunction.RequestTypes.POST, allowPlainTextPost:=True)>
+        Public Shared Function UploadDocument(
+                                  ds As ISHDataSource,
+                                  security As Secure.Interface.SecurityProviderBase,
+                                  doc As Client_Dokument,
+                                  file As StreamContent,
+                                  isHid As Boolean,
+                                  Optional changedate As Date? = Nothing) As Integer
+
+            If Not String.IsNullOrWhiteSpace(doc.rkvId) Then
+                Dim d = file.ReadAsByteArrayAsync().Result
+                Dim dc As New ISH.BLL.Documents.Document()
+
+                Dim fn = file.Headers.ContentDisposition.FileName.Trim(""""c)
+
+                dc.Key = doc.rkvId
+                If isHid Then
+                    dc.KeyType = ISH.BLL.Documents.DocumentHelper.DocumentKeyType.HID
+                Else
+                    dc.KeyType = ISH.BLL.Documents.DocumentHelper.DocumentKeyType.RKV
+                End If
+                dc.Category = doc.Cat
+                dc.Word = doc.Wid
+
+                dc.Ext = System.IO.Path.GetExtension(fn)
+                dc.Label = System.IO.Path.GetFileNameWithoutExtension(fn)
+                dc.FileSize = d.Length
+                dc.SourceFile = fn
+                dc.Name = System.IO.Path.GetFileNameWithoutExtension(fn)
+                dc.Bezeichnung = System.IO.Path.GetFileName(fn)
+
+                dc.DataType = ISH.BLL.Documents.DocumentHelper.DocumentDataType.Web
+
+                dc.FileChangeDate = changedate
+                dc.Aktenzeichnung = doc.AktenZeichen
+                dc.Bezeichnung = doc.Bezeichnung
+                dc.EMail1 = doc.Email1
+                dc.EMail2 = doc.Email2
+                dc.EMail3 = doc.Email3
+                dc.DatumBegin = doc.DatumBeginn
+                dc.DatumEnde = doc.DatumEnde
+                dc.DatumErinnerung = doc.DatumErinnerung
+                dc.LaufzeitVon = doc.LaufzeitVon
+                dc.LaufzeitBis = doc.LaufzeitBis
+                dc.DatumVertrag = doc.DatumDokument
+                dc.Schlagwoerter = doc.Schlagworte
+                dc.Schlagwoerter2 = doc.Schlagworte2
+                dc.Firma = doc.Firma.Value
+                dc.Person1 = doc.Person1
+                dc.Kurzinfo = doc.Kurzinfo
+
+                If Not dc.FileChangeDate.HasValue Then
+                    If file.Headers.LastModified.HasValue Then
+                        dc.FileChangeDate = file.Headers.LastModified.Value.DateTime
+                    End If
+                End If
+
+                If file.Headers.ContentType.MediaType.ToLower() = "image/jpeg" Then
+                    Using ms As New System.IO.MemoryStream(d)
+                        dc.FileCreateDate = ISH.ExifLib.ExifReader.GetImageDate(ms)
+                    End Using
+                    dc.SetNewDocumentData(d, False, False)
+                Else
+                    dc.SetNewDocumentData(d, False)
+                End If
+
+                Return ISH.BLL.Documents.DocumentHelper.AddDocument(dc, ds, Nothing, security.CurrentUser.ID)
+            Else
+                Return -1
+            End If
+        End Function
+
+        <WebFunction("dokumente", requestType:=WebFunction.RequestTypes.GET, exportType:=WebFunction.JSExportType.DONT_GENERATE_CLIENT_EXPORT)>
+        Public Shared Function GetThumbnail(
+            ds As ISHDataSource,
+            docId As Integer) As ISHWebResponse
+
+            Dim doc = ISH.BLL.Documents.DocumentHelper.LoadDocumentWithoutData(docId, ds)
+            If doc IsNot Nothing AndAlso doc.Thumbnail IsNot Nothing Then
+                Return New ISHWebResponse(doc.MimeType, doc.Thumbnail, $"{doc.Label}.{doc.Ext}", True, HttpStatusCode.OK)
+            Else
+                Return New ISHWebResponse(System.Net.HttpStatusCode.NotFound)
+            End If
+        End Function
+
+        <WebFunction("liegenschaftsuebersicht", requestType:=WebFunction.RequestTypes.GET, exportType:=WebFunction.JSExportType.DONT_GENERATE_CLIENT_EXPORT)>
+        Public Shared Function GetAllgemeinThumbnail(
+            ds As ISHDataSource,
+            docId As Integer) As ISHWebResponse
+            Return GetThumbnail(ds, docId)
+        End Function
+
+        <WebFunction("dokumente", requestType:=WebFunction.RequestTypes.GET)>
+        Public Shared Function GetDokumentMetadata(ds As ISHDataSource, docId As Integer) As ISHWebResponse
+            Dim doc = ISH.BLL.Documents.DocumentHelper.LoadDocumentWithoutData(docId, ds)
+            If doc IsNot Nothing Then
+                Return New ISHWebResponse(doc, HttpStatusCode.OK)
+            Else
+                Return New ISHWebResponse(System.Net.HttpStatusCode.NotFound)
+            End If
+        End Function
+
+        <WebFunction("dokumente", requestType:=WebFunction.RequestTypes.GET, exportType:=WebFunction.JSExportType.DONT_GENERATE_CLIENT_EXPORT, securityType:=WebFunction.WebSecurityType.ManualSecurity)>
+        Public Shared Function GetDokument(
+                                        ds As ISHDataSource,
+                                        secure As Secure.Interface.SecurityProviderBase,
+                                        doxInv As DOX.Framework.Core.InfrastructureContainer,
+                                        docId As Integer,
+                                        Optional qualityLevel As Integer = 0) As ISHWebResponse
+
+            Dim doc = ISH.BLL.Documents.DocumentHelper.GetDocumentWeb(docId, ds, True)
+
+            If doc IsNot Nothing Then
+                If IsDocumentAllowed(ds, secure, doxInv, doc) Then
+                    If qualityLevel > 0 AndAlso (doc.Ext.ToLower() = "jpg" OrElse doc.Ext.ToLower() = "jpeg") Then
+                        Using image As New ImageMagick.MagickImage(doc.Data)
+                            image.Quality = qualityLevel
+                            Using ms As New IO.MemoryStream()
+                                image.Write(ms)
+                                doc.Data = ms.ToArray()
+                            End Using
+                        End Using
+                    End If
+                    Return New ISHWebResponse(doc.MimeType, doc.Data, $"{doc.Label}.{doc.Ext}", True, HttpStatusCode.OK)
+                Else
+                    Return New ISHWebResponse(HttpStatusCode.Forbidden)
+                End If
+            Else
+                Return New ISHWebResponse(HttpStatusCode.NotFound)
+            End If
+        End Function
+
+        <WebFunction("dokumente", requestType:=WebFunction.RequestTypes.GET)>
+        Public Shared Function GetAllDocuments(
+                                    ds As ISHDataSource,
+                                    security As Secure.Interface.SecurityProviderBase,
+                                    rkvId As String, cat As Integer, wid As Integer, isHID As Boolean,
+                                    extraRkvIds As List(Of String),
+                                    extraCatIds As List(Of Integer),
+                                    extraWordIds As List(Of Integer)) As DataTable
+            Return GetAllDocuments_Base(ds, security, rkvId, cat, wid, isHID, extraRkvIds, extraCatIds, extraWordIds, Nothing)
+        End Function
+
+        <WebFunction("dokumente", requestType:=WebFunction.RequestTypes.GET)>
+        Public Shared Function GetAlleLiegDokumente(
+                                    ds As ISHDataSource,
+                                    security As Secure.Interface.SecurityProviderBase,
+                                    rkvId As String, cat As Integer, wid As Integer, includeObjektDocuments As Boolean)
+            Return ISH.BLL.FMDocuments.GetAlleDokumente(ds, rkvId, cat, wid, Nothing, Nothing, Nothing, includeObjektDocuments)
+        End Function
+
+        <WebFunction("dokumente", requestType:=WebFunction.RequestTypes.GET)>
+        Public Shared Function GetAllDocuments_Base(
+                                    ds As ISHDataSource,
+                                    security As Secure.Interface.SecurityProviderBase,
+                                    rkvId As String, cat As Integer, wid As Integer, isHID As Boolean,
+                                    extraRkvIds As List(Of String),
+                                    extraCatIds As List(Of Integer),
+                                    extraWordIds As List(Of Integer),
+                                    schlagwort As List(Of String)) As DataTable
+
+            Dim dt As DataTable
+
+            If isHID Then
+                dt = ISH.BLL.FMDocuments.SelectDocuments(ds, ISH.BLL.Documents.DocumentHelper.DocumentKeyType.HID, rkvId, cat, wid, Nothing, String.Empty, False, False, String.Empty, Nothing, Nothing, ISH.BLL.Documents.DocumentAssignType._2_wordId, rkvId, False, extraRkvIds, extraCatIds, extraWordIds)
+                dt.Columns("ID").ColumnName = "DocID"
+            Else
+                If cat = -1 AndAlso wid = -1 Then
+                    dt = ISH.BLL.FMDocuments.GetAlleDokumente(ds, rkvId, extraRkvIds.ToArray(), extraCatIds.ToArray(), extraWordIds.ToArray())
+                Else
+                    dt = ISH.BLL.FMDocuments.GetAlleDokumente(ds, rkvId, cat, wid, extraRkvIds.ToArray(), extraCatIds.ToArray(), extraWordIds.ToArray())
+                End If
+
+                dt.Columns("ID").ColumnName = "DocID"
+            End If
+
+            dt.Columns.Add("MimeType")
+            dt.Columns.Add("HasThumbnail", GetType(Boolean))
+            dt.Columns.Add("EditToken")
+
+            If dt?.Rows?.Count > 0 Then
+                For Each dr As DataRow In dt.Rows
+
+                    If schlagwort?.Count > 0 Then
+                        Dim SchlagwortIstVorhanden As Boolean = False
+                        For Each Schlagwort1 In schlagwort
+                            Dim alleSchlagworte As String() = dr("Schlagwoerter").ToString.Split(";".ToCharArray, StringSplitOptions.RemoveEmptyEntries)
+                            For Each vorhandenesSchlagwort In alleSchlagworte
+                                If Schlagwort1 = vorhandenesSchlagwort.ToString Then
+                                    SchlagwortIstVorhanden = True
+                                    Exit For
+                                End If
+                            Next
+                        Next
+
+                        If SchlagwortIstVorhanden = False Then
+                            dr.Delete()
+                        End If
+                    End If
+
+                    If dr.RowState <> DataRowState.Deleted Then
+                        Dim mimeType As String = ""
+                        Try
+                            mimeType = ISH.BLL.Documents.MimeMappings.GetMimeType(dr("Ext"))
+                        Catch ex As Exception
+                        End Try
+                        dr("MimeType") = mimeType
+                        dr("HasThumbnail") = (mimeType = "image/jpeg" OrElse mimeType = "image/png")
+                        dr("EditToken") = ISH.BLL.FMWebLayer.EncryptForUser(ds, dr("DocID") & ";" & security.CurrentUser.ID, security.CurrentUser.ID)
+
+                        If dr("Bezeichnung").ToString() = String.Empty Then
+                            dr("Bezeichnung") = dr("Name")
+                        End If
+
+                    End If
+                Next
+                dt.AcceptChanges()
+
+                dt = New DataView(dt) With {
+                    .Sort = "Schlagwoerter, Bezeichnung"
+                }.ToTable
+            End If
+            Return dt
+        End Function
+
+        <WebFunction("dokumente", requestType:=WebFunction.RequestTypes.POST)>
+        Public Shared Function DeleteDocument(ds As ISHDataSource, user As RKVViewWebUser, docId As Integer, edittoken As String) As Boolean
+            Dim doc = ISH.BLL.Documents.DocumentHelper.LoadDocumentWithoutData(docId, ds)
+            If doc IsNot Nothing Then
+                Dim decripted = ISH.BLL.FMWebLayer.DecryptForUser(ds, edittoken, user.ID)
+                If Not String.IsNullOrWhiteSpace(decripted) AndAlso decripted.Contains(";") Then
+                    Dim parts = decripted.Split(";"c)
+                    Dim docPart As Integer
+                    Dim userPart As Integer
+                    If parts IsNot Nothing AndAlso parts.Count() = 2 AndAlso Integer.TryParse(parts(0), docPart) AndAlso Integer.TryParse(parts(1), userPart) Then
+                        If docPart = docId AndAlso userPart = user.ID Then
+                            ISH.BLL.FMDocuments.DeleteDocument(ds, doc.Id)
+                            Return True
+                        End If
+                    End If
+                End If
+            End If
+            Return False
+        End Function
+
+        <WebFunction("dokumente", requestType:=WebFunction.RequestTypes.GET, securityType:=WebFunction.WebSecurityType.Securable, securityFuncType:=GetType(ISH.BLL.FMTicketLayer), securityFuncName:="CanUserAccessTicket", exportType:=WebFunction.JSExportType.DONT_GENERATE_CLIENT_EXPORT)>
+        Public Shared Function GetTicketDokument(
+                                        ds As ISHDataSource,
+                                        docId As Integer,
+                                        <SecurableTicketUID> ticketUID As Guid) As ISHWebResponse
+
+            Dim query = "SELECT Datei, REVERSE(SUBSTRING(REVERSE(Filename),0,CHARINDEX('.',REVERSE(Filename)))) as ext, Filename from ISH_DOX.OT_FILE_UPLOAD" & vbNewLine
+            query &= "where ID = @docId" & vbNewLine
+
+            Dim dt = ds.RunQuery(query, {ds.GetNewParameter("@docId", docId)})
+
+            If dt?.Rows?.Count > 0 AndAlso Not IsDBNull(dt.Rows(0)("Datei")) Then
+                Dim mimeType = ""
+                Dim daten As Byte() = dt.Rows(0)("Datei")
+
+                Try
+                    mimeType = ISH.BLL.Documents.MimeMappings.GetMimeType(dt.Rows(0)("Ext"))
+                Catch ex As Exception
+                End Try
+
+                Return New ISHWebResponse(mimeType, daten, System.IO.Path.GetFileName(dt.Rows(0)("Filename")), True, HttpStatusCode.OK)
+            End If
+            Return New ISHWebResponse(HttpStatusCode.NotFound)
+
+        End Function
+
+        <WebFunction("dokumente", requestType:=WebFunction.RequestTypes.GET, securityType:=WebFunction.WebSecurityType.Securable, securityFuncType:=GetType(ISH.BLL.FMTicketLayer), securityFuncName:="CanUserAccessTicket")>
+        Public Shared Function GetAllTicketDocuments(
+                                    ds As ISHDataSource,
+                                    security As Secure.Interface.SecurityProviderBase,
+                                    <SecurableTicketUID> ticketUID As Guid) As DataTable
+
+            Dim query = "SELECT fil.ID as docid, TicketID, Bezeichnung, CAST(fil.CRDAT as smalldatetime) as uploaddate, fil.CRUID," & vbNewLine
+            query &= "REVERSE(SUBSTRING(REVERSE(Filename),CHARINDEX('.',REVERSE(Filename)) + 1, LEN(Filename))) as label," & vbNewLine
+            query &= "REVERSE(SUBSTRING(REVERSE(Filename),0,CHARINDEX('.',REVERSE(Filename)))) as ext" & vbNewLine
+            query &= "FROM ISH_DOX.OT_FILE_UPLOAD as fil" & vbNewLine
+            query &= "INNER JOIN ISH_DOX.OT_TICKETS as tick on fil.TicketID = tick.ID and tick.GUID = @ticketUID" & vbNewLine
+
+            Dim dt = ds.RunQuery(query, {ds.GetNewParameter("@ticketUID", ticketUID)})
+            dt.Columns.Add("MimeType")
+            dt.Columns.Add("EditToken")
+
+            If dt?.Rows?.Count > 0 Then
+                For Each row In dt.Rows
+                    Dim mimeType = ""
+                    Try
+                        mimeType = ISH.BLL.Documents.MimeMappings.GetMimeType(row("Ext"))
+                    Catch ex As Exception
+                    End Try
+                    row("MimeType") = mimeType
+                    row("EditToken") = ISH.BLL.FMWebLayer.EncryptForUser(ds, row("DocID") & ";" & security.CurrentUser.ID, security.CurrentUser.ID)
+                Next
+            End If
+
+            Return dt
+        End Function
+
+        <WebFunction("dokumente", requestType:=WebFunction.RequestTypes.POST, securityType:=WebFunction.WebSecurityType.Securable, securityFuncType:=GetType(ISH.BLL.FMTicketLayer), securityFuncName:="CanUserAccessTicket", allowPlainTextPost:=True)>
+        Public Shared Function UploadTicketDocument(
+                                  ds As ISHDataSource,
+                                  security As Secure.Interface.SecurityProviderBase,
+                                  <SecurableTicketUID> ticketUID As Guid,
+                                  file As StreamContent,
+                                  Optional fileChangeDate As Date? = Nothing) As Integer
+
+            Dim ticket = ISH.BLL.FMTicketLayer.GetTicketByGUID(ds, ticketUID)
+            If ticket IsNot Nothing Then
+
+                Dim TicketTypeUID As New Guid(ticket("TYPE_UID").ToString)
+                If ISH.BLL.FMTicketLayer.CanUploadTicketDokument(ds, TicketTypeUID, ticketUID) Then
+                    Dim TicketID = ticket("ID")
+
+                    Dim filename = file.Headers.ContentDisposition.FileName.Trim(""""c)
+                    Dim data = file.ReadAsByteArrayAsync().Result
+                    Dim Schlagwort As String = ISH.BLL.FMTicketLayer.TicketSettings.GetString(ds, TicketTypeUID, "Ticket_Schlagwort", Nothing)
+
+                    Dim docid = ISH.BLL.FMTicketLayer.UploadDocument(ds, TicketID, "", data, security.CurrentUser.ID, ticketUID, filename, Schlagwort)
+
+                    PMClient.CreateEventAbortExsisting(ds, "Ticketing", "Ticket_Document_" & TicketTypeUID.ToString, docid, Nothing, security.CurrentUser.ID)
+
+                    Return docid
+                End If
+            End If
+
+            Return -1
+
+        End Function
+
+        Public Shared Function IsDocumentAllowed(ds As ISHDataSource, secure As Secure.Interface.SecurityProviderBase, doxInv As DOX.Framework.Core.InfrastructureContainer, docId As Integer) As Boolean
+            Dim doc = ISH.BLL.Documents.DocumentHelper.LoadDocumentWithoutData(docId, ds)
+            If doc IsNot Nothing Then
+                Return IsDocumentAllowed(ds, secure, doxInv, doc)
+            Else
+                Return False
+            End If
+        End Function
+
+        Public Shared Function IsDocumentAllowed(ds As ISHDataSource, secure As Secure.Interface.SecurityProviderBase, doxInv As DOX.Framework.Core.InfrastructureContainer, doc As ISH.BLL.Documents.Document) As Boolean
+
+            Select Case doc.KeyType
+                Case ISH.BLL.Documents.DocumentHelper.DocumentKeyType.RKV
+                    Return IsDocumentAllowed_RKV_CatId(ds, secure, doxInv, doc)
+                Case ISH.BLL.Documents.DocumentHelper.DocumentKeyType.HID
+                    Return IsDocumentAllowed_HIDAssigned(ds, secure, doxInv, doc)
+                Case ISH.BLL.Documents.DocumentHelper.DocumentKeyType.ObjektDoc
+                    Return True
+                Case Else
+                    Return False
+            End Select
+
+        End Function
+
+        Private Shared Function IsDocumentAllowed_RKV_CatId(ds As ISHDataSource, secure As Secure.Interface.SecurityProviderBase, doxInv As DOX.Framework.Core.InfrastructureContainer, doc As ISH.BLL.Documents.Document) As Boolean
+
+            Select Case doc.Category
+                Case 5 'FM-Projekt in Bearbeitung
+                    Return True
+                Case 100 'Liegenschaftsgruppe
+                    Return CheckRkvIdProvidedNameLiegId(doc.Key, doc.ProvidedName, secure)
+                Case 701 'Brandschutz
+                    Return CheckRkvIdProvidedNameLiegId(doc.Key, "Brandschutz", secure)
+                Case 801 'Ablage Projekt
+                    Return Nothing
+                Case 900 'Auftrag bedarfsfinanziert
+                    Return True
+                Case 1001 'FM-Strang
+                    Return CheckRkvIdProvidedNameLiegId(doc.Key, doc.ProvidedName, secure)
+                Case 1100 'Objektgruppe
+                    Return CheckRkvIdProvidedNameLiegId(doc.Key, doc.ProvidedName, secure)
+                Case 1201 'Betriebstechnische Anlage
+                    Return CheckRkvIdProvidedNameLiegId(doc.Key, doc.ProvidedName, secure)
+                Case 1350 'PMDoc-Auftrag
+                    Return CheckPMDoc(ds, doc.Key, doc.ProvidedName, secure)
+                Case 1351 'PMDoc-Auftrag Entwurf
+                    Return CheckPMDoc(ds, doc.Key, doc.ProvidedName, secure)
+                Case 1352 'PMDoc-Auftrag Fehler
+                    Return CheckPMDoc(ds, doc.Key, doc.ProvidedName, secure)
+                Case 1360 'PMDoc-Auftrag Prüfung
+                    Return CheckPMDoc(ds, doc.Key, doc.ProvidedName, secure)
+                Case 1460 ' Brandschutzbuch
+                    Return CheckRkvIdProvidedNameLiegId(doc.Key, "BrandschutzBuch", secure)
+                Case 1755 'BrandschutzForm
+                    Return CheckRkvIdProvidedNameLiegId(doc.Key, doc.ProvidedName, secure)
+                Case 1775 'Wirtschaftsdaten
+                    Return CheckRkvIdProvidedNameLiegId(doc.Key, doc.ProvidedName, secure)
+                Case 1850 'Übergabeprotokollsystem
+                    Return CheckRkvIdProvidedNameLiegId(doc.Key, doc.ProvidedName, secure)
+                Case 2001 'Auftrag
+                    Dim auftragId As Integer? = Nothing
+                    Select Case doc.Word
+                        Case 1, 3
+                            Dim b As String
+                            If doc.Key.Contains("_") Then
+                                b = doc.Key.Substring(doc.Key.IndexOf("_") + 1)
+                                If Integer.TryParse(b, 0) Then
+                                    auftragId = CInt(b)
+                                End If
+                            ElseIf doc.Key.Contains("-") Then
+                                Dim dr = ISH.BLL.FMAuftragsverwaltung.GetAuftragFromAuftragsnummer(ds, doc.Key)
+                                If dr IsNot Nothing Then
+                                    auftragId = dr("ID")
+                                End If
+                            ElseIf Integer.TryParse(doc.Key, 0) Then
+                                auftragId = CInt(doc.Key)
+                            End If
+
+                            If auftragId.HasValue Then
+                                auftragId = ISH.BLL.FMAuftragsverwaltung.GetAuftragGrandParentId(ds, auftragId.Value)
+                            End If
+                    End Select
+
+                    If auftragId.HasValue Then
+                        Return ISH.BLL.FMAuftragsverwaltung.IsAllowedAuftrag(ds, secure, auftragId.Value)
+                    End If
+                Case 2065
+                    If doc.Word = 10 Then
+                        Return secure.GetInheritedSecPolicy("DokumentenmanagementNorm").AllowRead
+                    End If
+                Case 2080 'Umbau / Kernsanierung Cursor
+                    Return CheckRkvIdProvidedNameLiegId(doc.Key, doc.ProvidedName, secure)
+                Case 4000 'Wasserbuch
+                    Return True
+                Case 4400 'Vertragswesen
+                    If doc.Word = 1 Then
+                        Return True
+                    End If
+            End Select
+
+
+            Return False
+
+        End Function
+
+        Private Shared Function IsDocumentAllowed_HIDAssigned(ds As ISHDataSource, secure As Secure.Interface.SecurityProviderBase, doxInv As DOX.Framework.Core.InfrastructureContainer, doc As ISH.BLL.Documents.Document) As Boolean
+
+            For Each Appspace In doxInv.AppSpaces.Values
+                If Appspace.SecurityProvider.IsHidAssigned(doc.Key) Then
+                    Return True
+                End If
+            Next
+            Return False
+        End Function
+
+        Private Shared Function CheckRkvIdProvidedNameLiegId(rkvId As String, providedName As String, secure As Secure.Interface.SecurityProviderBase) As Boolean
+            If rkvId <> String.Empty AndAlso rkvId.Length >= 6 Then
+                Return secure.GetInheritedSecPolicyProjectDependend(providedName, rkvId.Substring(0, 6)).AllowRead
+            Else
+                Return False
+            End If
+        End Function
+
+        Private Shared Function CheckPMDoc(ds As ISHDataSource, docKey As String, providedName As String, secure As Secure.Interface.SecurityProviderBase) As Boolean
+            If docKey <> String.Empty AndAlso docKey.ToLower().StartsWith("pmdoc-") Then
+                Dim auftragID As Integer = 0
+                If Integer.TryParse(docKey.Substring(6), auftragID) Then
+                    Return ISH.BLL.FMProzessDokumente.IsAllowedPMDoc(ds, secure, auftragID, False, Nothing)
+                Else
+                    Return False
+                End If
+            Else
+                Return secure.GetInheritedSecPolicyProjectDependend("ProzessDokumente", docKey).AllowRead
+            End If
+        End Function
+
+        Private Shared Function CheckBookDoc(ds As ISHDataSource, docKey As String, secure As Secure.Interface.SecurityProviderBase) As Boolean
+            If docKey <> String.Empty AndAlso docKey.ToLower().StartsWith("bnr-") Then
+                Return ISH.BLL.FMBuecher.CanAccessBuchByInv(ds, secure, docKey)
+            ElseIf docKey <> String.Empty AndAlso docKey.ToLower().StartsWith("buecher-") Then
+                Dim x = docKey.Replace("Buecher-", "")
+
+                Return ISH.BLL.FMBuecher.CanAccessBuchByInv(ds, secure, x)
+            Else
+                Return False
+            End If
+        End Function
+    End Class
+End Namespace
