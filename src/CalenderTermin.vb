@@ -1,7 +1,7 @@
 Imports Ical.Net
 Imports Ical.Net.CalendarComponents
 Imports Ical.Net.DataTypes
-Imports ISH.XMLStructure
+Imports TORTERIO.XMLStructure
 Imports System.Data.Common
 
 Public Class CalenderTermin
@@ -61,7 +61,7 @@ Public Class CalenderTermin
         Return ev
     End Function
 
-    Public Shared Function GetCalenderForProcedure(ds As ISHDataSource, calenderName As String, procName As String, ParamArray params As DbParameter()) As Calendar
+    Public Shared Function GetCalenderForProcedure(ds As TORTERIODataSource, calenderName As String, procName As String, ParamArray params As DbParameter()) As Calendar
         Dim table As DataTable = ds.ExcecuteProcedureQuery(procName, params)
         Dim termine As New List(Of CalenderTermin)
         ' A missing or empty result still yields a named calendar with no events.

@@ -1,4 +1,4 @@
-Imports ISH.XMLStructure
+Imports TORTERIO.XMLStructure
 Imports System.Reflection
 Imports System.Data.Common
 
@@ -57,7 +57,7 @@ Public Class DataUtils
         Return res
     End Function
 
-    Public Shared Function GetIsAuthFromProcedure(ds As ISHDataSource, procedure As String, logonname As String, pnr As String) As DataTable
+    Public Shared Function GetIsAuthFromProcedure(ds As TORTERIODataSource, procedure As String, logonname As String, pnr As String) As DataTable
         Dim params As New List(Of DbParameter)
         params.Add(ds.GetNewParameter("@pnr", pnr))
         params.Add(ds.GetNewParameter("@logonname", logonname))

@@ -1,4 +1,4 @@
-Imports ISH.XMLStructure
+Imports TORTERIO.XMLStructure
 
 Public Class Category
     Public Property CategoryID As Integer
@@ -16,7 +16,7 @@ Public Class DokumenteHinzufuegen
     Public Property Categories As List(Of Category)
     Public Property Words As Dictionary(Of Integer, List(Of Word))
 
-    Public Sub LoadData(ds As ISHDataSource)
+    Public Sub LoadData(ds As TORTERIODataSource)
         ' IsSysCat is False for ids below 100 and True from 100 up, so 99 gives False.
         ' Category has this property, so DataTableToList needs the column.
         Dim qc As String = "SELECT *, case when categoryid < 100 then convert(bit,0) else convert(bit,1) end IsSysCat FROM T_DOC_CAT ORDER BY SORTIERUNG,CATEGORY"

@@ -2,9 +2,9 @@ Imports System.Data.Common
 Imports System.Net
 Imports System.Text
 Imports DOX.Framework.Core
-Imports ISH.BLL
-Imports ISH.BLL.WebApiBase
-Imports ISH.XMLStructure
+Imports TORTERIO.BLL
+Imports TORTERIO.BLL.WebApiBase
+Imports TORTERIO.XMLStructure
 
 Public Class WebCore
     Public Const DefaultLog As String = "DefaultLog.txt"
@@ -13,7 +13,7 @@ Public Class WebCore
     ''' ermittelt die Liste der Navigationspunkte für die Anmeldeübersicht und die Home-Page
     ''' </summary>
     <WebFunction("web", requestType:=WebFunction.RequestTypes.POST, securityType:=WebFunction.WebSecurityType.None)>
-    Public Shared Function GetHomeApps(ByVal ds As ISHDataSource, ByVal request As ISHWebRequest, user As RKVViewWebUser, security As Secure.Interface.ISecurityProvider, doxInfra As InfrastructureContainer) As Object
+    Public Shared Function GetHomeApps(ByVal ds As TORTERIODataSource, ByVal request As TORTERIOWebRequest, user As RKVViewWebUser, security As Secure.Interface.ISecurityProvider, doxInfra As InfrastructureContainer) As Object
         Dim ln = GetNavList(ds, request, user, security, True, doxInfra)
 
         ' Added after GetNavList has sorted, so this link always comes last on the home page.
@@ -26,7 +26,7 @@ Public Class WebCore
 
 
     <WebFunction("web", requestType:=WebFunction.RequestTypes.POST, securityType:=WebFunction.WebSecurityType.None, exportType:=WebFunction.JSExportType.Route)>
-    Public Shared Function GetRoutingData(ds As ISHDataSource, request As ISHWebRequest, user As RKVViewWebUser, security As Secure.Interface.ISecurityProvider, doxInfra As InfrastructureContainer) As Object
+    Public Shared Function GetRoutingData(ds As TORTERIODataSource, request As TORTERIOWebRequest, user As RKVViewWebUser, security As Secure.Interface.ISecurityProvider, doxInfra As InfrastructureContainer) As Object
         Dim navList As New List(Of Dictionary(Of String, Object))
         Dim routes As New Dictionary(Of String, String)
 
@@ -106,7 +106,7 @@ Public Class WebCore
         Return New With {.navigation = homeNav, .fixednavigation = navList, .routing = routes}
     End Function
 
-    Private Shared Function GetNavList(ds As ISHDataSource, request As ISHWebRequest, user As RKVViewWebUser, security As Secure.Interface.ISecurityProvider, homePageIcons As Boolean, doxInfra As InfrastructureContainer) As List(Of Dictionary(Of String, Object))
+    Private Shared Function GetNavList(ds As TORTERIODataSource, request As TORTERIOWebRequest, user As RKVViewWebUser, security As Secure.Interface.ISecurityProvider, homePageIcons As Boolean, doxInfra As InfrastructureContainer) As List(Of Dictionary(Of String, Object))
         Dim ln As New List(Of Dictionary(Of String, Object))
 
         For Each app In GetAuthorizedModules(ds, user, security, doxInfra)
@@ -153,12 +153,12 @@ Public Class WebCore
     ''' Gibt alle Ishmodul-Objekte zurück für die der anfragende User (user) Berechtigungen hat
     ''' </summary>
     ''' <param name="security">kann nothing sein</param>
-    Private Shared Function GetAuthorizedModules(ds As ISHDataSource,
+    Private Shared Function GetAuthorizedModules(ds As TORTERIODataSource,
                                                  user As RKVViewWebUser,
                                                  security As Secure.Interface.ISecurityProvider,
-                                                 doxInfra As InfrastructureContainer) As List(Of Tuple(Of ISHModul, String))
-        Dim result As New List(Of Tuple(Of ISHModul, String))
-        Dim allModules = ISHModul.GetAlleModule(ds)
+                                                 doxInfra As InfrastructureContainer) As List(Of Tuple(Of TORTERIOModul, String))
+        Dim result As New List(Of Tuple(Of TORTERIOModul, String))
+        Dim allModules = TORTERIOModul.GetAlleModule(ds)
         Dim publicModuleNames = FMWebLayer.GetWebConfigProperty(ds, "RKVView_Apps", "").ToLower.Split(";").ToList
 
 
@@ -168,7 +168,7 @@ Public Class WebCore
         If user IsNot Nothing Then
             ' Alle Berechtigten Module sammeln und zurückgeben
             For Each module1 In allModules
-                Dim currentModule As ISHModul = module1.Value
+                Dim currentModule As TORTERIOModul = module1.Value
                 Dim canRead As Boolean = publicModuleNames.Contains(currentModule.ModuleName.ToLower)
 
                 ' --> module is public
@@ -196,7 +196,7 @@ Public Class WebCore
                         ' listed instead.
                         currentModule = currentModule.CloneWithNewSubRoutes(GetAtvBereicheForModulSubRoutes(ds, security))
                     End If
-                    result.Add(New Tuple(Of ISHModul, String)(currentModule, If(currentModule.IsMVCModule, "nav://mvc/", "nav://") & currentModule.Route))
+                    result.Add(New Tuple(Of TORTERIOModul, String)(currentModule, If(currentModule.IsMVCModule, "nav://mvc/", "nav://") & currentModule.Route))
                 End If
             Next
         Else
@@ -205,19 +205,19 @@ Public Class WebCore
             If publicModuleNames.Contains("Ticketing_Public".ToLower) Then
                 ' Anonymous users can only get Ticketing and Büchermanagement, each gated by
                 ' its own "_Public" entry in RKVView_Apps.
-                Dim ticketingModule As ISHModul = allModules.Item("Ticketing")
+                Dim ticketingModule As TORTERIOModul = allModules.Item("Ticketing")
 
                 If ticketingModule IsNot Nothing Then
-                    result.Add(New Tuple(Of ISHModul, String)(ticketingModule, If(ticketingModule.IsMVCModule, "nav://mvc/", "nav://") & ticketingModule.Route))
+                    result.Add(New Tuple(Of TORTERIOModul, String)(ticketingModule, If(ticketingModule.IsMVCModule, "nav://mvc/", "nav://") & ticketingModule.Route))
                 End If
             End If
 
             ' add module buechermanagement   
             If publicModuleNames.Contains("Büchermanagement_Public".ToLower) Then
-                Dim bookmanagementModule As ISHModul = allModules.Item("Büchermanagement")
+                Dim bookmanagementModule As TORTERIOModul = allModules.Item("Büchermanagement")
 
                 If bookmanagementModule IsNot Nothing Then
-                    result.Add(New Tuple(Of ISHModul, String)(bookmanagementModule, If(bookmanagementModule.IsMVCModule, "nav://mvc/", "nav://") & bookmanagementModule.Route))
+                    result.Add(New Tuple(Of TORTERIOModul, String)(bookmanagementModule, If(bookmanagementModule.IsMVCModule, "nav://mvc/", "nav://") & bookmanagementModule.Route))
                 End If
             End If
 
@@ -228,7 +228,7 @@ Public Class WebCore
         Return result
     End Function
 
-    Public Shared Function GetAtvBereicheForModulSubRoutes(ds As ISHDataSource, security As Secure.Interface.ISecurityProvider) As Dictionary(Of String, String)
+    Public Shared Function GetAtvBereicheForModulSubRoutes(ds As TORTERIODataSource, security As Secure.Interface.ISecurityProvider) As Dictionary(Of String, String)
         Dim resultTable = FMAuftragsverwaltung.GetBereiche(ds, security)
         Dim resultDic As New Dictionary(Of String, String)
 
@@ -239,7 +239,7 @@ Public Class WebCore
         Return resultDic
     End Function
 
-    Private Shared Function GetSideNavItem(ds As ISHDataSource, title As String, icon As String, action As String, sortTitle As String, Optional request As ISHWebRequest = Nothing) As Dictionary(Of String, Object)
+    Private Shared Function GetSideNavItem(ds As TORTERIODataSource, title As String, icon As String, action As String, sortTitle As String, Optional request As TORTERIOWebRequest = Nothing) As Dictionary(Of String, Object)
         Dim ret As New Dictionary(Of String, Object)
 
         ' i18n keys are wrapped in braces so the client resolves them as a binding. Example:
@@ -254,7 +254,7 @@ Public Class WebCore
             If icon.StartsWith("sap-icon://") Then
                 ret.Add("icon", icon)
             ElseIf icon.StartsWith("~") AndAlso request IsNot Nothing Then
-                ret.Add("icon", ISH.BLL.FMWebLayer.GetRKVViewWebURL(ds).TrimEnd("/") & icon.TrimStart("~"))
+                ret.Add("icon", TORTERIO.BLL.FMWebLayer.GetRKVViewWebURL(ds).TrimEnd("/") & icon.TrimStart("~"))
             End If
         End If
         ret.Add("key", action)
@@ -263,7 +263,7 @@ Public Class WebCore
     End Function
 
     <WebFunction("web", requestType:=WebFunction.RequestTypes.POST, securityType:=WebFunction.WebSecurityType.None)>
-    Public Shared Function GetLinkData(ds As ISHDataSource, link As String) As Dictionary(Of String, Object)
+    Public Shared Function GetLinkData(ds As TORTERIODataSource, link As String) As Dictionary(Of String, Object)
         Dim linktype As String = ""
         Dim hidorrkvid = ""
         Dim gewerkid = ""
@@ -408,7 +408,7 @@ Public Class WebCore
         Return ret
     End Function
 
-    Private Shared Function GetPIDXElementForHIDWithFallback(ds As ISHDataSource, ByRef hid As String)
+    Private Shared Function GetPIDXElementForHIDWithFallback(ds As TORTERIODataSource, ByRef hid As String)
         ' Die alte Prozedur lade die Dienstprodukte fälschlich direkt anhand des HIDs.
         ' So wurden auch Anlagen die als Reguliert markiert waren, aber eigentlich ohne Überwachung sind, im Web angezeigt.
 
@@ -436,7 +436,7 @@ Public Class WebCore
     ''' Liest die defaultLog.txt aus dem WebServerpfad dem javascript und gibt die Daten als List zurück
     ''' </summary>
     <WebFunction("web")>
-    Public Shared Function DefaultLogJavaScript(ds As ISHDataSource, security As Secure.Interface.ISecurityProvider, dateFrom As Date, dateTo As Date, isWeb As Boolean) As List(Of DefaultLogEntry)
+    Public Shared Function DefaultLogJavaScript(ds As TORTERIODataSource, security As Secure.Interface.ISecurityProvider, dateFrom As Date, dateTo As Date, isWeb As Boolean) As List(Of DefaultLogEntry)
         Dim ret As New List(Of DefaultLogEntry)
         Dim path = IO.Path.Combine(WebServerInteractions.WebServerPath, DefaultLog)
 
@@ -504,7 +504,7 @@ Public Class WebCore
     End Class
 
     <WebFunction("web")>
-    Public Shared Function Debug_PlanView(ds As ISHDataSource, security As Secure.Interface.ISecurityProvider, project As Integer) As ISHWebResponse
+    Public Shared Function Debug_PlanView(ds As TORTERIODataSource, security As Secure.Interface.ISecurityProvider, project As Integer) As TORTERIOWebResponse
         ' Requires a non-null security provider. Anyone who is not an SG admin gets 401 and no
         ' procedure is run.
         If security.IsUserSGAdmin Then
@@ -527,9 +527,9 @@ Public Class WebCore
             DataTableToHtmlStringBuilder(ds.ExcecuteProcedureQuery("Debug_PlanView_Kameras", {ds.GetNewParameter("@ProjectID", project)}), sb)
             sb.Append("Debug_PlanView_Pins")
             DataTableToHtmlStringBuilder(ds.ExcecuteProcedureQuery("Debug_PlanView_Pins", {ds.GetNewParameter("@ProjectID", project)}), sb)
-            Return New ISHWebResponse("text/html", Encoding.UTF8, sb.ToString, HttpStatusCode.OK)
+            Return New TORTERIOWebResponse("text/html", Encoding.UTF8, sb.ToString, HttpStatusCode.OK)
         Else
-            Return New ISHWebResponse(HttpStatusCode.Unauthorized)
+            Return New TORTERIOWebResponse(HttpStatusCode.Unauthorized)
         End If
     End Function
 

@@ -1,7 +1,7 @@
 Imports System.IO
-Imports ISH.BLL
-Imports ISH.LogHandler
-Imports ISH.XMLStructure
+Imports TORTERIO.BLL
+Imports TORTERIO.LogHandler
+Imports TORTERIO.XMLStructure
 Imports Secure.Interface
 
 Namespace WebFunctions
@@ -45,7 +45,7 @@ Namespace WebFunctions
 		End Function
 
 		<WebApiBase.WebFunction("ar", requestType:=WebApiBase.WebFunction.RequestTypes.POST, securityType:=WebApiBase.WebFunction.WebSecurityType.None)>
-		Public Shared Function UploadPresetScene(ds As ISHDataSource, token As String, id As Guid, content As String) As Boolean
+		Public Shared Function UploadPresetScene(ds As TORTERIODataSource, token As String, id As Guid, content As String) As Boolean
 			Dim usrRow As DataRow = FMWebLayer.GetUserRowFromKey(ds, token)
 			If Not usrRow Is Nothing AndAlso usrRow.Item("Id") = 1033 Then
 				Dim taskPath As String = Path.Combine(WebServerInteractions.WebServerPath, PresetScenesPath)

@@ -1,22 +1,22 @@
 Imports DOX.Framework.Core
-Imports ISH.BLL
-Imports ISH.BLL.WebApiBase
-Imports ISH.XMLStructure
+Imports TORTERIO.BLL
+Imports TORTERIO.BLL.WebApiBase
+Imports TORTERIO.XMLStructure
 Imports Newtonsoft.Json.Linq
 Imports System.Data.Common
 Imports System.IO
 Imports DOX.Module.Common
 Imports DOX.Framework.Core.ModuleLayers.ITDoc
 Imports DOX.Framework.Core.ModuleLayers.WI
-Imports ISH.ISHGeometrics
+Imports TORTERIO.TORTERIOGeometrics
 Imports RKVView.BLL.DataProvider
 Imports Secure.Interface
 Imports System.IO.Compression
 Imports System.Text
-Imports ISH.BLL.Documents
-Imports ISH.Staff.BLL
+Imports TORTERIO.BLL.Documents
+Imports TORTERIO.Staff.BLL
 Imports RKVView.BLL
-Imports ISH.BLL.Extensions
+Imports TORTERIO.BLL.Extensions
 
 Namespace WebFunctions
     Public Class DOX
@@ -33,7 +33,7 @@ Namespace WebFunctions
 
 #Region "WebPlan"
         <[WebFunction]("dox", requestType:=WebFunction.RequestTypes.GET)>
-        Public Shared Function GetWebPlanAnlagen(ds As ISHDataSource, doxInf As InfrastructureContainer, security As SecurityProviderBase, projectId As Integer, doku360Info As ISH.BLL.Doku360Info) As Dictionary(Of String, WebPlanDoxElement)
+        Public Shared Function GetWebPlanAnlagen(ds As TORTERIODataSource, doxInf As InfrastructureContainer, security As SecurityProviderBase, projectId As Integer, doku360Info As TORTERIO.BLL.Doku360Info) As Dictionary(Of String, WebPlanDoxElement)
             Dim webPlan As DataRow = FMWebPlan.SelectWebPlanByProjectId(ds, projectId)
             Dim produktDefinitionen As New Dictionary(Of String, WebPlanDoxElement)
 
@@ -53,7 +53,7 @@ Namespace WebFunctions
         End Function
 
         <[WebFunction]("dox", requestType:=WebFunction.RequestTypes.GET)>
-        Public Shared Function GetWebPlanFeatureLayerDOX(ds As ISHDataSource, doxInf As InfrastructureContainer, security As SecurityProviderBase, projectId As Integer, doku360Info As ISH.BLL.Doku360Info, layerGuids As List(Of String)) As Dictionary(Of String, Dictionary(Of String, WebPlanDoxElement))
+        Public Shared Function GetWebPlanFeatureLayerDOX(ds As TORTERIODataSource, doxInf As InfrastructureContainer, security As SecurityProviderBase, projectId As Integer, doku360Info As TORTERIO.BLL.Doku360Info, layerGuids As List(Of String)) As Dictionary(Of String, Dictionary(Of String, WebPlanDoxElement))
             Dim dtLayers = New Dictionary(Of String, Dictionary(Of String, WebPlanDoxElement))
 
             If layerGuids?.Count > 0 Then
@@ -95,7 +95,7 @@ Namespace WebFunctions
             Return dtLayers
         End Function
 
-        Public Shared Function GetWebPlanFeatureLayerDOXData(ds As ISHDataSource, doxInf As InfrastructureContainer, security As SecurityProviderBase, doku360Info As ISH.BLL.Doku360Info, viewInfo As ViewInfo, layerParams As Dictionary(Of String, String), webplanRow As DataRow) As Dictionary(Of String, WebPlanDoxElement)
+        Public Shared Function GetWebPlanFeatureLayerDOXData(ds As TORTERIODataSource, doxInf As InfrastructureContainer, security As SecurityProviderBase, doku360Info As TORTERIO.BLL.Doku360Info, viewInfo As ViewInfo, layerParams As Dictionary(Of String, String), webplanRow As DataRow) As Dictionary(Of String, WebPlanDoxElement)
             Dim layerData = New Dictionary(Of String, WebPlanDoxElement)
 
             If layerParams Is Nothing Then layerParams = New Dictionary(Of String, String)
@@ -137,14 +137,14 @@ Namespace WebFunctions
                     End If
                 Next
 
-                doku360Info.SetRooms(New Dictionary(Of String, ISH.BLL.Baudoku.Room))
+                doku360Info.SetRooms(New Dictionary(Of String, TORTERIO.BLL.Baudoku.Room))
                 layerData = GetPlanDoxElements(ds, doxInf, security, doku360Info, viewInfo, hDwfNames.ToList(), transformViewInfo, rPositions, layerParams)
             End If
 
             Return layerData
         End Function
 
-        Private Shared Function GetPlanDoxElements(ds As ISHDataSource, doxInf As InfrastructureContainer, security As SecurityProviderBase, doku360Info As ISH.BLL.Doku360Info, viewInfo As ViewInfo, dwfNames As List(Of String), transformViewInfo As Boolean, uidFilter As Dictionary(Of String, DataRow), layerParams As Dictionary(Of String, String)) As Dictionary(Of String, WebPlanDoxElement)
+        Private Shared Function GetPlanDoxElements(ds As TORTERIODataSource, doxInf As InfrastructureContainer, security As SecurityProviderBase, doku360Info As TORTERIO.BLL.Doku360Info, viewInfo As ViewInfo, dwfNames As List(Of String), transformViewInfo As Boolean, uidFilter As Dictionary(Of String, DataRow), layerParams As Dictionary(Of String, String)) As Dictionary(Of String, WebPlanDoxElement)
             Dim planDoxElements As New Dictionary(Of String, WebPlanDoxElement)
             Dim dtPositions As DataTable = Nothing
 
@@ -223,7 +223,7 @@ Namespace WebFunctions
             Return planDoxElements
         End Function
 
-        Private Shared Sub FillDoxPositions(doku360Info As ISH.BLL.Doku360Info, viewInfo As ViewInfo, dtPositions As DataTable, allElements As Dictionary(Of String, PIDXEntry), allFullElements As Dictionary(Of Guid, DataRow), ByRef planDoxElements As Dictionary(Of String, WebPlanDoxElement), transformViewInfo As Boolean, additionlElementInfo As Dictionary(Of String, DataRow), layerParams As Dictionary(Of String, String))
+        Private Shared Sub FillDoxPositions(doku360Info As TORTERIO.BLL.Doku360Info, viewInfo As ViewInfo, dtPositions As DataTable, allElements As Dictionary(Of String, PIDXEntry), allFullElements As Dictionary(Of Guid, DataRow), ByRef planDoxElements As Dictionary(Of String, WebPlanDoxElement), transformViewInfo As Boolean, additionlElementInfo As Dictionary(Of String, DataRow), layerParams As Dictionary(Of String, String))
             If dtPositions?.Rows.Count > 0 Then
                 For Each row As DataRow In dtPositions.Rows
                     If Not planDoxElements.ContainsKey(row("HID").ToString()) Then
@@ -235,7 +235,7 @@ Namespace WebFunctions
                         Dim z As Double = If(IsDBNull(row("Z_REL")), 0, row("Z_REL"))
                         Dim w As Integer = 0
 
-                        Dim p As New ISHPoint(x, y, z, w)
+                        Dim p As New TORTERIOPoint(x, y, z, w)
                         If transformViewInfo Then
                             p = viewInfo.GetPlanPoint(p)
                         End If
@@ -246,7 +246,7 @@ Namespace WebFunctions
                             lastVerifiedRoomID = roomID
                         Else
                             If doku360Info.Rooms?.Count > 0 Then
-                                Dim pos = New ISHPoint(row("X"), row("Y"), If(IsDBNull(row("Z_REL")), 0, row("Z_REL")))
+                                Dim pos = New TORTERIOPoint(row("X"), row("Y"), If(IsDBNull(row("Z_REL")), 0, row("Z_REL")))
                                 lastVerifiedRoomID = Global.Baudokumentation.Core.Base.GetRoomRkvIdByPoint(doku360Info, pos, Nothing, False, False, False, False)
                             End If
                         End If
@@ -276,7 +276,7 @@ Namespace WebFunctions
 
 #End Region
         <[WebFunction]("dox", requestType:=WebFunction.RequestTypes.GET)>
-        Public Shared Function GetPIDXFullName(ds As ISHDataSource, hid As String) As DataRow
+        Public Shared Function GetPIDXFullName(ds As TORTERIODataSource, hid As String) As DataRow
 
             Dim query As String
             query = "SELECT [hid],[FULLNAME],[INTEND]
@@ -292,8 +292,8 @@ Namespace WebFunctions
             Return Nothing
 
         End Function
-        <[WebFunction]("dox", requestType:=ISH.BLL.WebApiBase.WebFunction.RequestTypes.GET, sessionWrite:=True)>
-        Public Shared Function GetButtonsForHID(ds As ISHDataSource, hid As String, range As Guid) As DataTable
+        <[WebFunction]("dox", requestType:=TORTERIO.BLL.WebApiBase.WebFunction.RequestTypes.GET, sessionWrite:=True)>
+        Public Shared Function GetButtonsForHID(ds As TORTERIODataSource, hid As String, range As Guid) As DataTable
             Dim query As String
             query = "select ins.* 
 "
@@ -327,8 +327,8 @@ Namespace WebFunctions
             Return ds.RunQuery(query, ds.GetNewParameter("@hid", hid), ds.GetNewParameter("@range", range.ToString()))
         End Function
 
-        <[WebFunction]("dox", requestType:=ISH.BLL.WebApiBase.WebFunction.RequestTypes.GET, securityFuncName:="IsAllowedHID")>
-        Public Shared Function GetDetailsForHID(ds As ISHDataSource, <ISH.BLL.WebApiBase.SecurableHID()> hid As String) As Dictionary(Of String, Object)
+        <[WebFunction]("dox", requestType:=TORTERIO.BLL.WebApiBase.WebFunction.RequestTypes.GET, securityFuncName:="IsAllowedHID")>
+        Public Shared Function GetDetailsForHID(ds As TORTERIODataSource, <TORTERIO.BLL.WebApiBase.SecurableHID()> hid As String) As Dictionary(Of String, Object)
             If hid <> String.Empty AndAlso hid.Contains("@") Then
                 hid = hid.Substring(0, hid.IndexOf("@"))
             End If
@@ -342,7 +342,7 @@ Namespace WebFunctions
 
             Dim displayColumns = New Dictionary(Of String, String)
             Dim displayControlConverter = New Dictionary(Of String, String)
-            Dim displayColumnsDynamix = New Dictionary(Of String, ISH.BLL.DataConverterBase)
+            Dim displayColumnsDynamix = New Dictionary(Of String, TORTERIO.BLL.DataConverterBase)
             Dim data = New Dictionary(Of String, Object)
             Dim docs = New Dictionary(Of Integer, Object)
             Dim verts = New Dictionary(Of Integer, Object)
@@ -397,8 +397,8 @@ Namespace WebFunctions
                         displayControlConverter.Add(fieldTechNAme, typeConverter)
                         If (Not displayColumnsDynamix.ContainsKey(typeConverter)) Then
                             Dim objInstance = Activator.CreateInstance(Type.GetType(typeConverter))
-                            If TypeOf objInstance Is ISH.BLL.DataConverterBase AndAlso TypeOf objInstance Is System.Windows.Data.IValueConverter Then
-                                Dim control = CType(objInstance, ISH.BLL.DataConverterBase)
+                            If TypeOf objInstance Is TORTERIO.BLL.DataConverterBase AndAlso TypeOf objInstance Is System.Windows.Data.IValueConverter Then
+                                Dim control = CType(objInstance, TORTERIO.BLL.DataConverterBase)
                                 control.Ds = ds
                                 displayColumnsDynamix.Add(typeConverter, control)
                             End If
@@ -427,7 +427,7 @@ Namespace WebFunctions
             End If
 
 
-            If ISH.BLL.FMWebLayer.GetWebConfigBoolean(ds, "DOX_GetDetailsForHID_Dynamic", False) Then
+            If TORTERIO.BLL.FMWebLayer.GetWebConfigBoolean(ds, "DOX_GetDetailsForHID_Dynamic", False) Then
                 If dtTypeTableFields?.Rows?.Count > 0 Then
                     For Each dynRow In dtTypeTableFields.Rows
                         Dim fieldTechNAme As String = dynRow("NAME").ToString()
@@ -442,8 +442,8 @@ Namespace WebFunctions
                             displayControlConverter.Add(fieldTechNAme, typeConverter)
                             If (Not displayColumnsDynamix.ContainsKey(typeConverter)) Then
                                 Dim objInstance = Activator.CreateInstance(Type.GetType(typeConverter))
-                                If TypeOf objInstance Is ISH.BLL.DataConverterBase AndAlso TypeOf objInstance Is System.Windows.Data.IValueConverter Then
-                                    Dim control = CType(objInstance, ISH.BLL.DataConverterBase)
+                                If TypeOf objInstance Is TORTERIO.BLL.DataConverterBase AndAlso TypeOf objInstance Is System.Windows.Data.IValueConverter Then
+                                    Dim control = CType(objInstance, TORTERIO.BLL.DataConverterBase)
                                     control.Ds = ds
                                     displayColumnsDynamix.Add(typeConverter, control)
                                 End If
@@ -529,7 +529,7 @@ Namespace WebFunctions
                     data.Add("HID2ROOM", RaumName)
 
                     displayColumns.Add("HID2ROOM_LINK", "Standortzuweisung Link")
-                    data.Add("HID2ROOM_LINK", ISH.BLL.FMWebLayer.GetRKVViewWebURL(ds).TrimEnd("/"c) & "/PlanView?project=" & drVerortungRaumzuweisung("PROJECT_ID").ToString() & "&selectId=" & RaumID)
+                    data.Add("HID2ROOM_LINK", TORTERIO.BLL.FMWebLayer.GetRKVViewWebURL(ds).TrimEnd("/"c) & "/PlanView?project=" & drVerortungRaumzuweisung("PROJECT_ID").ToString() & "&selectId=" & RaumID)
                 End If
             End If
 
@@ -545,14 +545,14 @@ Namespace WebFunctions
                 Dim drVerortungPplan As DataRow = dtVerortungPplan.Rows(0)
 
                 displayColumns.Add("VERORTUNG_LINK", "Verortung Link")
-                data.Add("VERORTUNG_LINK", ISH.BLL.FMWebLayer.GetRKVViewWebURL(ds).TrimEnd("/"c) & "/PlanView?project=" & drVerortungPplan("PROJECT_ID").ToString() & "&selectId=" & drVerortungPplan("HID").ToString())
+                data.Add("VERORTUNG_LINK", TORTERIO.BLL.FMWebLayer.GetRKVViewWebURL(ds).TrimEnd("/"c) & "/PlanView?project=" & drVerortungPplan("PROJECT_ID").ToString() & "&selectId=" & drVerortungPplan("HID").ToString())
             End If
 
             Return New Dictionary(Of String, Object) From {{"data", data}, {"display", displayColumns}, {"docs", docs}, {"verts", verts}}
         End Function
 
-        <[WebFunction]("dox", requestType:=ISH.BLL.WebApiBase.WebFunction.RequestTypes.POST)>
-        Public Shared Function SetAtvAbgeschlossen(ds As ISHDataSource, insId As Integer, kommentar As String, hasMangel As Boolean, user As RKVViewWebUser) As Boolean
+        <[WebFunction]("dox", requestType:=TORTERIO.BLL.WebApiBase.WebFunction.RequestTypes.POST)>
+        Public Shared Function SetAtvAbgeschlossen(ds As TORTERIODataSource, insId As Integer, kommentar As String, hasMangel As Boolean, user As RKVViewWebUser) As Boolean
             Dim blSaved As Boolean = False
 
             Dim strQueryIDAtv As String = "SELECT isnull(AuftragID,-1) FROM ATV_Auftrag_Zuw
@@ -580,15 +580,15 @@ Namespace WebFunctions
                         FMAuftragsverwaltung.UpdateAuftragStatus(ds, atvID.Value, numClosedState, user.ID)
                         blSaved = True
                     Else
-                        ISH.LogHandler.LogError(GetType(DOX), $"Es konnte kein ClosedState im Bereich {dv_atv("Bereich").ToString()} gefunden werden! (SetAtvAbgeschlossen)")
+                        TORTERIO.LogHandler.LogError(GetType(DOX), $"Es konnte kein ClosedState im Bereich {dv_atv("Bereich").ToString()} gefunden werden! (SetAtvAbgeschlossen)")
                     End If
                 End If
             End If
 
             Return blSaved
         End Function
-        <[WebFunction]("dox", requestType:=ISH.BLL.WebApiBase.WebFunction.RequestTypes.GET)>
-        Public Shared Function GetWartungsRanges(ds As ISHDataSource) As DataTable
+        <[WebFunction]("dox", requestType:=TORTERIO.BLL.WebApiBase.WebFunction.RequestTypes.GET)>
+        Public Shared Function GetWartungsRanges(ds As TORTERIODataSource) As DataTable
             Dim dt As DataTable = DBLayerWI.SelectAllRanges(ds)
 
             Dim drAll As DataRow = dt.NewRow()
@@ -604,8 +604,8 @@ Namespace WebFunctions
             Return dt
         End Function
 
-        <[WebFunction]("dox", requestType:=ISH.BLL.WebApiBase.WebFunction.RequestTypes.GET)>
-        Public Shared Function GetDoAbschliessenWartung(ds As ISHDataSource, assignUID As Guid) As Boolean
+        <[WebFunction]("dox", requestType:=TORTERIO.BLL.WebApiBase.WebFunction.RequestTypes.GET)>
+        Public Shared Function GetDoAbschliessenWartung(ds As TORTERIODataSource, assignUID As Guid) As Boolean
             Dim query = "select AuftragID from ATV_Auftrag_Zuw where [KEY] = 'MTASSIGNUID' and [VALUE] = @ass"
             Dim dtResult As DataTable = ds.RunQuery(query, ds.GetNewParameter("@ass", assignUID))
 
@@ -616,8 +616,8 @@ Namespace WebFunctions
             End If
         End Function
 
-        <[WebFunction]("dox", requestType:=ISH.BLL.WebApiBase.WebFunction.RequestTypes.GET)>
-        Public Shared Function GetWartungsAuftragsPositionen(ds As ISHDataSource, assignUID As Guid) As DataTable
+        <[WebFunction]("dox", requestType:=TORTERIO.BLL.WebApiBase.WebFunction.RequestTypes.GET)>
+        Public Shared Function GetWartungsAuftragsPositionen(ds As TORTERIODataSource, assignUID As Guid) As DataTable
             Dim query As String
             query = "select Auftragsnummer,Kurztitel,Langtitel,Bemerkung,auf.EinheitID,ein.Einheit,auftyp.Typbezeichnung
 			from ATV_Auftrag pos
@@ -633,7 +633,7 @@ Namespace WebFunctions
         End Function
 
         <[WebFunction]("dox")>
-        Public Shared Function GetAnlagen(ds As ISHDataSource, security As SecurityProviderBase, doxInf As InfrastructureContainer, viewInfoJSON As String) As Object
+        Public Shared Function GetAnlagen(ds As TORTERIODataSource, security As SecurityProviderBase, doxInf As InfrastructureContainer, viewInfoJSON As String) As Object
 
             Dim query As String
             query = "Select pos.*, pidx.* from ISH_DOX.PIDX_POSITION as pos
@@ -661,7 +661,7 @@ Namespace WebFunctions
             Return dt
         End Function
         <[WebFunction]("dox")>
-        Public Shared Function GetInventarListe(ds As ISHDataSource, security As SecurityProviderBase, standort As String, scanUID? As Guid) As DataTable
+        Public Shared Function GetInventarListe(ds As TORTERIODataSource, security As SecurityProviderBase, standort As String, scanUID? As Guid) As DataTable
             Dim query As String
             query = "SELECT case when scan.ScanUID IS NULL then 0 else (case when ass.ID2 = @standort then 2 else 1 end) end as ScanStatus, inv.*, ass.ID2 as AssignedRoom
 "
@@ -691,7 +691,7 @@ Namespace WebFunctions
             Return dt
         End Function
         <[WebFunction]("dox")>
-        Public Shared Function GetAvailableInventuren(ds As ISHDataSource, security As SecurityProviderBase, doxInfra As InfrastructureContainer) As Object
+        Public Shared Function GetAvailableInventuren(ds As TORTERIODataSource, security As SecurityProviderBase, doxInfra As InfrastructureContainer) As Object
 
 
             Dim appSpaceInventar As ApplicationSpace = Nothing
@@ -757,7 +757,7 @@ Namespace WebFunctions
         End Function
 
         <[WebFunction]("dox")>
-        Public Shared Function GetInventurViews(ds As ISHDataSource, security As SecurityProviderBase, doxInfra As InfrastructureContainer) As Object
+        Public Shared Function GetInventurViews(ds As TORTERIODataSource, security As SecurityProviderBase, doxInfra As InfrastructureContainer) As Object
 
 
             Dim appSpaceInventar As ApplicationSpace = Nothing
@@ -770,7 +770,7 @@ Namespace WebFunctions
 
         End Function
         <[WebFunction]("dox")>
-        Public Shared Function GetInventurLog(ds As ISHDataSource, security As SecurityProviderBase, doxInfra As InfrastructureContainer) As Object
+        Public Shared Function GetInventurLog(ds As TORTERIODataSource, security As SecurityProviderBase, doxInfra As InfrastructureContainer) As Object
             Dim itbReturn = New Dictionary(Of String, Object)
             Dim appSpaceInventar As ApplicationSpace = Nothing
             If doxInfra.AppSpaces.ContainsKey(AppspaceIDInventar) Then appSpaceInventar = doxInfra.AppSpaces(AppspaceIDInventar)
@@ -788,13 +788,13 @@ Namespace WebFunctions
                 query += "order by Begin_Date desc"
                 Dim dt As DataTable = ds.RunQuery(query, lParams.ToArray())
 
-                itbReturn.Add("logs", ISH.BLL.FMWebLayer.PrepareDataTable(dt))
+                itbReturn.Add("logs", TORTERIO.BLL.FMWebLayer.PrepareDataTable(dt))
                 itbReturn.Add("isAdmin", isAdmin)
             End If
             Return itbReturn
         End Function
         <[WebFunction]("dox")>
-        Public Shared Function GetInventurCheckout(ds As ISHDataSource, security As SecurityProviderBase, doxInfra As InfrastructureContainer, invUID As Guid) As Object
+        Public Shared Function GetInventurCheckout(ds As TORTERIODataSource, security As SecurityProviderBase, doxInfra As InfrastructureContainer, invUID As Guid) As Object
             Dim itbReturn = New Dictionary(Of String, Object)
             Dim checkoutId As Integer = -1
 
@@ -802,7 +802,7 @@ Namespace WebFunctions
             Dim canseeanyinv = dt?.Rows.Count > 0 AndAlso doxInfra.AppSpaces.ContainsKey(dt.Rows(0)("APPSPACE_UID"))
             Dim canseeinv = canseeanyinv AndAlso CanSeeAnyInventur(doxInfra.AppSpaces(dt.Rows(0)("APPSPACE_UID")))
             If canseeinv AndAlso CanEditInventuren(doxInfra.AppSpaces(dt.Rows(0)("APPSPACE_UID"))) Then
-                itbReturn.Add("pidx_inventory_header", ISH.BLL.FMWebLayer.PrepareDataTable(dt))
+                itbReturn.Add("pidx_inventory_header", TORTERIO.BLL.FMWebLayer.PrepareDataTable(dt))
                 Dim dtPidxInvElements As DataTable = ds.RunQuery("select elem.*, isnull(pidx.[NAME],elDataPidxName.[VALUE]) PIDX_NAME, pidx.SERIALNR Seriennummer, inv.Barcode, inv.Inventarnummer, 
 inv.Bezeichnung2, inv.Kostenstelle, inv.Abteilung, pass.ID2 as raumzuweisung 
 from ish_dox.PIDX_INVENTORY_ELEMENTS elem
@@ -816,15 +816,15 @@ left join
 ) as elDataPidxName on elem.INVENTORY_ELEMENT_UID = elDataPidxName.INVENTORY_ELEMENT_UID and elDataPidxName.rownum = 1
 where elem.INVENTORY_UID =   @invUID", ds.GetNewParameter("@invUID", invUID))
 
-                itbReturn.Add("pidx_inventory_elements", ISH.BLL.FMWebLayer.PrepareDataTable(dtPidxInvElements))
+                itbReturn.Add("pidx_inventory_elements", TORTERIO.BLL.FMWebLayer.PrepareDataTable(dtPidxInvElements))
 
                 Dim dtPidxInvElementsData As DataTable = ds.RunQuery("select dat.* from ISH_DOX.PIDX_INVENTORY_ELEMENTS_DATA dat
 				inner join ish_dox.PIDX_INVENTORY_ELEMENTS elem on elem.INVENTORY_ELEMENT_UID = dat.INVENTORY_ELEMENT_UID
 				where elem.INVENTORY_UID = @invUID", ds.GetNewParameter("@invUID", invUID))
 
-                itbReturn.Add("pidx_inventory_elements_data", ISH.BLL.FMWebLayer.PrepareDataTable(dtPidxInvElementsData))
+                itbReturn.Add("pidx_inventory_elements_data", TORTERIO.BLL.FMWebLayer.PrepareDataTable(dtPidxInvElementsData))
 
-                Dim im As New ISH.BLL.InsertUpateManager(ds, "ISH_DOX.PIDX_INVENTORY_CHECKOUT")
+                Dim im As New TORTERIO.BLL.InsertUpateManager(ds, "ISH_DOX.PIDX_INVENTORY_CHECKOUT")
                 im.AddDataParameter("INVENTORY_UID", invUID)
                 im.AddDataParameter("UID", security.CurrentUser.ID)
                 im.AddDataParameter("DATE_CHECKOUT", DateTime.Now)
@@ -837,44 +837,44 @@ where elem.INVENTORY_UID =   @invUID", ds.GetNewParameter("@invUID", invUID))
         End Function
 
         <[WebFunction]("dox")>
-        Public Shared Function GetInventarAuswahlDaten(ds As ISHDataSource, security As SecurityProviderBase, doxInfra As InfrastructureContainer) As Object
+        Public Shared Function GetInventarAuswahlDaten(ds As TORTERIODataSource, security As SecurityProviderBase, doxInfra As InfrastructureContainer) As Object
             Dim itbReturn = New Dictionary(Of String, Object)
             Dim appSpaceInventar As ApplicationSpace = Nothing
             If doxInfra.AppSpaces.ContainsKey(AppspaceIDInventar) Then appSpaceInventar = doxInfra.AppSpaces(AppspaceIDInventar)
             If CanSeeAnyInventur(appSpaceInventar) AndAlso CanEditInventuren(appSpaceInventar) Then
-                itbReturn.Add("t_liegenschaft", ISH.BLL.FMWebLayer.PrepareDataTable(ds.RunQuery("select * from T_LIEGENSCHAFT")))
-                itbReturn.Add("t_objekt", ISH.BLL.FMWebLayer.PrepareDataTable(ds.RunQuery("select * from T_OBJEKT")))
-                itbReturn.Add("qrr_raum", ISH.BLL.FMWebLayer.PrepareDataTable(ds.RunQuery("select * from QRR_RAUM")))
-                itbReturn.Add("qrr_tuer", ISH.BLL.FMWebLayer.PrepareDataTable(ds.RunQuery("select ID, RKV_ID, TUER_ID, ZU_RAUM_INNEN,ZU_RAUM_AUSSEN from RKV.QRR_TUER")))
-                itbReturn.Add("pidx_inv_templates", ISH.BLL.FMWebLayer.PrepareDataTable(ds.RunQuery("select UID,NAME,HID from ISH_DOX.PIDX where hid like '@INV-%' and state=10 order by NAME")))
-                itbReturn.Add("t_kosten", ISH.BLL.FMWebLayer.PrepareDataTable(ds.RunQuery("Select ID, ID + ' - ' + NAME as NAME from T_KOSTEN where GÜLTIGBIS > GETDATE() union select '','' order by id")))
+                itbReturn.Add("t_liegenschaft", TORTERIO.BLL.FMWebLayer.PrepareDataTable(ds.RunQuery("select * from T_LIEGENSCHAFT")))
+                itbReturn.Add("t_objekt", TORTERIO.BLL.FMWebLayer.PrepareDataTable(ds.RunQuery("select * from T_OBJEKT")))
+                itbReturn.Add("qrr_raum", TORTERIO.BLL.FMWebLayer.PrepareDataTable(ds.RunQuery("select * from QRR_RAUM")))
+                itbReturn.Add("qrr_tuer", TORTERIO.BLL.FMWebLayer.PrepareDataTable(ds.RunQuery("select ID, RKV_ID, TUER_ID, ZU_RAUM_INNEN,ZU_RAUM_AUSSEN from RKV.QRR_TUER")))
+                itbReturn.Add("pidx_inv_templates", TORTERIO.BLL.FMWebLayer.PrepareDataTable(ds.RunQuery("select UID,NAME,HID from ISH_DOX.PIDX where hid like '@INV-%' and state=10 order by NAME")))
+                itbReturn.Add("t_kosten", TORTERIO.BLL.FMWebLayer.PrepareDataTable(ds.RunQuery("Select ID, ID + ' - ' + NAME as NAME from T_KOSTEN where GÜLTIGBIS > GETDATE() union select '','' order by id")))
             End If
 
             Return itbReturn
         End Function
         <[WebFunction]("dox")>
-        Public Shared Function GetInventarDefaults(ds As ISHDataSource, security As SecurityProviderBase) As Dictionary(Of String, Object)
+        Public Shared Function GetInventarDefaults(ds As TORTERIODataSource, security As SecurityProviderBase) As Dictionary(Of String, Object)
             Return New Dictionary(Of String, Object) From {
-                {"kostenstelle", ISH.BLL.FMWebLayer.GetUserConfigProperty(ds, security.CurrentUser.ID, "Inventur_DefaultKostenstelle", Nothing)},
-                {"raumzuweisung", ISH.BLL.FMWebLayer.GetUserConfigProperty(ds, security.CurrentUser.ID, "Inventur_DefaultRaumzuweisung", Nothing)},
-                {"standort", ISH.BLL.FMWebLayer.GetUserConfigProperty(ds, security.CurrentUser.ID, "Inventur_DefaultStandort", Nothing)},
-                {"overwrite", ISH.BLL.FMWebLayer.GetUserConfigBoolean(ds, security.CurrentUser.ID, "Inventur_DefaultOverwrite", True)}
+                {"kostenstelle", TORTERIO.BLL.FMWebLayer.GetUserConfigProperty(ds, security.CurrentUser.ID, "Inventur_DefaultKostenstelle", Nothing)},
+                {"raumzuweisung", TORTERIO.BLL.FMWebLayer.GetUserConfigProperty(ds, security.CurrentUser.ID, "Inventur_DefaultRaumzuweisung", Nothing)},
+                {"standort", TORTERIO.BLL.FMWebLayer.GetUserConfigProperty(ds, security.CurrentUser.ID, "Inventur_DefaultStandort", Nothing)},
+                {"overwrite", TORTERIO.BLL.FMWebLayer.GetUserConfigBoolean(ds, security.CurrentUser.ID, "Inventur_DefaultOverwrite", True)}
                 }
         End Function
         <[WebFunction]("dox")>
-        Public Shared Function SetInventarDefaults(ds As ISHDataSource, security As SecurityProviderBase, kostenstelle As String, raumzuweisung As String, standort As String, overwrite As Boolean) As Object
-            ISH.BLL.FMWebLayer.SetUserConfigProperty(ds, security.CurrentUser.ID, "Inventur_DefaultKostenstelle", kostenstelle)
-            ISH.BLL.FMWebLayer.SetUserConfigProperty(ds, security.CurrentUser.ID, "Inventur_DefaultRaumzuweisung", raumzuweisung)
-            ISH.BLL.FMWebLayer.SetUserConfigProperty(ds, security.CurrentUser.ID, "Inventur_DefaultStandort", standort)
-            ISH.BLL.FMWebLayer.SetUserConfigProperty(ds, security.CurrentUser.ID, "Inventur_DefaultOverwrite", CStr(overwrite))
+        Public Shared Function SetInventarDefaults(ds As TORTERIODataSource, security As SecurityProviderBase, kostenstelle As String, raumzuweisung As String, standort As String, overwrite As Boolean) As Object
+            TORTERIO.BLL.FMWebLayer.SetUserConfigProperty(ds, security.CurrentUser.ID, "Inventur_DefaultKostenstelle", kostenstelle)
+            TORTERIO.BLL.FMWebLayer.SetUserConfigProperty(ds, security.CurrentUser.ID, "Inventur_DefaultRaumzuweisung", raumzuweisung)
+            TORTERIO.BLL.FMWebLayer.SetUserConfigProperty(ds, security.CurrentUser.ID, "Inventur_DefaultStandort", standort)
+            TORTERIO.BLL.FMWebLayer.SetUserConfigProperty(ds, security.CurrentUser.ID, "Inventur_DefaultOverwrite", CStr(overwrite))
             Return True
         End Function
 
 
         <[WebFunction]("dox")>
-        Public Shared Function CancelInventarCheckout(ds As ISHDataSource, checkoutId As Integer) As Object
+        Public Shared Function CancelInventarCheckout(ds As TORTERIODataSource, checkoutId As Integer) As Object
             If checkoutId > 0 Then
-                Dim im As New ISH.BLL.InsertUpateManager(ds, "ISH_DOX.PIDX_INVENTORY_CHECKOUT")
+                Dim im As New TORTERIO.BLL.InsertUpateManager(ds, "ISH_DOX.PIDX_INVENTORY_CHECKOUT")
                 im.AddDataParameter("DATE_CHECKIN", DateTime.Now)
                 im.AddWhereParameter("AutoID", checkoutId)
                 im.PerformUpdate()
@@ -884,7 +884,7 @@ where elem.INVENTORY_UID =   @invUID", ds.GetNewParameter("@invUID", invUID))
         End Function
 
         <[WebFunction]("dox")>
-        Public Shared Function GetInventarCheckInPossible(ds As ISHDataSource, checkoutId As Integer) As Object
+        Public Shared Function GetInventarCheckInPossible(ds As TORTERIODataSource, checkoutId As Integer) As Object
             Dim query = "select chk.* from ISH_DOX.PIDX_INVENTORY_CHECKOUT chk
 				inner join ish_dox.PIDX_INVENTORY_HEADER head on head.INVENTORY_UID = chk.INVENTORY_UID and head.[STATE] = 10
 				where chk.AutoID = @chkId"
@@ -895,15 +895,15 @@ where elem.INVENTORY_UID =   @invUID", ds.GetNewParameter("@invUID", invUID))
                 Return False
             End If
         End Function
-        Public Shared Function GetInventoryUidFromCheckout(ds As ISHDataSource, checkoutId As Integer) As Guid?
+        Public Shared Function GetInventoryUidFromCheckout(ds As TORTERIODataSource, checkoutId As Integer) As Guid?
             Dim query As String = "select INVENTORY_UID from ISH_DOX.PIDX_INVENTORY_CHECKOUT chk	where chk.AutoID = @chkId"
             Dim obj As Object = ds.GetValue(query, ds.GetNewParameter("@chkId", checkoutId))
             If Not IsDBNull(obj) Then Return CType(obj, Guid?)
             Return Nothing
         End Function
 
-        <[WebFunction]("dox", requestType:=ISH.BLL.WebApiBase.WebFunction.RequestTypes.POST)>
-        Public Shared Function UploadInventarChanges(ds As ISHDataSource, security As SecurityProviderBase, doxInfra As InfrastructureContainer, checkoutId As Integer, changes As List(Of INVElementData)) As String
+        <[WebFunction]("dox", requestType:=TORTERIO.BLL.WebApiBase.WebFunction.RequestTypes.POST)>
+        Public Shared Function UploadInventarChanges(ds As TORTERIODataSource, security As SecurityProviderBase, doxInfra As InfrastructureContainer, checkoutId As Integer, changes As List(Of INVElementData)) As String
             Dim appSpaceInventar As ApplicationSpace = Nothing
             If doxInfra.AppSpaces.ContainsKey(AppspaceIDInventar) Then appSpaceInventar = doxInfra.AppSpaces(AppspaceIDInventar)
 
@@ -920,7 +920,7 @@ where elem.INVENTORY_UID =   @invUID", ds.GetNewParameter("@invUID", invUID))
                     For Each change In changes
                         Try
                             If change.isChange Then
-                                Dim imDiffRow As New ISH.BLL.InsertUpateManager(ds, "ISH_DOX.PIDX_INVENTORY_ELEMENTS_DATA")
+                                Dim imDiffRow As New TORTERIO.BLL.InsertUpateManager(ds, "ISH_DOX.PIDX_INVENTORY_ELEMENTS_DATA")
                                 imDiffRow.AddDataParameter("ROW_ID", change.row_id)
                                 imDiffRow.AddDataParameter("INVENTORY_ELEMENT_UID", change.inventory_element_uid)
                                 imDiffRow.AddDataParameter("KEY", change.key)
@@ -929,7 +929,7 @@ where elem.INVENTORY_UID =   @invUID", ds.GetNewParameter("@invUID", invUID))
                                 imDiffRow.PerformInsert()
 
                                 If dicInvElements.ContainsKey(change.inventory_element_uid) Then
-                                    Dim imElement As New ISH.BLL.InsertUpateManager(ds, "ISH_DOX.PIDX_INVENTORY_ELEMENTS")
+                                    Dim imElement As New TORTERIO.BLL.InsertUpateManager(ds, "ISH_DOX.PIDX_INVENTORY_ELEMENTS")
                                     imElement.AddDataParameter("CHUID", security.CurrentUser.ID)
                                     imElement.AddDataParameter("CHDAT", DateTime.Now)
                                     If change.key = "pidx_inventory_elements_data:scanned_date" Then imElement.AddDataParameter("SCANNED_DATE", change.value_date)
@@ -937,7 +937,7 @@ where elem.INVENTORY_UID =   @invUID", ds.GetNewParameter("@invUID", invUID))
                                     imElement.PerformUpdate()
                                 Else
                                     If change.key = "pidx:ref_template_uid" Then
-                                        Dim imElement As New ISH.BLL.InsertUpateManager(ds, "ISH_DOX.PIDX_INVENTORY_ELEMENTS")
+                                        Dim imElement As New TORTERIO.BLL.InsertUpateManager(ds, "ISH_DOX.PIDX_INVENTORY_ELEMENTS")
                                         imElement.AddDataParameter("INVENTORY_ELEMENT_UID", change.inventory_element_uid)
                                         imElement.AddDataParameter("INVENTORY_UID", invUID)
                                         imElement.AddDataParameter("PIDX_UID", DBNull.Value)
@@ -953,13 +953,13 @@ where elem.INVENTORY_UID =   @invUID", ds.GetNewParameter("@invUID", invUID))
                                 End If
                             End If
                         Catch ex As Exception
-                            ISH.LogHandler.LogError(GetType(DOX), "Fehler beim Inventur Upload!", ex)
+                            TORTERIO.LogHandler.LogError(GetType(DOX), "Fehler beim Inventur Upload!", ex)
                         End Try
                     Next
                 End If
 
                 If checkoutId > 0 Then
-                    Dim im As New ISH.BLL.InsertUpateManager(ds, "ISH_DOX.PIDX_INVENTORY_CHECKOUT")
+                    Dim im As New TORTERIO.BLL.InsertUpateManager(ds, "ISH_DOX.PIDX_INVENTORY_CHECKOUT")
                     im.AddDataParameter("DATE_CHECKIN", DateTime.Now)
                     im.AddWhereParameter("AutoID", checkoutId)
                     im.PerformUpdate()
@@ -971,8 +971,8 @@ where elem.INVENTORY_UID =   @invUID", ds.GetNewParameter("@invUID", invUID))
             End If
         End Function
 
-        <[WebFunction]("dox", requestType:=ISH.BLL.WebApiBase.WebFunction.RequestTypes.POST)>
-        Public Shared Function UploadKurzInventur(ds As ISHDataSource, security As SecurityProviderBase, doxInfra As InfrastructureContainer, header As INVHeader, elements As List(Of INVElement), data As List(Of INVElementData)) As String
+        <[WebFunction]("dox", requestType:=TORTERIO.BLL.WebApiBase.WebFunction.RequestTypes.POST)>
+        Public Shared Function UploadKurzInventur(ds As TORTERIODataSource, security As SecurityProviderBase, doxInfra As InfrastructureContainer, header As INVHeader, elements As List(Of INVElement), data As List(Of INVElementData)) As String
             Dim appSpaceInventar As ApplicationSpace = Nothing
             If doxInfra.AppSpaces.ContainsKey(AppspaceIDInventar) Then appSpaceInventar = doxInfra.AppSpaces(AppspaceIDInventar)
 
@@ -980,7 +980,7 @@ where elem.INVENTORY_UID =   @invUID", ds.GetNewParameter("@invUID", invUID))
                 Try
                     ds.BeginTransaction()
 
-                    Dim imHeader As New ISH.BLL.InsertUpateManager(ds, "ISH_DOX.PIDX_INVENTORY_HEADER")
+                    Dim imHeader As New TORTERIO.BLL.InsertUpateManager(ds, "ISH_DOX.PIDX_INVENTORY_HEADER")
                     imHeader.AddDataParameter("INVENTORY_UID", header.inventory_uid)
                     imHeader.AddDataParameter("APPSPACE_UID", appSpaceInventar.Id)
                     imHeader.AddDataParameter("STATE", 10)
@@ -998,7 +998,7 @@ where elem.INVENTORY_UID =   @invUID", ds.GetNewParameter("@invUID", invUID))
                         For Each el In elements
                             Try
 
-                                Dim imEl As New ISH.BLL.InsertUpateManager(ds, "ISH_DOX.PIDX_INVENTORY_ELEMENTS")
+                                Dim imEl As New TORTERIO.BLL.InsertUpateManager(ds, "ISH_DOX.PIDX_INVENTORY_ELEMENTS")
                                 imEl.AddDataParameter("INVENTORY_ELEMENT_UID", el.inventory_element_uid)
                                 imEl.AddDataParameter("INVENTORY_UID", el.inventory_uid)
                                 imEl.AddDataParameter("PIDX_UID", DBNull.Value)
@@ -1020,7 +1020,7 @@ where elem.INVENTORY_UID =   @invUID", ds.GetNewParameter("@invUID", invUID))
                     Return "Erfolg!"
                 Catch ex As Exception
                     ds.RollbackTransaction()
-                    ISH.LogHandler.LogError(GetType(DOX), "Fehler beim Inventur Upload!", ex)
+                    TORTERIO.LogHandler.LogError(GetType(DOX), "Fehler beim Inventur Upload!", ex)
                     Return "Fehler beim Inventurupload!"
                 End Try
             Else
@@ -1028,7 +1028,7 @@ where elem.INVENTORY_UID =   @invUID", ds.GetNewParameter("@invUID", invUID))
             End If
         End Function
         <[WebFunction]("dox")>
-        Public Shared Function GetInventurCheckedOutUsers(ds As ISHDataSource, security As SecurityProviderBase, doxInfra As InfrastructureContainer, invUID As Guid) As Object
+        Public Shared Function GetInventurCheckedOutUsers(ds As TORTERIODataSource, security As SecurityProviderBase, doxInfra As InfrastructureContainer, invUID As Guid) As Object
             Dim appSpaceInventar As ApplicationSpace = Nothing
             If doxInfra.AppSpaces.ContainsKey(AppspaceIDInventar) Then appSpaceInventar = doxInfra.AppSpaces(AppspaceIDInventar)
 
@@ -1043,7 +1043,7 @@ where elem.INVENTORY_UID =   @invUID", ds.GetNewParameter("@invUID", invUID))
             End If
         End Function
         <[WebFunction]("dox")>
-        Public Shared Function CloseInventur(ds As ISHDataSource, security As SecurityProviderBase, doxInfra As InfrastructureContainer, invUID As Guid) As Object
+        Public Shared Function CloseInventur(ds As TORTERIODataSource, security As SecurityProviderBase, doxInfra As InfrastructureContainer, invUID As Guid) As Object
             Dim dt As DataTable = ds.RunQuery("select * from ISH_DOX.PIDX_INVENTORY_HEADER where INVENTORY_UID = @invUID", ds.GetNewParameter("@invUID", invUID))
 
             Dim invAppSpace As ApplicationSpace = Nothing
@@ -1060,20 +1060,20 @@ where elem.INVENTORY_UID =   @invUID", ds.GetNewParameter("@invUID", invUID))
                     If DBLayerInventar.ApplyInventoryScanDataChanges(ds, invUID, doxInfra) Then
                         DBLayerInventar.CloseInventur(ds, invUID, security.CurrentUser.ID)
                     Else
-                        ISH.LogHandler.LogError(GetType(DOX), "Fehler beim Anwenden der Inventur-Änderungsdaten.", Nothing)
+                        TORTERIO.LogHandler.LogError(GetType(DOX), "Fehler beim Anwenden der Inventur-Änderungsdaten.", Nothing)
                     End If
 
                     ds.CommitTransaction()
                     Return True
                 Catch ex As Exception
                     ds.RollbackTransaction()
-                    ISH.LogHandler.LogError(GetType(DOX), "Fehler beim Anwenden der Inventur-Änderungsdaten.", ex)
+                    TORTERIO.LogHandler.LogError(GetType(DOX), "Fehler beim Anwenden der Inventur-Änderungsdaten.", ex)
                 End Try
             End If
             Return False
         End Function
         <[WebFunction]("dox")>
-        Public Shared Function CancelInventur(ds As ISHDataSource, security As SecurityProviderBase, doxInfra As InfrastructureContainer, invUID As Guid) As Object
+        Public Shared Function CancelInventur(ds As TORTERIODataSource, security As SecurityProviderBase, doxInfra As InfrastructureContainer, invUID As Guid) As Object
             Dim dt As DataTable = ds.RunQuery("select * from ISH_DOX.PIDX_INVENTORY_HEADER where INVENTORY_UID = @invUID", ds.GetNewParameter("@invUID", invUID))
 
             Dim invAppSpace As ApplicationSpace = Nothing
@@ -1084,7 +1084,7 @@ where elem.INVENTORY_UID =   @invUID", ds.GetNewParameter("@invUID", invUID))
             Dim hasAPPSpace = dt?.Rows.Count > 0
 
             If (hasAPPSpace AndAlso CanSeeAnyInventur(invAppSpace) AndAlso CanEditInventuren(invAppSpace)) Then
-                Dim im As New ISH.BLL.InsertUpateManager(ds, "ISH_DOX.PIDX_INVENTORY_HEADER")
+                Dim im As New TORTERIO.BLL.InsertUpateManager(ds, "ISH_DOX.PIDX_INVENTORY_HEADER")
                 im.AddDataParameter("STATE", "30")
                 im.AddDataParameter("DATE_END", DateTime.Now)
                 im.AddDataParameter("CHUID", security.CurrentUser.ID)
@@ -1096,7 +1096,7 @@ where elem.INVENTORY_UID =   @invUID", ds.GetNewParameter("@invUID", invUID))
             Return False
         End Function
         <[WebFunction]("dox")>
-        Public Shared Function GetTuerSNR(ds As ISHDataSource, security As SecurityProviderBase, tuersnr As String) As Object
+        Public Shared Function GetTuerSNR(ds As TORTERIODataSource, security As SecurityProviderBase, tuersnr As String) As Object
             Dim rkvid As String = ""
 
             Dim dtRkvID As DataTable = ds.RunQuery("select * from QRR_RAUM where TUERSNR = @tuersnr", ds.GetNewParameter("@tuersnr", tuersnr))
@@ -1114,16 +1114,16 @@ where elem.INVENTORY_UID =   @invUID", ds.GetNewParameter("@invUID", invUID))
         End Function
 
         <[WebFunction]("dox")>
-        Public Shared Function GetLagerInventurRechte(ds As ISHDataSource, security As SecurityProviderBase) As Object
+        Public Shared Function GetLagerInventurRechte(ds As TORTERIODataSource, security As SecurityProviderBase) As Object
             Return security.GetInheritedSecPolicy(ProvidedNameLagerInventur).AllowWrite
         End Function
         <[WebFunction]("dox")>
-        Public Shared Function SaveLagerInventurMenge(ds As ISHDataSource, security As SecurityProviderBase, itemUID As Guid, menge As Double) As Object
+        Public Shared Function SaveLagerInventurMenge(ds As TORTERIODataSource, security As SecurityProviderBase, itemUID As Guid, menge As Double) As Object
             If security.GetInheritedSecPolicy(ProvidedNameLagerInventur).AllowWrite Then
                 Dim dt As DataTable = ds.RunQuery("select * from DI.API_PVA_Item_Data where ITEM_UID = @itemUID", ds.GetNewParameter("@itemUID", itemUID))
                 Dim blOverwrite As Boolean = dt?.Rows.Count > 0
 
-                Dim im As New ISH.BLL.InsertUpateManager(ds, "DI.API_PVA_Item_Data")
+                Dim im As New TORTERIO.BLL.InsertUpateManager(ds, "DI.API_PVA_Item_Data")
                 im.AddDataParameter("KEY", "ERFMG")
                 im.AddDataParameter("VALUE", menge)
 
@@ -1140,7 +1140,7 @@ where elem.INVENTORY_UID =   @invUID", ds.GetNewParameter("@invUID", invUID))
         End Function
 
         <[WebFunction]("dox")>
-        Public Shared Function GetLagerInventurHeader(ds As ISHDataSource, security As SecurityProviderBase, showClosed As Boolean) As Object
+        Public Shared Function GetLagerInventurHeader(ds As TORTERIODataSource, security As SecurityProviderBase, showClosed As Boolean) As Object
             If security.GetInheritedSecPolicy(ProvidedNameLagerInventur).AllowRead Then
                 Dim query As String = "select * from [DI].[PVA_FINVHeader]
 "
@@ -1156,7 +1156,7 @@ where elem.INVENTORY_UID =   @invUID", ds.GetNewParameter("@invUID", invUID))
             Return Nothing
         End Function
         <[WebFunction]("dox")>
-        Public Shared Function GetShowLagerinventur(ds As ISHDataSource, security As SecurityProviderBase) As Boolean
+        Public Shared Function GetShowLagerinventur(ds As TORTERIODataSource, security As SecurityProviderBase) As Boolean
             Dim ipolicy As ISecurityPolicy = security.GetInheritedSecPolicy(ProvidedNameLagerInventur)
             Dim dt As DataTable = ds.RunQuery("SELECT TOP 1 * from INFORMATION_SCHEMA.TABLES where TABLE_SCHEMA = 'DI' and TABLE_NAME = 'API_PVA_Item_Data'")
             Dim blSuccess As Boolean? = dt?.Rows.Count > 0
@@ -1165,7 +1165,7 @@ where elem.INVENTORY_UID =   @invUID", ds.GetNewParameter("@invUID", invUID))
         End Function
 
         <[WebFunction]("dox")>
-        Public Shared Function GetLagerInventurDaten(ds As ISHDataSource, security As SecurityProviderBase, headerUID As Guid, filterEingegebene? As Boolean) As Object
+        Public Shared Function GetLagerInventurDaten(ds As TORTERIODataSource, security As SecurityProviderBase, headerUID As Guid, filterEingegebene? As Boolean) As Object
             If security.GetInheritedSecPolicy(ProvidedNameLagerInventur).AllowRead Then
 
                 Dim query As String = "SELECT itDat.ITEM_UID, itDat.[VALUE] as ERFMG_NEU, REPLACE(inItem.ERFMG,' ', '') as ERFMG, inItem.*
@@ -1188,16 +1188,16 @@ where elem.INVENTORY_UID =   @invUID", ds.GetNewParameter("@invUID", invUID))
         End Function
 
         <[WebFunction]("dox")>
-        Public Shared Function CloseLagerinventur(ds As ISHDataSource, security As SecurityProviderBase, headerUID As Guid) As Object
+        Public Shared Function CloseLagerinventur(ds As TORTERIODataSource, security As SecurityProviderBase, headerUID As Guid) As Object
             If security.GetInheritedSecPolicy(ProvidedNameLagerInventur).AllowWrite Then
-                Dim im As New ISH.BLL.InsertUpateManager(ds, "DI.API_In_PVA_FINVHeader")
+                Dim im As New TORTERIO.BLL.InsertUpateManager(ds, "DI.API_In_PVA_FINVHeader")
                 im.AddDataParameter("Status", 20)
                 im.AddWhereParameter("API_batch_request_ID", headerUID)
                 Return im.PerformUpdate()
             End If
             Return False
         End Function
-        Public Shared Function IsAllowedHID(doxInf As InfrastructureContainer, <ISH.BLL.WebApiBase.SecurableHID()> Optional hid As String = "") As Boolean
+        Public Shared Function IsAllowedHID(doxInf As InfrastructureContainer, <TORTERIO.BLL.WebApiBase.SecurableHID()> Optional hid As String = "") As Boolean
 
             For Each appSpace As ApplicationSpace In doxInf.AppSpaces.Values
                 If appSpace.SecurityProvider.IsHidAssigned(New HID(hid)) Then
@@ -1209,7 +1209,7 @@ where elem.INVENTORY_UID =   @invUID", ds.GetNewParameter("@invUID", invUID))
         End Function
 
 #Region "Classes for WebAPI"
-        <ISH.BLL.WebApiBase.WebDataType()>
+        <TORTERIO.BLL.WebApiBase.WebDataType()>
         Public Class INVHeader
             ''' <summary>
             ''' Für kurzinventuren.
@@ -1242,7 +1242,7 @@ where elem.INVENTORY_UID =   @invUID", ds.GetNewParameter("@invUID", invUID))
             Public Property state As Integer
 
         End Class
-        <ISH.BLL.WebApiBase.WebDataType()>
+        <TORTERIO.BLL.WebApiBase.WebDataType()>
         Public Class INVElement
             ''' <summary>
             ''' Die INVENTORY_ELEMENT_UID in PIDX_INVENTORY_ELEMENTS.
@@ -1290,7 +1290,7 @@ where elem.INVENTORY_UID =   @invUID", ds.GetNewParameter("@invUID", invUID))
             Public Property pidx_name As String
 
         End Class
-        <ISH.BLL.WebApiBase.WebDataType()>
+        <TORTERIO.BLL.WebApiBase.WebDataType()>
         Public Class INVElementData
             ''' <summary>
             ''' Die INVENTORY_ELEMENT_UID in PIDX_INVENTORY_ELEMENTS_DATA.
@@ -1323,7 +1323,7 @@ where elem.INVENTORY_UID =   @invUID", ds.GetNewParameter("@invUID", invUID))
             Public Property isChange As Boolean = False
 
         End Class
-        <ISH.BLL.WebApiBase.WebDataType>
+        <TORTERIO.BLL.WebApiBase.WebDataType>
         Public Class WebPlanDoxElement
             ''' <summary>
             ''' Die X Koordinate.

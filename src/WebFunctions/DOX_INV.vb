@@ -1,5 +1,5 @@
-Imports ISH.BLL.WebApiBase
-Imports ISH.XMLStructure
+Imports TORTERIO.BLL.WebApiBase
+Imports TORTERIO.XMLStructure
 Imports Secure.Interface
 Imports DOX.Framework.Core
 
@@ -8,7 +8,7 @@ Namespace WebFunctions
     Public Class DOX_INV
         Public Const DOXInventar_GeraeteBestaetigung As String = "DOXInventar_GeräteBestätigung"
         <WebFunction("doxInv", requestType:=WebFunction.RequestTypes.GET, securityType:=WebFunction.WebSecurityType.Custom)>
-        Public Shared Function GeraeteWeb(ds As ISHDataSource, security As SecurityProviderBase, Optional userToken As String = "", Optional batchId As String = "", Optional debugPnr As String = "") As DataTable
+        Public Shared Function GeraeteWeb(ds As TORTERIODataSource, security As SecurityProviderBase, Optional userToken As String = "", Optional batchId As String = "", Optional debugPnr As String = "") As DataTable
 
 
             Dim pnr As String = String.Empty
@@ -17,7 +17,7 @@ Namespace WebFunctions
                 If System.Guid.TryParse(userToken, guid) Then
 
                     ' Geräteinventur via WebLink pruefen
-                    pnr = ISH.BLL.FMPerson.GetPNRFromGuid(ds, guid)
+                    pnr = TORTERIO.BLL.FMPerson.GetPNRFromGuid(ds, guid)
                 End If
             Else
                 pnr = security?.CurrentUser?.PNR
@@ -32,7 +32,7 @@ Namespace WebFunctions
             If pnr = String.Empty = False Then
 
                 'use win authentization stored procedure, if available
-                Dim sp_Name As String = ISH.BLL.FMWebLayer.GetWebConfigProperty(ds, "DOXInv_WinAuthProcedure", "")
+                Dim sp_Name As String = TORTERIO.BLL.FMWebLayer.GetWebConfigProperty(ds, "DOXInv_WinAuthProcedure", "")
                 If (Not String.IsNullOrWhiteSpace(sp_Name)) Then
                     Dim isAuth As Boolean = False
 
@@ -49,7 +49,7 @@ Namespace WebFunctions
 
                 End If
 
-                If ISH.BLL.FMPerson.GetPersonAbgelaufen(ds, pnr) AndAlso GetAllGeraete(ds, security, DOXInventar_GeraeteBestaetigung) Then
+                If TORTERIO.BLL.FMPerson.GetPersonAbgelaufen(ds, pnr) AndAlso GetAllGeraete(ds, security, DOXInventar_GeraeteBestaetigung) Then
 
                     Dim dt As New DataTable
                     dt.Columns.Add("Expired", GetType(Boolean))
@@ -60,7 +60,7 @@ Namespace WebFunctions
 
                     Return dt
                 Else
-                    Return DOX.Framework.Core.ModuleLayers.ITDoc.DBLayerITDoc.SelectComponentConfirmations(ds, pnr)
+                    Return Global.DOX.Framework.Core.ModuleLayers.ITDoc.DBLayerITDoc.SelectComponentConfirmations(ds, pnr)
                 End If
             Else
                 Return Nothing
@@ -70,7 +70,7 @@ Namespace WebFunctions
         End Function
 
         <WebFunction("doxInv", requestType:=WebFunction.RequestTypes.GET)>
-        Public Shared Function PersonenInformation(ds As ISHDataSource, security As SecurityProviderBase, pnr As String) As DataTable
+        Public Shared Function PersonenInformation(ds As TORTERIODataSource, security As SecurityProviderBase, pnr As String) As DataTable
             Dim sql As String = "Select person.PNR, person.IDENT, ISNULL(tel.Email, '') as Email,ISNULL(tel.Fax, '') as Fax ,ISNULL(tel.Handy, '') as Handy  
 									from T_FMS_Person person
 									inner join T_telvz_vwMitarbeiterErw tel on person.PNR = tel.Id where person.PNR = @pnr"
@@ -84,7 +84,7 @@ Namespace WebFunctions
         End Function
 
         <WebFunction("doxInv", requestType:=WebFunction.RequestTypes.GET, securityFuncName:=NameOf(IsComponentConfirmationListAllowed))>
-        Public Shared Function GetIndividualDevices(ds As ISHDataSource, security As SecurityProviderBase) As DataTable
+        Public Shared Function GetIndividualDevices(ds As TORTERIODataSource, security As SecurityProviderBase) As DataTable
 
             Dim sql As String = "
 					select a.NAME,a.IDENT,a.SERIALNR,a.Barcode,a.Abteilung,a.bestaetigt_status,
@@ -114,7 +114,7 @@ Namespace WebFunctions
         End Function
 
         <WebFunction("doxInv", requestType:=WebFunction.RequestTypes.GET, securityFuncName:=NameOf(IsComponentConfirmationListAllowed))>
-        Public Shared Function GetComponentConfirmationBroadcast(ds As ISHDataSource, security As SecurityProviderBase) As DataTable
+        Public Shared Function GetComponentConfirmationBroadcast(ds As TORTERIODataSource, security As SecurityProviderBase) As DataTable
 
             Dim sql As String = "	
 					select CAST(0x0 as uniqueidentifier) as batchid , 'Alle' as beschr
@@ -131,14 +131,14 @@ Namespace WebFunctions
 
 
         <WebFunction("doxInv", requestType:=WebFunction.RequestTypes.GET, securityType:=WebFunction.WebSecurityType.Custom)>
-        Public Shared Function ConfirmGeraetWeb(ds As ISHDataSource, security As SecurityProviderBase, batchId As String, device_status As Int16, hid As String, Optional userToken As String = "", Optional debugPnr As String = "") As Boolean
+        Public Shared Function ConfirmGeraetWeb(ds As TORTERIODataSource, security As SecurityProviderBase, batchId As String, device_status As Int16, hid As String, Optional userToken As String = "", Optional debugPnr As String = "") As Boolean
             Dim pnr As String = String.Empty
 
             If userToken = String.Empty = False AndAlso batchId = String.Empty = False Then
                 Dim guid As System.Guid
                 If System.Guid.TryParse(userToken, guid) Then
                     ' daten nach pnr auflösen 
-                    pnr = ISH.BLL.FMPerson.GetPNRFromGuid(ds, guid)
+                    pnr = TORTERIO.BLL.FMPerson.GetPNRFromGuid(ds, guid)
                 End If
             Else
                 pnr = security?.CurrentUser?.PNR
@@ -151,7 +151,7 @@ Namespace WebFunctions
 #End If
 
             If pnr = String.Empty = False Then
-                Dim updateManagerLog As New ISH.BLL.InsertUpateManager(ds, "ISH_DOX.OT_IT_Geraete_Bestaetigung_Log")
+                Dim updateManagerLog As New TORTERIO.BLL.InsertUpateManager(ds, "ISH_DOX.OT_IT_Geraete_Bestaetigung_Log")
                 updateManagerLog.AddDataParameter("bestaetigt_status", device_status)
                 updateManagerLog.AddDataParameter("Bestaetigt_am", DateTime.Now)
                 updateManagerLog.AddWhereParameter("pidx_hid", hid)
@@ -166,7 +166,7 @@ Namespace WebFunctions
         End Function
 
         <WebFunction("doxInv", requestType:=WebFunction.RequestTypes.GET, securityType:=WebFunction.WebSecurityType.Custom)>
-        Public Shared Function GetDeviceHistory(ds As ISHDataSource, security As SecurityProviderBase, hid As String) As DataTable
+        Public Shared Function GetDeviceHistory(ds As TORTERIODataSource, security As SecurityProviderBase, hid As String) As DataTable
             Dim sql As String = "
         select bestLog.pidx_hid, bestLog.Bestaetigt_am, bestLog.bestaetigt_status, pers.IDENT,p.NAME,
 				ISNULL(FORMAT(bestLog.Bestaetigt_am, 'dd.MM.yy HH:mm'),'') Bestaetigt_am_formatted
@@ -184,11 +184,11 @@ Namespace WebFunctions
             End If
         End Function
 
-        Public Shared Function GetAllGeraete(ds As ISHDataSource, security As SecurityProviderBase, AreaName As String) As Boolean
+        Public Shared Function GetAllGeraete(ds As TORTERIODataSource, security As SecurityProviderBase, AreaName As String) As Boolean
             Return security.GetInheritedSecPolicy(AreaName).GroupLevel <= 100
         End Function
 
-        Public Shared Function IsComponentConfirmationListAllowed(ds As ISHDataSource, security As SecurityProviderBase) As Boolean
+        Public Shared Function IsComponentConfirmationListAllowed(ds As TORTERIODataSource, security As SecurityProviderBase) As Boolean
             Return security.GetInheritedSecPolicy(DOXInventar_GeraeteBestaetigung).GroupLevel <= 100
         End Function
     End Class

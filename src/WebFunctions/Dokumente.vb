@@ -1,9 +1,9 @@
 Imports System.Net
 Imports System.Net.Http
-Imports ISH.BLL.Documents
-Imports ISH.BLL.WebApiBase
-Imports ISH.PM.Runtime.ClientInterface
-Imports ISH.XMLStructure
+Imports TORTERIO.BLL.Documents
+Imports TORTERIO.BLL.WebApiBase
+Imports TORTERIO.PM.Runtime.ClientInterface
+Imports TORTERIO.XMLStructure
 
 Namespace WebFunctions
     Public Class Dokumente
@@ -53,7 +53,7 @@ Namespace WebFunctions
 #End Region
 
         <WebFunction("dokumente", requestType:=WebFunction.RequestTypes.GET)>
-        Public Shared Function GetDokumenteHinzufuegenDaten(ds As ISHDataSource, security As Secure.Interface.SecurityProviderBase) As Object
+        Public Shared Function GetDokumenteHinzufuegenDaten(ds As TORTERIODataSource, security As Secure.Interface.SecurityProviderBase) As Object
             Dim res As New DokumenteHinzufuegen
             res.LoadData(ds)
             Return res
@@ -61,7 +61,7 @@ Namespace WebFunctions
 
         <WebFunction("dokumente", requestType:=WebFunction.RequestTypes.POST)>
         Public Shared Function UploadBaudoku(
-                                  ds As ISHDataSource,
+                                  ds As TORTERIODataSource,
                                   security As Secure.Interface.SecurityProviderBase,
                                   doc As Client_Dokument,
                                   file As StreamContent,
@@ -70,7 +70,7 @@ Namespace WebFunctions
 
             Dim chd As Nullable(Of Date) = Nothing
             If Not String.IsNullOrWhiteSpace(changedate) AndAlso changedate.Length = 14 Then
-                chd = ISH.BLL.FMCommon.FromX14Date(changedate)
+                chd = TORTERIO.BLL.FMCommon.FromX14Date(changedate)
             End If
 
             Return UploadDocument(ds, security, doc, file, isHid, chd)
@@ -78,7 +78,7 @@ Namespace WebFunctions
 
         <WebFunction("dokumente", requestType:=WebFunction.RequestTypes.POST, allowPlainTextPost:=True)>
         Public Shared Function UploadDocument(
-                                  ds As ISHDataSource,
+                                  ds As TORTERIODataSource,
                                   security As Secure.Interface.SecurityProviderBase,
                                   doc As Client_Dokument,
                                   file As StreamContent,
@@ -87,15 +87,15 @@ Namespace WebFunctions
 
             If Not String.IsNullOrWhiteSpace(doc.rkvId) Then
                 Dim d = file.ReadAsByteArrayAsync().Result
-                Dim dc As New ISH.BLL.Documents.Document()
+                Dim dc As New TORTERIO.BLL.Documents.Document()
 
                 Dim fn = file.Headers.ContentDisposition.FileName.Trim(""""c)
 
                 dc.Key = doc.rkvId
                 If isHid Then
-                    dc.KeyType = ISH.BLL.Documents.DocumentHelper.DocumentKeyType.HID
+                    dc.KeyType = TORTERIO.BLL.Documents.DocumentHelper.DocumentKeyType.HID
                 Else
-                    dc.KeyType = ISH.BLL.Documents.DocumentHelper.DocumentKeyType.RKV
+                    dc.KeyType = TORTERIO.BLL.Documents.DocumentHelper.DocumentKeyType.RKV
                 End If
                 dc.Category = doc.Cat
                 dc.Word = doc.Wid
@@ -107,7 +107,7 @@ Namespace WebFunctions
                 dc.Name = System.IO.Path.GetFileNameWithoutExtension(fn)
                 dc.Bezeichnung = System.IO.Path.GetFileName(fn)
 
-                dc.DataType = ISH.BLL.Documents.DocumentHelper.DocumentDataType.Web
+                dc.DataType = TORTERIO.BLL.Documents.DocumentHelper.DocumentDataType.Web
 
                 dc.FileChangeDate = changedate
                 dc.Aktenzeichnung = doc.AktenZeichen
@@ -135,14 +135,14 @@ Namespace WebFunctions
 
                 If file.Headers.ContentType.MediaType.ToLower() = "image/jpeg" Then
                     Using ms As New System.IO.MemoryStream(d)
-                        dc.FileCreateDate = ISH.ExifLib.ExifReader.GetImageDate(ms)
+                        dc.FileCreateDate = TORTERIO.ExifLib.ExifReader.GetImageDate(ms)
                     End Using
                     dc.SetNewDocumentData(d, False, False)
                 Else
                     dc.SetNewDocumentData(d, False)
                 End If
 
-                Return ISH.BLL.Documents.DocumentHelper.AddDocument(dc, ds, Nothing, security.CurrentUser.ID)
+                Return TORTERIO.BLL.Documents.DocumentHelper.AddDocument(dc, ds, Nothing, security.CurrentUser.ID)
             Else
                 Return -1
             End If
@@ -150,43 +150,43 @@ Namespace WebFunctions
 
         <WebFunction("dokumente", requestType:=WebFunction.RequestTypes.GET, exportType:=WebFunction.JSExportType.DONT_GENERATE_CLIENT_EXPORT)>
         Public Shared Function GetThumbnail(
-            ds As ISHDataSource,
-            docId As Integer) As ISHWebResponse
+            ds As TORTERIODataSource,
+            docId As Integer) As TORTERIOWebResponse
 
-            Dim doc = ISH.BLL.Documents.DocumentHelper.LoadDocumentWithoutData(docId, ds)
+            Dim doc = TORTERIO.BLL.Documents.DocumentHelper.LoadDocumentWithoutData(docId, ds)
             If doc IsNot Nothing AndAlso doc.Thumbnail IsNot Nothing Then
-                Return New ISHWebResponse(doc.MimeType, doc.Thumbnail, $"{doc.Label}.{doc.Ext}", True, HttpStatusCode.OK)
+                Return New TORTERIOWebResponse(doc.MimeType, doc.Thumbnail, $"{doc.Label}.{doc.Ext}", True, HttpStatusCode.OK)
             Else
-                Return New ISHWebResponse(System.Net.HttpStatusCode.NotFound)
+                Return New TORTERIOWebResponse(System.Net.HttpStatusCode.NotFound)
             End If
         End Function
 
         <WebFunction("liegenschaftsuebersicht", requestType:=WebFunction.RequestTypes.GET, exportType:=WebFunction.JSExportType.DONT_GENERATE_CLIENT_EXPORT)>
         Public Shared Function GetAllgemeinThumbnail(
-            ds As ISHDataSource,
-            docId As Integer) As ISHWebResponse
+            ds As TORTERIODataSource,
+            docId As Integer) As TORTERIOWebResponse
             Return GetThumbnail(ds, docId)
         End Function
 
         <WebFunction("dokumente", requestType:=WebFunction.RequestTypes.GET)>
-        Public Shared Function GetDokumentMetadata(ds As ISHDataSource, docId As Integer) As ISHWebResponse
-            Dim doc = ISH.BLL.Documents.DocumentHelper.LoadDocumentWithoutData(docId, ds)
+        Public Shared Function GetDokumentMetadata(ds As TORTERIODataSource, docId As Integer) As TORTERIOWebResponse
+            Dim doc = TORTERIO.BLL.Documents.DocumentHelper.LoadDocumentWithoutData(docId, ds)
             If doc IsNot Nothing Then
-                Return New ISHWebResponse(doc, HttpStatusCode.OK)
+                Return New TORTERIOWebResponse(doc, HttpStatusCode.OK)
             Else
-                Return New ISHWebResponse(System.Net.HttpStatusCode.NotFound)
+                Return New TORTERIOWebResponse(System.Net.HttpStatusCode.NotFound)
             End If
         End Function
 
         <WebFunction("dokumente", requestType:=WebFunction.RequestTypes.GET, exportType:=WebFunction.JSExportType.DONT_GENERATE_CLIENT_EXPORT, securityType:=WebFunction.WebSecurityType.ManualSecurity)>
         Public Shared Function GetDokument(
-                                        ds As ISHDataSource,
+                                        ds As TORTERIODataSource,
                                         secure As Secure.Interface.SecurityProviderBase,
-                                        doxInv As DOX.Framework.Core.InfrastructureContainer,
+                                        doxInv As Global.DOX.Framework.Core.InfrastructureContainer,
                                         docId As Integer,
-                                        Optional qualityLevel As Integer = 0) As ISHWebResponse
+                                        Optional qualityLevel As Integer = 0) As TORTERIOWebResponse
 
-            Dim doc = ISH.BLL.Documents.DocumentHelper.GetDocumentWeb(docId, ds, True)
+            Dim doc = TORTERIO.BLL.Documents.DocumentHelper.GetDocumentWeb(docId, ds, True)
 
             If doc IsNot Nothing Then
                 If IsDocumentAllowed(ds, secure, doxInv, doc) Then
@@ -199,18 +199,18 @@ Namespace WebFunctions
                             End Using
                         End Using
                     End If
-                    Return New ISHWebResponse(doc.MimeType, doc.Data, $"{doc.Label}.{doc.Ext}", True, HttpStatusCode.OK)
+                    Return New TORTERIOWebResponse(doc.MimeType, doc.Data, $"{doc.Label}.{doc.Ext}", True, HttpStatusCode.OK)
                 Else
-                    Return New ISHWebResponse(HttpStatusCode.Forbidden)
+                    Return New TORTERIOWebResponse(HttpStatusCode.Forbidden)
                 End If
             Else
-                Return New ISHWebResponse(HttpStatusCode.NotFound)
+                Return New TORTERIOWebResponse(HttpStatusCode.NotFound)
             End If
         End Function
 
         <WebFunction("dokumente", requestType:=WebFunction.RequestTypes.GET)>
         Public Shared Function GetAllDocuments(
-                                    ds As ISHDataSource,
+                                    ds As TORTERIODataSource,
                                     security As Secure.Interface.SecurityProviderBase,
                                     rkvId As String, cat As Integer, wid As Integer, isHID As Boolean,
                                     extraRkvIds As List(Of String),
@@ -221,15 +221,15 @@ Namespace WebFunctions
 
         <WebFunction("dokumente", requestType:=WebFunction.RequestTypes.GET)>
         Public Shared Function GetAlleLiegDokumente(
-                                    ds As ISHDataSource,
+                                    ds As TORTERIODataSource,
                                     security As Secure.Interface.SecurityProviderBase,
                                     rkvId As String, cat As Integer, wid As Integer, includeObjektDocuments As Boolean)
-            Return ISH.BLL.FMDocuments.GetAlleDokumente(ds, rkvId, cat, wid, Nothing, Nothing, Nothing, includeObjektDocuments)
+            Return TORTERIO.BLL.FMDocuments.GetAlleDokumente(ds, rkvId, cat, wid, Nothing, Nothing, Nothing, includeObjektDocuments)
         End Function
 
         <WebFunction("dokumente", requestType:=WebFunction.RequestTypes.GET)>
         Public Shared Function GetAllDocuments_Base(
-                                    ds As ISHDataSource,
+                                    ds As TORTERIODataSource,
                                     security As Secure.Interface.SecurityProviderBase,
                                     rkvId As String, cat As Integer, wid As Integer, isHID As Boolean,
                                     extraRkvIds As List(Of String),
@@ -240,13 +240,13 @@ Namespace WebFunctions
             Dim dt As DataTable
 
             If isHID Then
-                dt = ISH.BLL.FMDocuments.SelectDocuments(ds, ISH.BLL.Documents.DocumentHelper.DocumentKeyType.HID, rkvId, cat, wid, Nothing, String.Empty, False, False, String.Empty, Nothing, Nothing, ISH.BLL.Documents.DocumentAssignType._2_wordId, rkvId, False, extraRkvIds, extraCatIds, extraWordIds)
+                dt = TORTERIO.BLL.FMDocuments.SelectDocuments(ds, TORTERIO.BLL.Documents.DocumentHelper.DocumentKeyType.HID, rkvId, cat, wid, Nothing, String.Empty, False, False, String.Empty, Nothing, Nothing, TORTERIO.BLL.Documents.DocumentAssignType._2_wordId, rkvId, False, extraRkvIds, extraCatIds, extraWordIds)
                 dt.Columns("ID").ColumnName = "DocID"
             Else
                 If cat = -1 AndAlso wid = -1 Then
-                    dt = ISH.BLL.FMDocuments.GetAlleDokumente(ds, rkvId, extraRkvIds.ToArray(), extraCatIds.ToArray(), extraWordIds.ToArray())
+                    dt = TORTERIO.BLL.FMDocuments.GetAlleDokumente(ds, rkvId, extraRkvIds.ToArray(), extraCatIds.ToArray(), extraWordIds.ToArray())
                 Else
-                    dt = ISH.BLL.FMDocuments.GetAlleDokumente(ds, rkvId, cat, wid, extraRkvIds.ToArray(), extraCatIds.ToArray(), extraWordIds.ToArray())
+                    dt = TORTERIO.BLL.FMDocuments.GetAlleDokumente(ds, rkvId, cat, wid, extraRkvIds.ToArray(), extraCatIds.ToArray(), extraWordIds.ToArray())
                 End If
 
                 dt.Columns("ID").ColumnName = "DocID"
@@ -279,12 +279,12 @@ Namespace WebFunctions
                     If dr.RowState <> DataRowState.Deleted Then
                         Dim mimeType As String = ""
                         Try
-                            mimeType = ISH.BLL.Documents.MimeMappings.GetMimeType(dr("Ext"))
+                            mimeType = TORTERIO.BLL.Documents.MimeMappings.GetMimeType(dr("Ext"))
                         Catch ex As Exception
                         End Try
                         dr("MimeType") = mimeType
                         dr("HasThumbnail") = (mimeType = "image/jpeg" OrElse mimeType = "image/png")
-                        dr("EditToken") = ISH.BLL.FMWebLayer.EncryptForUser(ds, dr("DocID") & ";" & security.CurrentUser.ID, security.CurrentUser.ID)
+                        dr("EditToken") = TORTERIO.BLL.FMWebLayer.EncryptForUser(ds, dr("DocID") & ";" & security.CurrentUser.ID, security.CurrentUser.ID)
 
                         If dr("Bezeichnung").ToString() = String.Empty Then
                             dr("Bezeichnung") = dr("Name")
@@ -302,17 +302,17 @@ Namespace WebFunctions
         End Function
 
         <WebFunction("dokumente", requestType:=WebFunction.RequestTypes.POST)>
-        Public Shared Function DeleteDocument(ds As ISHDataSource, user As RKVViewWebUser, docId As Integer, edittoken As String) As Boolean
-            Dim doc = ISH.BLL.Documents.DocumentHelper.LoadDocumentWithoutData(docId, ds)
+        Public Shared Function DeleteDocument(ds As TORTERIODataSource, user As RKVViewWebUser, docId As Integer, edittoken As String) As Boolean
+            Dim doc = TORTERIO.BLL.Documents.DocumentHelper.LoadDocumentWithoutData(docId, ds)
             If doc IsNot Nothing Then
-                Dim decripted = ISH.BLL.FMWebLayer.DecryptForUser(ds, edittoken, user.ID)
+                Dim decripted = TORTERIO.BLL.FMWebLayer.DecryptForUser(ds, edittoken, user.ID)
                 If Not String.IsNullOrWhiteSpace(decripted) AndAlso decripted.Contains(";") Then
                     Dim parts = decripted.Split(";"c)
                     Dim docPart As Integer
                     Dim userPart As Integer
                     If parts IsNot Nothing AndAlso parts.Count() = 2 AndAlso Integer.TryParse(parts(0), docPart) AndAlso Integer.TryParse(parts(1), userPart) Then
                         If docPart = docId AndAlso userPart = user.ID Then
-                            ISH.BLL.FMDocuments.DeleteDocument(ds, doc.Id)
+                            TORTERIO.BLL.FMDocuments.DeleteDocument(ds, doc.Id)
                             Return True
                         End If
                     End If
@@ -321,11 +321,11 @@ Namespace WebFunctions
             Return False
         End Function
 
-        <WebFunction("dokumente", requestType:=WebFunction.RequestTypes.GET, securityType:=WebFunction.WebSecurityType.Securable, securityFuncType:=GetType(ISH.BLL.FMTicketLayer), securityFuncName:="CanUserAccessTicket", exportType:=WebFunction.JSExportType.DONT_GENERATE_CLIENT_EXPORT)>
+        <WebFunction("dokumente", requestType:=WebFunction.RequestTypes.GET, securityType:=WebFunction.WebSecurityType.Securable, securityFuncType:=GetType(TORTERIO.BLL.FMTicketLayer), securityFuncName:="CanUserAccessTicket", exportType:=WebFunction.JSExportType.DONT_GENERATE_CLIENT_EXPORT)>
         Public Shared Function GetTicketDokument(
-                                        ds As ISHDataSource,
+                                        ds As TORTERIODataSource,
                                         docId As Integer,
-                                        <SecurableTicketUID> ticketUID As Guid) As ISHWebResponse
+                                        <SecurableTicketUID> ticketUID As Guid) As TORTERIOWebResponse
 
             Dim query = "SELECT Datei, REVERSE(SUBSTRING(REVERSE(Filename),0,CHARINDEX('.',REVERSE(Filename)))) as ext, Filename from ISH_DOX.OT_FILE_UPLOAD" & vbNewLine
             query &= "where ID = @docId" & vbNewLine
@@ -337,19 +337,19 @@ Namespace WebFunctions
                 Dim daten As Byte() = dt.Rows(0)("Datei")
 
                 Try
-                    mimeType = ISH.BLL.Documents.MimeMappings.GetMimeType(dt.Rows(0)("Ext"))
+                    mimeType = TORTERIO.BLL.Documents.MimeMappings.GetMimeType(dt.Rows(0)("Ext"))
                 Catch ex As Exception
                 End Try
 
-                Return New ISHWebResponse(mimeType, daten, System.IO.Path.GetFileName(dt.Rows(0)("Filename")), True, HttpStatusCode.OK)
+                Return New TORTERIOWebResponse(mimeType, daten, System.IO.Path.GetFileName(dt.Rows(0)("Filename")), True, HttpStatusCode.OK)
             End If
-            Return New ISHWebResponse(HttpStatusCode.NotFound)
+            Return New TORTERIOWebResponse(HttpStatusCode.NotFound)
 
         End Function
 
-        <WebFunction("dokumente", requestType:=WebFunction.RequestTypes.GET, securityType:=WebFunction.WebSecurityType.Securable, securityFuncType:=GetType(ISH.BLL.FMTicketLayer), securityFuncName:="CanUserAccessTicket")>
+        <WebFunction("dokumente", requestType:=WebFunction.RequestTypes.GET, securityType:=WebFunction.WebSecurityType.Securable, securityFuncType:=GetType(TORTERIO.BLL.FMTicketLayer), securityFuncName:="CanUserAccessTicket")>
         Public Shared Function GetAllTicketDocuments(
-                                    ds As ISHDataSource,
+                                    ds As TORTERIODataSource,
                                     security As Secure.Interface.SecurityProviderBase,
                                     <SecurableTicketUID> ticketUID As Guid) As DataTable
 
@@ -367,37 +367,37 @@ Namespace WebFunctions
                 For Each row In dt.Rows
                     Dim mimeType = ""
                     Try
-                        mimeType = ISH.BLL.Documents.MimeMappings.GetMimeType(row("Ext"))
+                        mimeType = TORTERIO.BLL.Documents.MimeMappings.GetMimeType(row("Ext"))
                     Catch ex As Exception
                     End Try
                     row("MimeType") = mimeType
-                    row("EditToken") = ISH.BLL.FMWebLayer.EncryptForUser(ds, row("DocID") & ";" & security.CurrentUser.ID, security.CurrentUser.ID)
+                    row("EditToken") = TORTERIO.BLL.FMWebLayer.EncryptForUser(ds, row("DocID") & ";" & security.CurrentUser.ID, security.CurrentUser.ID)
                 Next
             End If
 
             Return dt
         End Function
 
-        <WebFunction("dokumente", requestType:=WebFunction.RequestTypes.POST, securityType:=WebFunction.WebSecurityType.Securable, securityFuncType:=GetType(ISH.BLL.FMTicketLayer), securityFuncName:="CanUserAccessTicket", allowPlainTextPost:=True)>
+        <WebFunction("dokumente", requestType:=WebFunction.RequestTypes.POST, securityType:=WebFunction.WebSecurityType.Securable, securityFuncType:=GetType(TORTERIO.BLL.FMTicketLayer), securityFuncName:="CanUserAccessTicket", allowPlainTextPost:=True)>
         Public Shared Function UploadTicketDocument(
-                                  ds As ISHDataSource,
+                                  ds As TORTERIODataSource,
                                   security As Secure.Interface.SecurityProviderBase,
                                   <SecurableTicketUID> ticketUID As Guid,
                                   file As StreamContent,
                                   Optional fileChangeDate As Date? = Nothing) As Integer
 
-            Dim ticket = ISH.BLL.FMTicketLayer.GetTicketByGUID(ds, ticketUID)
+            Dim ticket = TORTERIO.BLL.FMTicketLayer.GetTicketByGUID(ds, ticketUID)
             If ticket IsNot Nothing Then
 
                 Dim TicketTypeUID As New Guid(ticket("TYPE_UID").ToString)
-                If ISH.BLL.FMTicketLayer.CanUploadTicketDokument(ds, TicketTypeUID, ticketUID) Then
+                If TORTERIO.BLL.FMTicketLayer.CanUploadTicketDokument(ds, TicketTypeUID, ticketUID) Then
                     Dim TicketID = ticket("ID")
 
                     Dim filename = file.Headers.ContentDisposition.FileName.Trim(""""c)
                     Dim data = file.ReadAsByteArrayAsync().Result
-                    Dim Schlagwort As String = ISH.BLL.FMTicketLayer.TicketSettings.GetString(ds, TicketTypeUID, "Ticket_Schlagwort", Nothing)
+                    Dim Schlagwort As String = TORTERIO.BLL.FMTicketLayer.TicketSettings.GetString(ds, TicketTypeUID, "Ticket_Schlagwort", Nothing)
 
-                    Dim docid = ISH.BLL.FMTicketLayer.UploadDocument(ds, TicketID, "", data, security.CurrentUser.ID, ticketUID, filename, Schlagwort)
+                    Dim docid = TORTERIO.BLL.FMTicketLayer.UploadDocument(ds, TicketID, "", data, security.CurrentUser.ID, ticketUID, filename, Schlagwort)
 
                     PMClient.CreateEventAbortExsisting(ds, "Ticketing", "Ticket_Document_" & TicketTypeUID.ToString, docid, Nothing, security.CurrentUser.ID)
 
@@ -409,8 +409,8 @@ Namespace WebFunctions
 
         End Function
 
-        Public Shared Function IsDocumentAllowed(ds As ISHDataSource, secure As Secure.Interface.SecurityProviderBase, doxInv As DOX.Framework.Core.InfrastructureContainer, docId As Integer) As Boolean
-            Dim doc = ISH.BLL.Documents.DocumentHelper.LoadDocumentWithoutData(docId, ds)
+        Public Shared Function IsDocumentAllowed(ds As TORTERIODataSource, secure As Secure.Interface.SecurityProviderBase, doxInv As Global.DOX.Framework.Core.InfrastructureContainer, docId As Integer) As Boolean
+            Dim doc = TORTERIO.BLL.Documents.DocumentHelper.LoadDocumentWithoutData(docId, ds)
             If doc IsNot Nothing Then
                 Return IsDocumentAllowed(ds, secure, doxInv, doc)
             Else
@@ -418,14 +418,14 @@ Namespace WebFunctions
             End If
         End Function
 
-        Public Shared Function IsDocumentAllowed(ds As ISHDataSource, secure As Secure.Interface.SecurityProviderBase, doxInv As DOX.Framework.Core.InfrastructureContainer, doc As ISH.BLL.Documents.Document) As Boolean
+        Public Shared Function IsDocumentAllowed(ds As TORTERIODataSource, secure As Secure.Interface.SecurityProviderBase, doxInv As Global.DOX.Framework.Core.InfrastructureContainer, doc As TORTERIO.BLL.Documents.Document) As Boolean
 
             Select Case doc.KeyType
-                Case ISH.BLL.Documents.DocumentHelper.DocumentKeyType.RKV
+                Case TORTERIO.BLL.Documents.DocumentHelper.DocumentKeyType.RKV
                     Return IsDocumentAllowed_RKV_CatId(ds, secure, doxInv, doc)
-                Case ISH.BLL.Documents.DocumentHelper.DocumentKeyType.HID
+                Case TORTERIO.BLL.Documents.DocumentHelper.DocumentKeyType.HID
                     Return IsDocumentAllowed_HIDAssigned(ds, secure, doxInv, doc)
-                Case ISH.BLL.Documents.DocumentHelper.DocumentKeyType.ObjektDoc
+                Case TORTERIO.BLL.Documents.DocumentHelper.DocumentKeyType.ObjektDoc
                     Return True
                 Case Else
                     Return False
@@ -433,7 +433,7 @@ Namespace WebFunctions
 
         End Function
 
-        Private Shared Function IsDocumentAllowed_RKV_CatId(ds As ISHDataSource, secure As Secure.Interface.SecurityProviderBase, doxInv As DOX.Framework.Core.InfrastructureContainer, doc As ISH.BLL.Documents.Document) As Boolean
+        Private Shared Function IsDocumentAllowed_RKV_CatId(ds As TORTERIODataSource, secure As Secure.Interface.SecurityProviderBase, doxInv As Global.DOX.Framework.Core.InfrastructureContainer, doc As TORTERIO.BLL.Documents.Document) As Boolean
 
             Select Case doc.Category
                 Case 5 'FM-Projekt in Bearbeitung
@@ -479,7 +479,7 @@ Namespace WebFunctions
                                     auftragId = CInt(b)
                                 End If
                             ElseIf doc.Key.Contains("-") Then
-                                Dim dr = ISH.BLL.FMAuftragsverwaltung.GetAuftragFromAuftragsnummer(ds, doc.Key)
+                                Dim dr = TORTERIO.BLL.FMAuftragsverwaltung.GetAuftragFromAuftragsnummer(ds, doc.Key)
                                 If dr IsNot Nothing Then
                                     auftragId = dr("ID")
                                 End If
@@ -488,12 +488,12 @@ Namespace WebFunctions
                             End If
 
                             If auftragId.HasValue Then
-                                auftragId = ISH.BLL.FMAuftragsverwaltung.GetAuftragGrandParentId(ds, auftragId.Value)
+                                auftragId = TORTERIO.BLL.FMAuftragsverwaltung.GetAuftragGrandParentId(ds, auftragId.Value)
                             End If
                     End Select
 
                     If auftragId.HasValue Then
-                        Return ISH.BLL.FMAuftragsverwaltung.IsAllowedAuftrag(ds, secure, auftragId.Value)
+                        Return TORTERIO.BLL.FMAuftragsverwaltung.IsAllowedAuftrag(ds, secure, auftragId.Value)
                     End If
                 Case 2065
                     If doc.Word = 10 Then
@@ -514,7 +514,7 @@ Namespace WebFunctions
 
         End Function
 
-        Private Shared Function IsDocumentAllowed_HIDAssigned(ds As ISHDataSource, secure As Secure.Interface.SecurityProviderBase, doxInv As DOX.Framework.Core.InfrastructureContainer, doc As ISH.BLL.Documents.Document) As Boolean
+        Private Shared Function IsDocumentAllowed_HIDAssigned(ds As TORTERIODataSource, secure As Secure.Interface.SecurityProviderBase, doxInv As Global.DOX.Framework.Core.InfrastructureContainer, doc As TORTERIO.BLL.Documents.Document) As Boolean
 
             For Each Appspace In doxInv.AppSpaces.Values
                 If Appspace.SecurityProvider.IsHidAssigned(doc.Key) Then
@@ -532,11 +532,11 @@ Namespace WebFunctions
             End If
         End Function
 
-        Private Shared Function CheckPMDoc(ds As ISHDataSource, docKey As String, providedName As String, secure As Secure.Interface.SecurityProviderBase) As Boolean
+        Private Shared Function CheckPMDoc(ds As TORTERIODataSource, docKey As String, providedName As String, secure As Secure.Interface.SecurityProviderBase) As Boolean
             If docKey <> String.Empty AndAlso docKey.ToLower().StartsWith("pmdoc-") Then
                 Dim auftragID As Integer = 0
                 If Integer.TryParse(docKey.Substring(6), auftragID) Then
-                    Return ISH.BLL.FMProzessDokumente.IsAllowedPMDoc(ds, secure, auftragID, False, Nothing)
+                    Return TORTERIO.BLL.FMProzessDokumente.IsAllowedPMDoc(ds, secure, auftragID, False, Nothing)
                 Else
                     Return False
                 End If
@@ -545,13 +545,13 @@ Namespace WebFunctions
             End If
         End Function
 
-        Private Shared Function CheckBookDoc(ds As ISHDataSource, docKey As String, secure As Secure.Interface.SecurityProviderBase) As Boolean
+        Private Shared Function CheckBookDoc(ds As TORTERIODataSource, docKey As String, secure As Secure.Interface.SecurityProviderBase) As Boolean
             If docKey <> String.Empty AndAlso docKey.ToLower().StartsWith("bnr-") Then
-                Return ISH.BLL.FMBuecher.CanAccessBuchByInv(ds, secure, docKey)
+                Return TORTERIO.BLL.FMBuecher.CanAccessBuchByInv(ds, secure, docKey)
             ElseIf docKey <> String.Empty AndAlso docKey.ToLower().StartsWith("buecher-") Then
                 Dim x = docKey.Replace("Buecher-", "")
 
-                Return ISH.BLL.FMBuecher.CanAccessBuchByInv(ds, secure, x)
+                Return TORTERIO.BLL.FMBuecher.CanAccessBuchByInv(ds, secure, x)
             Else
                 Return False
             End If

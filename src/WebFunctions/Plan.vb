@@ -1,11 +1,11 @@
 Imports System.Data.Common
 Imports System.Globalization
-Imports ISH.BLL
-Imports ISH.BLL.FMCommon
+Imports TORTERIO.BLL
+Imports TORTERIO.BLL.FMCommon
 Imports System.Net.Http
-Imports ISH.BLL.DataProvider
-Imports ISH.BLL.WebApiBase
-Imports ISH.XMLStructure
+Imports TORTERIO.BLL.DataProvider
+Imports TORTERIO.BLL.WebApiBase
+Imports TORTERIO.XMLStructure
 Imports Secure.Interface
 
 Namespace WebFunctions
@@ -13,13 +13,13 @@ Namespace WebFunctions
 ''' Webclass for ProjektListe Features
 ''' </summary>
 Public Class Plan
-   <WebApiBase.WebFunction("plan", securityFuncName:="IsAllowedProject")>
-   Public Shared Function GetWebFeaturesGeoJSON(ByVal ds As ISHDataSource, <SecurableProjectID> ByVal projectId As Integer, ByVal gewerkId As Integer, secProc As Secure.Interface.ISecurityProvider) As Object
+   <WebApiBase.WebFunction("plan", securityFuncName:="IsAllowedProject", securityFuncType:=GetType(FMWebPlan))>
+   Public Shared Function GetWebFeaturesGeoJSON(ByVal ds As TORTERIODataSource, <SecurableProjectID> ByVal projectId As Integer, ByVal gewerkId As Integer, secProc As Secure.Interface.ISecurityProvider) As Object
       Dim json = SelectPlanElementsAsGeoJson(ds, projectId, gewerkId, Nothing, secProc)
       If Not String.IsNullOrWhiteSpace(json) Then
          Return New WebApiBase.WebFunction.JsonString(json)
       End If
-      Return New ISHWebResponse(Net.HttpStatusCode.NotFound)
+      Return New TORTERIOWebResponse(Net.HttpStatusCode.NotFound)
    End Function
 
    ''' <summary>
@@ -28,14 +28,14 @@ Public Class Plan
    ''' <param name="ds"></param>
    ''' <param name="projectId"></param>
    ''' <returns></returns>
-   <WebApiBase.WebFunction("plan", securityFuncName:="IsAllowedProject")>
-   Public Shared Function GetAlleStockWerkeById(ByVal ds As ISHDataSource, <SecurableProjectID> ByVal projectId As Integer) As DataTable
+   <WebApiBase.WebFunction("plan", securityFuncName:="IsAllowedProject", securityFuncType:=GetType(FMWebPlan))>
+   Public Shared Function GetAlleStockWerkeById(ByVal ds As TORTERIODataSource, <SecurableProjectID> ByVal projectId As Integer) As DataTable
       Return ds.RunQuery("select Id,Name,NameSORT,RKV_KEY from Q_fmsProjectWebPlan where ParentId = (select ParentId from fmsProject where Id = @projectId) order by NameSORT", ds.GetNewParameter("@projectId", projectId))
    End Function
 
-   <WebApiBase.WebFunction("plan", securityFuncName:="IsAllowedProject")>
-   Public Shared Function SetFotoOffset(ByVal ds As ISHDataSource, ByVal UID As Guid?, ByVal DocId As Int32, ByVal X As Single, ByVal Y As Single, ByVal Z As Single)
-      Dim offset = New ISH.BLL.InsertUpateManager(ds, "T_FM_BAUDOKU_OFFSET")
+   <WebApiBase.WebFunction("plan", securityFuncName:="IsAllowedProject", securityFuncType:=GetType(FMWebPlan))>
+   Public Shared Function SetFotoOffset(ByVal ds As TORTERIODataSource, ByVal UID As Guid?, ByVal DocId As Int32, ByVal X As Single, ByVal Y As Single, ByVal Z As Single)
+      Dim offset = New TORTERIO.BLL.InsertUpateManager(ds, "T_FM_BAUDOKU_OFFSET")
       offset.AddDataParameter("DocId", DocId)
       offset.AddDataParameter("X_OFFSET", X)
       offset.AddDataParameter("Y_OFFSET", Y)
@@ -52,7 +52,7 @@ Public Class Plan
 
    End Function
 
-   Public Shared Function SelectPlanElementsAsGeoJson(ByVal ds As ISHDataSource, ByVal projectId As Int32, ByVal gewerkId As Int32,
+   Public Shared Function SelectPlanElementsAsGeoJson(ByVal ds As TORTERIODataSource, ByVal projectId As Int32, ByVal gewerkId As Int32,
                                                       ByVal collectedData As Dictionary(Of String, Dictionary(Of String, DataProvider.PropertyValue)), ByVal secProv As ISecurityProvider) As String
 
       ' 1. lese dwg name und planid aus
@@ -138,8 +138,8 @@ Public Class Plan
 
    End Function
 
-   <WebFunction("plan", securityFuncName:="IsAllowedProject")>
-   Public Shared Function GetPropertiesTest(ds As ISHDataSource, secProv As Secure.Interface.ISecurityProvider, ByVal projectID As Int32, Optional ByVal rkvID As String = Nothing) As Dictionary(Of String, List(Of DataProvider.PropertyValue))
+   <WebFunction("plan", securityFuncName:="IsAllowedProject", securityFuncType:=GetType(FMWebPlan))>
+   Public Shared Function GetPropertiesTest(ds As TORTERIODataSource, secProv As Secure.Interface.ISecurityProvider, ByVal projectID As Int32, Optional ByVal rkvID As String = Nothing) As Dictionary(Of String, List(Of DataProvider.PropertyValue))
 
       Dim PropertyDataSink As New PropertyDataDataSink()
 
@@ -188,8 +188,8 @@ Public Class Plan
 
    End Function
 
-   <WebFunction("plan", securityFuncName:="IsAllowedRkvId")>
-   Public Shared Function GetPropertiesInList(ds As ISHDataSource, secProv As Secure.Interface.ISecurityProvider, rkvID As String) As List(Of EigenschaftenTyp)
+   <WebFunction("plan", securityFuncName:="IsAllowedRkvId", securityFuncType:=GetType(FMWebPlan))>
+   Public Shared Function GetPropertiesInList(ds As TORTERIODataSource, secProv As Secure.Interface.ISecurityProvider, rkvID As String) As List(Of EigenschaftenTyp)
 
       Dim projectId = FMWebPlan.GetProjectIdByRkvId(ds, secProv, rkvID)
       If Not projectId.HasValue Then
@@ -224,8 +224,8 @@ Public Class Plan
 
    End Function
 
-   <WebApiBase.WebFunction("plan", securityFuncName:="IsAllowedRkvId")>
-   Public Shared Function GetProjectIdByRkvId(ByVal ds As ISHDataSource, secProv As Secure.Interface.ISecurityProvider, ByVal rkvId As String) As Int32?
+   <WebApiBase.WebFunction("plan", securityFuncName:="IsAllowedRkvId", securityFuncType:=GetType(FMWebPlan))>
+   Public Shared Function GetProjectIdByRkvId(ByVal ds As TORTERIODataSource, secProv As Secure.Interface.ISecurityProvider, ByVal rkvId As String) As Int32?
       Return FMWebPlan.GetProjectIdByRkvId(ds, secProv, rkvId)
    End Function
 
@@ -235,8 +235,8 @@ Public Class Plan
    ''' <param name="ds"></param>
    ''' <param name="rkvId"></param>
    ''' <returns></returns>
-   <WebApiBase.WebFunction("plan", securityFuncName:="IsAllowedRkvId")>
-   Public Shared Function GetMangelByRkvId(ByVal ds As ISHDataSource, secProv As Secure.Interface.ISecurityProvider, ByVal rkvId As String) As DataTable
+   <WebApiBase.WebFunction("plan", securityFuncName:="IsAllowedRkvId", securityFuncType:=GetType(FMWebPlan))>
+   Public Shared Function GetMangelByRkvId(ByVal ds As TORTERIODataSource, secProv As Secure.Interface.ISecurityProvider, ByVal rkvId As String) As DataTable
       Dim projectId = FMWebPlan.GetProjectIdByRkvId(ds, secProv, rkvId)
 
       Dim command As String = "select auftrag_StatusNum, * from qrr_ATV_Baumangel mang" &
@@ -253,8 +253,8 @@ Public Class Plan
    ''' <param name="ds"></param>
    ''' <param name="rkvId"></param>
    ''' <returns></returns>
-   <WebApiBase.WebFunction("plan", securityFuncName:="IsAllowedRkvId")>
-   Public Shared Function Get360CamsByRkvId(ByVal ds As ISHDataSource, secProv As Secure.Interface.ISecurityProvider, ByVal rkvId As String) As DataTable
+   <WebApiBase.WebFunction("plan", securityFuncName:="IsAllowedRkvId", securityFuncType:=GetType(FMWebPlan))>
+   Public Shared Function Get360CamsByRkvId(ByVal ds As TORTERIODataSource, secProv As Secure.Interface.ISecurityProvider, ByVal rkvId As String) As DataTable
       Dim command As String = "declare @dwgname nvarchar(2000)
 									declare @areaid int 
 

@@ -3,15 +3,15 @@ Imports System.IO.Path
 Imports System.Net
 Imports System.Text
 Imports Ical.Net
-Imports ISH.BLL
-Imports ISH.BLL.Baudoku
-Imports ISH.BLL.FMBaudoku
-Imports ISH.BLL.DRARALIO
-Imports ISH.BLL.Report
-Imports ISH.BLL.WebApiBase
-Imports ISH.PM.Runtime
-Imports ISH.PM.Runtime.ClientInterface
-Imports ISH.XMLStructure
+Imports TORTERIO.BLL
+Imports TORTERIO.BLL.Baudoku
+Imports TORTERIO.BLL.FMBaudoku
+Imports TORTERIO.BLL.DRARALIO
+Imports TORTERIO.BLL.Report
+Imports TORTERIO.BLL.WebApiBase
+Imports TORTERIO.PM.Runtime
+Imports TORTERIO.PM.Runtime.ClientInterface
+Imports TORTERIO.XMLStructure
 Imports Newtonsoft.Json
 Imports Secure.Interface
 
@@ -59,7 +59,7 @@ Namespace WebFunctions
 #End Region
 
 		<WebFunction("baudoku")>
-		Public Shared Function GetReportProjectTree(ds As ISHDataSource, security As SecurityProviderBase, projectId As Integer) As Object
+		Public Shared Function GetReportProjectTree(ds As TORTERIODataSource, security As SecurityProviderBase, projectId As Integer) As Object
 			Dim root As fmsNode = FMSBaum.GetProjectTreeData(ds, security)
 			If Not FMWebLayer.GetWebConfigBoolean(ds, "Baudoku_ReportShowWholeFMSBaum", False) Then
 				For index As Integer = root.ChildNodes.Count - 1 To 0 Step -1
@@ -105,10 +105,10 @@ Namespace WebFunctions
 		End Function
 
 		<WebFunction("baudoku")>
-		Public Shared Function GetBaudokuReportNames(ds As ISHDataSource, security As SecurityProviderBase) As Object
+		Public Shared Function GetBaudokuReportNames(ds As TORTERIODataSource, security As SecurityProviderBase) As Object
 			Dim returnList As New List(Of Object)()
 
-			For Each report As String In System.IO.Directory.GetFiles(Combine(ISH.BLL.WebServerInteractions.WebServerPath, "~/Reports".Substring(2)), "BAUDOKU".ToLower() & "_*.rdlc", System.IO.SearchOption.AllDirectories)
+			For Each report As String In System.IO.Directory.GetFiles(Combine(TORTERIO.BLL.WebServerInteractions.WebServerPath, "~/Reports".Substring(2)), "BAUDOKU".ToLower() & "_*.rdlc", System.IO.SearchOption.AllDirectories)
 				returnList.Add(New With {.[Key] = Combine(GetFileName(GetDirectoryName(report)), GetFileNameWithoutExtension(report)), .Text = GetFileNameWithoutExtension(report).Substring("BAUDOKU".ToLower().Length + 1)})
 			Next
 
@@ -116,12 +116,12 @@ Namespace WebFunctions
 		End Function
 
 		<WebFunction("baudoku", requestType:=WebFunction.RequestTypes.GET, returnsBlob:=True)>
-		Public Shared Function GetMitteilungsberichtExcelListe(ds As ISHDataSource, security As SecurityProviderBase, reportParam As ClientBaudokuReportParams) As Object
+		Public Shared Function GetMitteilungsberichtExcelListe(ds As TORTERIODataSource, security As SecurityProviderBase, reportParam As ClientBaudokuReportParams) As Object
 			Return GetPinListe(ds, security, reportParam.mangelUIDs)
 		End Function
 
 		<WebFunction("baudoku", requestType:=WebFunction.RequestTypes.GET)>
-		Public Shared Function GetMitteilungsberichtPINListe(ds As ISHDataSource, security As SecurityProviderBase, reportParam As ClientBaudokuReportParams) As Object
+		Public Shared Function GetMitteilungsberichtPINListe(ds As TORTERIODataSource, security As SecurityProviderBase, reportParam As ClientBaudokuReportParams) As Object
 			Dim pinSecPolicy = security.GetInheritedSecPolicy("Baudokumentation")
 			Dim pinRestrictToCompanySecPolicy = security.GetInheritedSecPolicy("Baudokumentation_RestrictToCompany")
 
@@ -192,12 +192,12 @@ Namespace WebFunctions
 
 				End If
 			Else
-				Return New WebApiBase.ISHWebResponse(HttpStatusCode.Unauthorized)
+				Return New WebApiBase.TORTERIOWebResponse(HttpStatusCode.Unauthorized)
 			End If
 		End Function
 
 		<WebFunction("baudoku", requestType:=WebFunction.RequestTypes.GET, returnsBlob:=True)>
-		Public Shared Function GetMitteilungsberichtFromList(ds As ISHDataSource, security As SecurityProviderBase, reportParams As ClientBaudokuReportParams) As ISHWebResponse
+		Public Shared Function GetMitteilungsberichtFromList(ds As TORTERIODataSource, security As SecurityProviderBase, reportParams As ClientBaudokuReportParams) As TORTERIOWebResponse
 			' Remove duplicates
 			Dim hashSet As New HashSet(Of Guid)(reportParams.mangelUIDs)
 			reportParams.mangelUIDs = hashSet.ToList()
@@ -238,7 +238,7 @@ Namespace WebFunctions
 #Region "Report"
 
 		<WebFunction("baudoku", requestType:=WebFunction.RequestTypes.GET, returnsBlob:=True)>
-		Public Shared Function GetMitteilungsbericht(ds As ISHDataSource, security As SecurityProviderBase, reportParams As ClientBaudokuReportParams) As Object
+		Public Shared Function GetMitteilungsbericht(ds As TORTERIODataSource, security As SecurityProviderBase, reportParams As ClientBaudokuReportParams) As Object
 			Dim param As New Baudoku.BaudokuReportParam(security) With {.ReportName = GetFileName(reportParams.reportName)}
 			param.TemplateName = param.ReportName & ".rdlc"
 			param.SubFolder = GetDirectoryName(reportParams.reportName)
@@ -287,7 +287,7 @@ Namespace WebFunctions
 			Return GetMitteilungsbericht(ds, security, param)
 		End Function
 
-		Private Shared Function GetMitteilungsbericht(ds As ISHDataSource, security As SecurityProviderBase, param As BaudokuReportParam) As ISHWebResponse
+		Private Shared Function GetMitteilungsbericht(ds As TORTERIODataSource, security As SecurityProviderBase, param As BaudokuReportParam) As TORTERIOWebResponse
 			param.Customer = FMWebLayer.GetWebConfigProperty(ds, "RKVView_CustomerName", "").ToLower()
 			param.PM_SubBereich = "Baudoku"
 			param.ErstellerID = security.CurrentUser.ID
@@ -348,7 +348,7 @@ Namespace WebFunctions
 		End Function
 
 		<WebFunction("web", requestType:=WebFunction.RequestTypes.POST)>
-		Public Shared Function GetBaudokuReport(ds As ISHDataSource, security As SecurityProviderBase, templateName As String, Optional language As String = "de-AT") As Object
+		Public Shared Function GetBaudokuReport(ds As TORTERIODataSource, security As SecurityProviderBase, templateName As String, Optional language As String = "de-AT") As Object
 			Dim data As DataSet = Nothing
 
 			Dim param As New BaseReportParam With {
@@ -375,7 +375,7 @@ Namespace WebFunctions
 		End Function
 
 		<WebFunction("web", requestType:=WebFunction.RequestTypes.POST, exportType:=WebFunction.JSExportType.GLOBAL)>
-		Public Shared Function GetLieferscheinUniversum(ds As ISHDataSource, security As SecurityProviderBase, scheinnr As String, templateName As String, Optional fromDatum As String = Nothing, Optional toDatum As String = Nothing, Optional language As String = "de-AT") As Object
+		Public Shared Function GetLieferscheinUniversum(ds As TORTERIODataSource, security As SecurityProviderBase, scheinnr As String, templateName As String, Optional fromDatum As String = Nothing, Optional toDatum As String = Nothing, Optional language As String = "de-AT") As Object
 			Dim data As DataSet = Nothing
 			Dim resultName As String
 			Dim kundenliste As New ArrayList
@@ -418,7 +418,7 @@ Namespace WebFunctions
 		End Function
 
 		<WebFunction("web", requestType:=WebFunction.RequestTypes.POST, exportType:=WebFunction.JSExportType.GLOBAL)>
-		Public Shared Function GetLieferscheinUniversumKunde(ds As ISHDataSource, security As SecurityProviderBase, scheinnr As List(Of String), templateName As String, Optional fromDatum As DateTime = Nothing, Optional toDatum As DateTime = Nothing, Optional language As String = "de-AT") As Object
+		Public Shared Function GetLieferscheinUniversumKunde(ds As TORTERIODataSource, security As SecurityProviderBase, scheinnr As List(Of String), templateName As String, Optional fromDatum As DateTime = Nothing, Optional toDatum As DateTime = Nothing, Optional language As String = "de-AT") As Object
 			Dim data As DataSet = Nothing
 			Dim resultName As String
 			Dim kundenliste As New ArrayList
@@ -472,7 +472,7 @@ Namespace WebFunctions
 			Return GetBericht(ds, security, param, data)
 		End Function
 
-		Public Shared Function GetPinListe(ds As ISHDataSource, security As SecurityProviderBase, mangelUIDs As List(Of Guid), Optional language As String = "de-AT") As Object
+		Public Shared Function GetPinListe(ds As TORTERIODataSource, security As SecurityProviderBase, mangelUIDs As List(Of Guid), Optional language As String = "de-AT") As Object
 			Dim BauDokuReportParams As BaseReportParam = New BaseReportParam() With {
 				.ReportName = "GetPinListe",
 				.Language = language,
@@ -506,7 +506,7 @@ Namespace WebFunctions
 
 #Region "PIN Freigabe SAP"
 		<WebFunction("baudoku", requestType:=WebFunction.RequestTypes.GET)>
-		Public Shared Function PostFreigebenMangel(ds As ISHDataSource, security As SecurityProviderBase, mangelUIDs As List(Of Guid)) As ISHWebResponse
+		Public Shared Function PostFreigebenMangel(ds As TORTERIODataSource, security As SecurityProviderBase, mangelUIDs As List(Of Guid)) As TORTERIOWebResponse
 			Dim done As Boolean = False
 			Dim msg As String = String.Empty
 			Dim mdrt As SapMeldungsArten = SapMeldungsArten.UG
@@ -556,7 +556,7 @@ Namespace WebFunctions
 			Else
 				msg = "Es wurden keine Pins angegeben."
 			End If
-			Return New ISHWebResponse(New WebFunction.JsonString(JsonConvert.SerializeObject(New With {.success = done, .errorTxt = msg})), HttpStatusCode.OK)
+			Return New TORTERIOWebResponse(New WebFunction.JsonString(JsonConvert.SerializeObject(New With {.success = done, .errorTxt = msg})), HttpStatusCode.OK)
 		End Function
 		Private Enum SapMeldungsArten
 			UG
@@ -569,7 +569,7 @@ Namespace WebFunctions
 #Region "DoxWI-Reports"
 
 		<WebFunction("doxWI", requestType:=WebFunction.RequestTypes.POST, exportType:=WebFunction.JSExportType.GLOBAL)>
-		Public Shared Function GetAnlagenschild(ds As ISHDataSource, security As SecurityProviderBase, hids As List(Of String)) As ISHWebResponse
+		Public Shared Function GetAnlagenschild(ds As TORTERIODataSource, security As SecurityProviderBase, hids As List(Of String)) As TORTERIOWebResponse
 			Dim param As New BaseReportParam() With {.ReportName = "Anlagenschild", .TemplateName = "DOX-APP-WI_Anlagenschild.rdlc", .ReportFormat = ReportFormats.Pdf, .IsPMReport = False, .Prefix = "DOX-APP-WI"}
 			param.AddSqlParameter("@selectedHids", String.Join(";", hids))
 			Return GetBericht(ds, security, param, CType(Nothing, DataTable))
@@ -580,7 +580,7 @@ Namespace WebFunctions
 #Region "Auftragsverwaltung"
 
 		<WebFunction("baudoku", requestType:=WebFunction.RequestTypes.POST, exportType:=WebFunction.JSExportType.GLOBAL)>
-		Public Shared Function GetBaBericht(ds As ISHDataSource, security As SecurityProviderBase, atvIds As List(Of String)) As ISHWebResponse
+		Public Shared Function GetBaBericht(ds As TORTERIODataSource, security As SecurityProviderBase, atvIds As List(Of String)) As TORTERIOWebResponse
 			Dim dt As DataTable = ds.RunQuery("select * from Q_BA_Ausgabe where atvid = @atvid",
 			{ds.GetNewParameter("@atvid", atvIds(0))})
 
@@ -595,12 +595,12 @@ Namespace WebFunctions
 		End Function
 
 		<WebFunction("baudoku", requestType:=WebFunction.RequestTypes.POST)>
-		Public Shared Function GetWebConfigForAuftragBerichtButton(ds As ISHDataSource, security As SecurityProviderBase) As Object
+		Public Shared Function GetWebConfigForAuftragBerichtButton(ds As TORTERIODataSource, security As SecurityProviderBase) As Object
 			Return FMWebLayer.GetWebConfigBoolean(ds, "RKVView_AuftragShowBerichtButton", False)
 		End Function
 
 		<WebFunction("baudoku", requestType:=WebFunction.RequestTypes.POST)>
-		Public Shared Function RdlxTest(ds As ISHDataSource, security As SecurityProviderBase) As ISHWebResponse
+		Public Shared Function RdlxTest(ds As TORTERIODataSource, security As SecurityProviderBase) As TORTERIOWebResponse
 			Dim param As New BaseReportParam With {.ReportName = "ATV_Standard", .TemplateName = "ATV_Standard.rdlx", .ReportFormat = ReportFormats.Excel, .DataSetName = "ATV_Standard", .ProvidedName = "Auftragsverwaltung"}
 
 			Return GetBericht(ds, security, param, New DataSet("aaa"))
@@ -615,7 +615,7 @@ Namespace WebFunctions
 			Return fullPath.StartsWith(basePath, StringComparison.OrdinalIgnoreCase)
 		End Function
 
-		Private Shared Function GetBericht(ds As ISHDataSource, security As SecurityProviderBase, param As BaseReportParam, data As DataTable) As ISHWebResponse
+		Private Shared Function GetBericht(ds As TORTERIODataSource, security As SecurityProviderBase, param As BaseReportParam, data As DataTable) As TORTERIOWebResponse
 			Dim dataS As New DataSet(param.ReportName)
 
 			If Not data Is Nothing Then
@@ -625,8 +625,8 @@ Namespace WebFunctions
 			Return GetBericht(ds, security, param, dataS)
 		End Function
 
-		Private Shared Function GetBericht(ds As ISHDataSource, security As SecurityProviderBase, param As BaseReportParam, data As DataSet) As ISHWebResponse
-			Dim response As New ISHWebResponse("text/html", ReportEmptyText, HttpStatusCode.OK)
+		Private Shared Function GetBericht(ds As TORTERIODataSource, security As SecurityProviderBase, param As BaseReportParam, data As DataSet) As TORTERIOWebResponse
+			Dim response As New TORTERIOWebResponse("text/html", ReportEmptyText, HttpStatusCode.OK)
 
 			If security.GetInheritedSecPolicy(param.ProvidedName).AllowRead Then
 				Dim hasData As Boolean = False
@@ -650,12 +650,12 @@ Namespace WebFunctions
 
 				' es wurden Daten gefunden, oder Event Classic oder ungesetzt
 				If hasData OrElse param.IsPMReport OrElse param.IsLegacy Then
-					Dim reportPath As String = System.IO.Path.Combine(ISH.BLL.WebServerInteractions.WebServerPath, "~/Reports".Substring(2))
+					Dim reportPath As String = System.IO.Path.Combine(TORTERIO.BLL.WebServerInteractions.WebServerPath, "~/Reports".Substring(2))
 
 					If Not String.IsNullOrWhiteSpace(param.SubFolder) AndAlso param.SubFolder.ToLower <> "~/Reports".Substring(2).ToLower() Then
 						Dim subFolderPath As String = Combine(reportPath, param.SubFolder)
 						If Not IsInsideFolder(reportPath, subFolderPath) Then
-							Return New ISHWebResponse(HttpStatusCode.BadRequest)
+							Return New TORTERIOWebResponse(HttpStatusCode.BadRequest)
 						End If
 						reportPath = subFolderPath
 					End If
@@ -691,19 +691,19 @@ Namespace WebFunctions
 					If param.IsPMReport Then
 						param.Email = FMCommon.GetEmailFromPNR(ds, security.CurrentUser.PNR, False, "")
 						If String.IsNullOrWhiteSpace(param.Email) Then
-							Return New ISHWebResponse(New WebFunction.JsonString(JsonConvert.SerializeObject(New With {.success = False, .type = 1})), HttpStatusCode.OK)
+							Return New TORTERIOWebResponse(New WebFunction.JsonString(JsonConvert.SerializeObject(New With {.success = False, .type = 1})), HttpStatusCode.OK)
 						Else
 							PMClient.CreateEvent(ds, param.PM_Bereich, param.PM_SubBereich, param.ReportName, param, param.ErstellerID)
-							Return New ISHWebResponse(New WebFunction.JsonString(JsonConvert.SerializeObject(New With {.success = True})), HttpStatusCode.OK)
+							Return New TORTERIOWebResponse(New WebFunction.JsonString(JsonConvert.SerializeObject(New With {.success = True})), HttpStatusCode.OK)
 						End If
 					End If
 
-					ISH.BLL.Report.Reports.RunReport(ds, param, data)
+					TORTERIO.BLL.Report.Reports.RunReport(ds, param, data)
 
-					response = New ISHWebResponse(MimeTypeMappings.GetMimeForFile(param.Extension), param.Bytes, param.ReportName & param.Extension, False, HttpStatusCode.OK)
+					response = New TORTERIOWebResponse(MimeTypeMappings.GetMimeForFile(param.Extension), param.Bytes, param.ReportName & param.Extension, False, HttpStatusCode.OK)
 				End If
 			Else
-				response = New ISHWebResponse(HttpStatusCode.Unauthorized)
+				response = New TORTERIOWebResponse(HttpStatusCode.Unauthorized)
 			End If
 
 			Return response
