@@ -93,7 +93,12 @@ Public Class WebApiRuntime
                 ' Values are passed positionally. This relies on the dictionary returning them in
                 ' insertion order, which follows MethodParameters order, so every branch above
                 ' must add exactly one entry per parameter.
-                Dim result = request.ApiMethod.Invoke(defaultParams.Values.ToArray)
+                Dim result As Object
+                Try
+                    result = request.ApiMethod.Invoke(defaultParams.Values.ToArray)
+                Catch ex As Exception
+                    Return CreateErrorResponse(defaultParamProvider.GetDataSource(), ex)
+                End Try
                 ' The session is extended only after Invoke returns without throwing.
                 If request.ApiMethod.Attribute.extendsSession Then
                     ExtendSession(defaultParamProvider.GetDataSource(), request)

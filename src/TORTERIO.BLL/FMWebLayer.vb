@@ -1,0 +1,87 @@
+Imports TORTERIO.XMLStructure
+
+Namespace Global.TORTERIO.BLL
+    ''' <summary>
+    ''' Settings of the web application (T_FM_WEB_CONFIG) and of its users (T_FM_WEB_USER_CONFIG), users, sessions,
+    ''' and the shape in which tables are written as JSON.
+    ''' </summary>
+    Partial Public Class FMWebLayer
+        Public Shared Function GetWebConfigProperty(ds As TORTERIODataSource, name As String, Optional defaultValue As String = Nothing) As String
+            Dim value = ds.GetValue("select Value from T_FM_WEB_CONFIG where Name = @name", ds.GetNewParameter("@name", name))
+            Return If(value Is Nothing OrElse IsDBNull(value), defaultValue, value.ToString())
+        End Function
+
+        Public Shared Function GetWebConfigBoolean(ds As TORTERIODataSource, name As String, Optional defaultValue As Boolean = False) As Boolean
+            Return ToBoolean(GetWebConfigProperty(ds, name), defaultValue)
+        End Function
+
+        Public Shared Function GetWebConfigInteger(ds As TORTERIODataSource, name As String, Optional defaultValue As Integer = 0) As Integer
+            Dim result As Integer
+            Return If(Integer.TryParse(GetWebConfigProperty(ds, name), result), result, defaultValue)
+        End Function
+
+        Public Shared Function GetUserConfigProperty(ds As TORTERIODataSource, userId As Integer, name As String, Optional defaultValue As String = Nothing) As String
+            Dim value = ds.GetValue("select Value from T_FM_WEB_USER_CONFIG where UserId = @uid and Name = @name", ds.GetNewParameter("@uid", userId), ds.GetNewParameter("@name", name))
+            Return If(value Is Nothing OrElse IsDBNull(value), defaultValue, value.ToString())
+        End Function
+
+        Public Shared Function GetUserConfigBoolean(ds As TORTERIODataSource, userId As Integer, name As String, Optional defaultValue As Boolean = False) As Boolean
+            Return ToBoolean(GetUserConfigProperty(ds, userId, name), defaultValue)
+        End Function
+
+        Public Shared Sub SetUserConfigProperty(ds As TORTERIODataSource, userId As Integer, name As String, value As String)
+            ds.ExcecuteNonQuery("delete from T_FM_WEB_USER_CONFIG where UserId = @uid and Name = @name", ds.GetNewParameter("@uid", userId), ds.GetNewParameter("@name", name))
+            ds.ExcecuteNonQuery("insert into T_FM_WEB_USER_CONFIG (UserId, Name, Value) values (@uid, @name, @value)", ds.GetNewParameter("@uid", userId), ds.GetNewParameter("@name", name), ds.GetNewParameter("@value", value))
+        End Sub
+
+        Private Shared Function ToBoolean(value As String, defaultValue As Boolean) As Boolean
+            If String.IsNullOrWhiteSpace(value) Then Return defaultValue
+            Return value.Trim() = "1" OrElse value.Trim().Equals("true", StringComparison.OrdinalIgnoreCase)
+        End Function
+
+        ''' <summary>
+        ''' The user an API token (the ApiKey of ixUser) belongs to, Nothing for an unknown or empty token.
+        ''' </summary>
+        Public Shared Function GetUserRowFromKey(ds As TORTERIODataSource, key As String) As DataRow
+            If String.IsNullOrEmpty(key) Then Return Nothing
+            Return ds.GetFirstRow("select * from ixUser where ApiKey = @key", ds.GetNewParameter("@key", key))
+        End Function
+
+        Public Shared Function GetUserRowFromLogonName(ds As TORTERIODataSource, logonName As String) As DataRow
+            Return ds.GetFirstRow("select * from ixUser where LogonName = @name", ds.GetNewParameter("@name", logonName))
+        End Function
+
+        ''' <summary>
+        ''' The user of a session that has not expired, Nothing otherwise.
+        ''' </summary>
+        Public Shared Function GetUserRowFromSession(ds As TORTERIODataSource, token As Guid) As DataRow
+            Return ds.GetFirstRow("select u.* from T_FM_WEB_SESSION s inner join ixUser u on u.Id = s.UserId where s.SessionToken = @token and s.Expires > @now",
+                                  ds.GetNewParameter("@token", token), ds.GetNewParameter("@now", DateTime.Now))
+        End Function
+
+        ''' <summary>
+        ''' Moves the session's expiry to now plus the forms timeout.
+        ''' </summary>
+        Public Shared Sub ExtendSession(ds As TORTERIODataSource, token As Guid)
+            ds.ExcecuteNonQuery("update T_FM_WEB_SESSION set Expires = @expires where SessionToken = @token",
+                                ds.GetNewParameter("@expires", DateTime.Now.Add(System.Web.Security.FormsAuthentication.Timeout)), ds.GetNewParameter("@token", token))
+        End Sub
+
+        ''' <summary>
+        ''' A table as a list of rows, each a dictionary of column name and value (DBNull as Nothing).
+        ''' </summary>
+        Public Shared Function PrepareDataTable(dt As DataTable) As List(Of Dictionary(Of String, Object))
+            Return dt.Rows.Cast(Of DataRow).Select(Function(r) PrepareDataRow(r)).ToList()
+        End Function
+
+        Public Shared Function PrepareDataRow(dr As DataRow, Optional skipProperties As IEnumerable(Of String) = Nothing) As Dictionary(Of String, Object)
+            Dim result As New Dictionary(Of String, Object)
+            For Each col As DataColumn In dr.Table.Columns
+                If skipProperties Is Nothing OrElse Not skipProperties.Contains(col.ColumnName) Then
+                    result.Add(col.ColumnName, If(IsDBNull(dr(col)), Nothing, dr(col)))
+                End If
+            Next
+            Return result
+        End Function
+    End Class
+End Namespace

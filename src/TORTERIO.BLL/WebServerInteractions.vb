@@ -1,0 +1,30 @@
+Namespace Global.TORTERIO.BLL
+    ''' <summary>
+    ''' What the web layer asks of the web server that hosts it: its root folder, and the user an API token stands for.
+    ''' </summary>
+    Public Class WebServerInteractions
+        ''' <summary>
+        ''' The web application's root folder.
+        ''' </summary>
+        Public Shared Property WebServerPath As String
+
+        Public Class UserForTokenArgs
+            Inherits EventArgs
+            Public ReadOnly Property Token As String
+            ''' <summary>
+            ''' Set by the handler of UserForToken; stays Nothing for an unknown token.
+            ''' </summary>
+            Public Property User As Secure.Interface.IUser
+
+            Public Sub New(token As String)
+                Me.Token = token
+            End Sub
+        End Class
+
+        Public Shared Event UserForToken As EventHandler(Of UserForTokenArgs)
+
+        Public Shared Sub RaiseUserForToken(sender As Object, args As UserForTokenArgs)
+            RaiseEvent UserForToken(sender, args)
+        End Sub
+    End Class
+End Namespace
