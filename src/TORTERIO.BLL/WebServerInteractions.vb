@@ -8,6 +8,12 @@ Namespace Global.TORTERIO.BLL
         ''' </summary>
         Public Shared Property WebServerPath As String
 
+        ''' <summary>
+        ''' The version of the web layer's assembly, and its build date (the assembly file's time).
+        ''' </summary>
+        Public Shared ReadOnly Property Version As Version = GetType(WebServerInteractions).Assembly.GetName().Version
+        Public Shared ReadOnly Property BuildDate As Date = IO.File.GetLastWriteTime(GetType(WebServerInteractions).Assembly.Location)
+
         Public Class UserForTokenArgs
             Inherits EventArgs
             Public ReadOnly Property Token As String
