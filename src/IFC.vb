@@ -80,7 +80,7 @@ Public Class IFC
     End Function
 
     Private Shared Function ResolveStreamingPath(fileName As String) As String
-        Dim baseDir As String = System.IO.Path.GetFullPath(System.IO.Path.Combine(WebServerInteractions.WebServerPath, "Streaming\"))
+        Dim baseDir As String = System.IO.Path.GetFullPath(System.IO.Path.Combine(WebServerInteractions.WebServerPath, "Streaming" & System.IO.Path.DirectorySeparatorChar))
         Dim fullPath As String = System.IO.Path.GetFullPath(System.IO.Path.Combine(baseDir, fileName))
         If Not fullPath.StartsWith(baseDir, StringComparison.OrdinalIgnoreCase) Then
             Return Nothing

@@ -105,6 +105,7 @@ Namespace SqlServerStandIn
         End Sub
 
         Private Function MakeCommand(conn As SqlServerStandInConnection, statement As String, vars As Dictionary(Of String, Object), stringVars As HashSet(Of String)) As SqliteCommand
+            FunctionContext.Connection = conn
             Dim c As New SqliteCommand(New SqlRewriter(conn, stringVars).Rewrite(statement), conn.Inner) With {.CommandTimeout = CommandTimeout}
             conn.Commands.Add(c)
             If Transaction IsNot Nothing Then c.Transaction = DirectCast(Transaction, SqlServerStandInTransaction).Inner

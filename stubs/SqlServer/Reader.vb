@@ -1,6 +1,7 @@
 ' Stand-in for SQL Server (SQLite-backed): the data reader. It passes the SQLite reader through, except that its
 ' schema table carries no key, unique, not-null or length information unless CommandBehavior.KeyInfo asks for it,
 ' as SqlClient's does; DataTable.Load would otherwise merge rows by a base table's key and refuse NULLs of outer joins.
+' Text in the stand-in's date layout from an expression column (no declared type) comes back as DateTime.
 
 Namespace SqlServerStandIn
 
@@ -99,15 +100,25 @@ Namespace SqlServerStandIn
         End Function
 
         Public Overrides Function GetFieldType(ordinal As Integer) As Type
-            Return _inner.GetFieldType(ordinal)
+            Dim t = _inner.GetFieldType(ordinal)
+            Return If(t Is GetType(String) AndAlso TypeOf GetValue(ordinal) Is Date, GetType(Date), t)
         End Function
 
+        ''' <summary>The value; text in the stand-in's date layout from a column without declared type (an expression such
+        ''' as isnull(a.CRDAT, b.CRDAT)) is a DateTime, as SQL Server gives it.</summary>
         Public Overrides Function GetValue(ordinal As Integer) As Object
-            Return _inner.GetValue(ordinal)
+            Dim v = _inner.GetValue(ordinal)
+            Dim d As Date
+            If TypeOf v Is String AndAlso _inner.GetDataTypeName(ordinal) = "" AndAlso Date.TryParseExact(CStr(v), TSql.DateFormat, CultureInfo.InvariantCulture, DateTimeStyles.None, d) Then Return d
+            Return v
         End Function
 
         Public Overrides Function GetValues(values As Object()) As Integer
-            Return _inner.GetValues(values)
+            Dim n = Math.Min(values.Length, FieldCount)
+            For i = 0 To n - 1
+                values(i) = GetValue(i)
+            Next
+            Return n
         End Function
 
         Public Overrides Function IsDBNull(ordinal As Integer) As Boolean
