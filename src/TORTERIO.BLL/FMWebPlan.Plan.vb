@@ -15,10 +15,8 @@ Namespace Global.TORTERIO.BLL
         ''' The current web plan of a project: the one of its ID, else the one of its DWF name; Nothing without one.
         ''' </summary>
         Public Shared Function SelectWebPlanByProjectId(ds As TORTERIODataSource, projectId As Integer) As DataRow
-            Return ds.GetFirstRow("select top 1 wp.* from fmsProject p
-inner join fmsProjectWebPlan wp on (wp.PROJECT_ID = p.ID or wp.DWF_NAME = p.DWF) and wp.END_DATE is null
-where p.ID = @projectId
-order by case when wp.PROJECT_ID = p.ID then 0 else 1 end", ds.GetNewParameter("@projectId", projectId))
+            Return ds.GetFirstRow("select top 1 * from Q_fmsProjectWebPlan where ID = @projectId and END_DATE is null order by case when PROJECT_ID = ID then 0 else 1 end",
+                                  ds.GetNewParameter("@projectId", projectId))
         End Function
 
         ''' <summary>

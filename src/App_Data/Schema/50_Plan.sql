@@ -18,9 +18,10 @@ CREATE TABLE fmsProjectWebPlan (
     CRDAT datetime NOT NULL DEFAULT getdate(),
     END_DATE datetime NULL
 );
+-- Projects with their web plans: a plan belongs to the project of its ID or of its DWF name.
 CREATE VIEW Q_fmsProjectWebPlan AS
-SELECT p.ID, p.ParentId, p.Name, p.NameSort, p.RKV_KEY, wp.PLAN_ID, wp.DWF_NAME, wp.DWG_NAME, wp.CRDAT, wp.END_DATE
-FROM fmsProject p INNER JOIN fmsProjectWebPlan wp ON wp.PROJECT_ID = p.ID;
+SELECT p.ID, p.ParentId, p.Name, p.NameSort, p.RKV_KEY, wp.PLAN_ID, wp.PROJECT_ID, wp.DWF_NAME, wp.DWG_NAME, wp.CRDAT, wp.END_DATE
+FROM fmsProject p INNER JOIN fmsProjectWebPlan wp ON wp.PROJECT_ID = p.ID OR wp.DWF_NAME = p.DWF;
 -- Rooms (areas) of drawings, their outline as OGC well-known binary; DWG_NAME is the drawing's full path.
 CREATE TABLE rkv.T_ITEMS_AREA (
     ID int NOT NULL PRIMARY KEY,
