@@ -12,7 +12,7 @@ Namespace Global.TORTERIO.BLL.DataProvider
     End Class
 
     ''' <summary>
-    ''' What a session publishes: the rooms on the current web plan of one project.
+    ''' What Publish covers: the rooms on the current web plan of one project.
     ''' </summary>
     Public Class PropertyPublishSessionOptions
         Public ReadOnly Property DataSource As TORTERIODataSource
