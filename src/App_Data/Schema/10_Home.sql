@@ -20,7 +20,8 @@ CREATE TABLE ATV_Bereich (
 CREATE TABLE TORTERIO_DOX.PIDX (
     UID uniqueidentifier NOT NULL PRIMARY KEY,
     HID nvarchar(400) NOT NULL,
-    NAME nvarchar(400) NULL
+    NAME nvarchar(400) NULL,
+    COMMENT nvarchar(max) NULL
 );
 CREATE TABLE T_BU_INVENTAR (
     ID int NOT NULL PRIMARY KEY,
@@ -32,10 +33,13 @@ CREATE TABLE T_EM_ZAEHLER (
     ZAEHLER_NAME nvarchar(200) NOT NULL
 );
 CREATE TABLE fmsProject (
-    Id int NOT NULL PRIMARY KEY,
+    ID int NOT NULL PRIMARY KEY,
     ParentId int NULL,
     Name nvarchar(200) NOT NULL,
+    Tooltip nvarchar(400) NULL,
+    NameSort nvarchar(200) NULL,
     RKV_KEY nvarchar(50) NULL,
+    ClassId nvarchar(50) NULL,
     DWF nvarchar(400) NULL
 );
 CREATE TABLE fmsProjectWebPlan (
@@ -44,18 +48,21 @@ CREATE TABLE fmsProjectWebPlan (
     PLAN_ID uniqueidentifier NULL,
     DWG_NAME nvarchar(400) NULL,
     DWF_NAME nvarchar(400) NULL,
+    VIEW_INFO nvarchar(max) NULL,
+    CRDAT datetime NOT NULL DEFAULT getdate(),
     END_DATE datetime NULL
 );
 CREATE TABLE rkv.T_ITEMS_AREA (
     ID int NOT NULL PRIMARY KEY,
     RKV_ID nvarchar(50) NULL,
-    GEWERK_ID int NOT NULL,
+    GEWERK_ID int NULL,
     DWG_NAME nvarchar(400) NOT NULL,
     ATTRIBUTES nvarchar(max) NULL,
+    GEOM_BIN varbinary(max) NULL,
     END_DATE datetime NULL
 );
 CREATE TABLE rkv.qrr_geom (
-    ID uniqueidentifier NOT NULL PRIMARY KEY,
+    ID uniqueidentifier NOT NULL DEFAULT newid() PRIMARY KEY,
     RKV_ID nvarchar(50) NULL,
     GEWERK_ID int NOT NULL,
     DWG_NAME nvarchar(400) NOT NULL,
@@ -79,9 +86,9 @@ CREATE TABLE rkv.T_UEBERNAHME_DEFINITION (
     GEOM_TYPE nvarchar(20) NULL
 );
 CREATE TABLE QRR_360CAMS (
-    POS_UID uniqueidentifier NOT NULL PRIMARY KEY,
+    POS_UID uniqueidentifier NOT NULL DEFAULT newid() PRIMARY KEY,
     RKV_ID nvarchar(50) NULL,
-    GEWERK_ID int NOT NULL,
+    GEWERK_ID int NULL,
     DWG_NAME nvarchar(400) NOT NULL,
     X float NOT NULL,
     Y float NOT NULL,
