@@ -26,7 +26,7 @@ Public Class PlanTests
         site.Sql(plan, Guid.NewGuid(), 6, "P\b.dwf", "D:\cad\b.dwg", ViewJson, New Date(2024, 3, 3), DBNull.Value)
         site.Sql(plan, Guid.NewGuid(), 3, "P\a.dwf", "D:\cad\a.dwg", ViewJson, New Date(2024, 3, 4), New Date(2024, 4, 1))
         ' R001 is an L: its bounding box holds (7, 7), the room does not.
-        site.Sql("insert into rkv.T_ITEMS_AREA values (11, @p0, 'D:\cad\eg.dwg', @p1, null), (12, @p2, 'D:\cad\eg.dwg', @p3, null)",
+        site.Sql("insert into rkv.T_ITEMS_AREA (ID, RKV_ID, DWG_NAME, GEOM_BIN, END_DATE) values (11, @p0, 'D:\cad\eg.dwg', @p1, null), (12, @p2, 'D:\cad\eg.dwg', @p3, null)",
                  R1, Wkb(3, 0, 0, 10, 0, 10, 4, 4, 4, 4, 10, 0, 10, 0, 0), R2, Wkb(3, 10, 0, 20, 0, 20, 10, 10, 10, 10, 0))
         Dim geom = "insert into rkv.qrr_geom (ID, RKV_ID, GEWERK_ID, DWG_NAME, GEOM_TYPE, GEOM_BIN, END_DATE) values (@p0, @p1, @p2, 'D:\cad\eg.dwg', @p3, @p4, @p5)"
         site.Sql(geom, Guid.NewGuid(), R1, 1, "A", Wkb(3, 0, 0, 10, 0, 10, 10, 0, 10, 0, 0), DBNull.Value)
@@ -134,7 +134,7 @@ Public Class PlanTests
     Public Sub DefectsAndCameras_AreThoseInsideTheRoomsOutline()
         m_Site.Sql("insert into qrr_ATV_Baumangel (MANGEL_UID, auftrag_StatusNum, position_DWG_PATH, position_DWG_NAME, position_DWF_PATH, position_DWF_NAME, position_X, position_Y) values
             (@p0, 1, 'D:\cad', 'eg.dwg', 'P', 'eg.dwf', 2, 2), (@p1, 1, 'D:\cad', 'eg.dwg', 'P', 'eg.dwf', 7, 7), (@p2, 1, 'D:\cad', 'eg.dwg', 'P', 'eg.dwf', 15, 5)", Guid.NewGuid(), Guid.NewGuid(), Guid.NewGuid())
-        m_Site.Sql("insert into QRR_360CAMS values ('C1', 'D:\cad\eg.dwg', 2, 8), ('C2', 'D:\cad\eg.dwg', 7, 7), ('C3', 'D:\cad\og.dwg', 2, 2)")
+        m_Site.Sql("insert into QRR_360CAMS (RKV_ID, DWG_NAME, X, Y) values ('C1', 'D:\cad\eg.dwg', 2, 8), ('C2', 'D:\cad\eg.dwg', 7, 7), ('C3', 'D:\cad\og.dwg', 2, 2)")
         Dim defects = JObject.Parse(Read("api/plan/GetMangelByRkvId?rkvId=" & R1))("table")
         Assert.Equal({2.0}, defects.Select(Function(d) d("position_X").Value(Of Double)))
         Dim cams = JObject.Parse(Read("api/plan/Get360CamsByRkvId?rkvId=" & R1))("table")

@@ -61,6 +61,7 @@ CREATE TABLE rkv.T_ITEMS_AREA (
     GEOM_BIN varbinary(max) NULL,
     END_DATE datetime NULL
 );
+-- Geometry shown on web plans: GEOM_TYPE A = polygon, P = point.
 CREATE TABLE rkv.qrr_geom (
     ID uniqueidentifier NOT NULL DEFAULT newid() PRIMARY KEY,
     RKV_ID nvarchar(50) NULL,

@@ -6,7 +6,6 @@ FROM fmsProject p INNER JOIN fmsProjectWebPlan wp ON wp.PROJECT_ID = p.ID OR wp.
 -- Rooms (areas) of drawings, their outline as OGC well-known binary; DWG_NAME is the drawing's full path.
 CREATE VIEW rkv.QRR_RAUM AS
 SELECT ID, RKV_ID, DWG_NAME FROM rkv.T_ITEMS_AREA WHERE END_DATE IS NULL;
--- Geometry shown on web plans: GEOM_TYPE A = polygon, P = point.
 CREATE TABLE qrr_ATV_Baumangel (
     MANGEL_UID uniqueidentifier NOT NULL PRIMARY KEY,
     auftrag_StatusNum int NULL,
