@@ -68,10 +68,10 @@ Namespace Global.TORTERIO.BLL
         End Sub
 
         ''' <summary>
-        ''' A table as a list of rows, each a dictionary of column name and value (DBNull as Nothing).
+        ''' The table as it is written to JSON: an array of rows, each an object of column name and value (DBNull as null).
         ''' </summary>
-        Public Shared Function PrepareDataTable(dt As DataTable) As List(Of Dictionary(Of String, Object))
-            Return dt.Rows.Cast(Of DataRow).Select(Function(r) PrepareDataRow(r)).ToList()
+        Public Shared Function PrepareDataTable(dt As DataTable) As DataTable
+            Return dt
         End Function
 
         Public Shared Function PrepareDataRow(dr As DataRow, Optional skipProperties As IEnumerable(Of String) = Nothing) As Dictionary(Of String, Object)

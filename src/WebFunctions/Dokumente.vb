@@ -302,7 +302,7 @@ Namespace WebFunctions
         End Function
 
         <WebFunction("dokumente", requestType:=WebFunction.RequestTypes.POST)>
-        Public Shared Function DeleteDocument(ds As TORTERIODataSource, user As RKVViewWebUser, docId As Integer, edittoken As String) As Boolean
+        Public Shared Function DeleteDocument(ds As TORTERIODataSource, user As TORTERIO.BLL.RKVViewWebUser, docId As Integer, edittoken As String) As Boolean
             Dim doc = TORTERIO.BLL.Documents.DocumentHelper.LoadDocumentWithoutData(docId, ds)
             If doc IsNot Nothing Then
                 Dim decripted = TORTERIO.BLL.FMWebLayer.DecryptForUser(ds, edittoken, user.ID)

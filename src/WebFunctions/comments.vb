@@ -48,7 +48,7 @@ Public Class Comments
             Dim msg As Object = comment("msg")
             Dim assignType As Object = comment("assignType")
             Dim userId As Object = comment("cruid")
-            Dim creationdate As Date = Date.Parse(comment("crdat"), Nothing, Globalization.DateTimeStyles.RoundtripKind)
+            Dim creationdate As Date = Date.Parse(comment("crdat"), Nothing, System.Globalization.DateTimeStyles.RoundtripKind)
 
             TORTERIO.BLL.Documents.Comments.SaveComment(ds, CInt(userId), CType(CInt(assignType), DocumentAssignType), CStr(key), CStr(msg), Nothing, creationdate)
         Next

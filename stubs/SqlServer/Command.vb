@@ -46,7 +46,8 @@ Namespace SqlServerStandIn
         End Function
 
         Protected Overrides Function ExecuteDbDataReader(behavior As CommandBehavior) As DbDataReader
-            Return New SqlServerStandInDataReader(RunBatch().ExecuteReader(behavior), behavior)
+            Dim c = RunBatch()
+            Return New SqlServerStandInDataReader(c.ExecuteReader(behavior), behavior, SqlRewriter.BitColumns(c.CommandText))
         End Function
 
         ''' <summary>Runs every statement of the batch but the last and returns the last one, ready to run.</summary>

@@ -1,6 +1,7 @@
 ' Stand-in for SQL Server (SQLite-backed): the data reader. It passes the SQLite reader through, except that its
 ' schema table carries no key, unique, not-null or length information unless CommandBehavior.KeyInfo asks for it,
 ' as SqlClient's does; DataTable.Load would otherwise merge rows by a base table's key and refuse NULLs of outer joins.
+' Computed columns that SQL Server types bit (SqlRewriter.BitColumns) come back Boolean.
 
 Namespace SqlServerStandIn
 
@@ -9,10 +10,14 @@ Namespace SqlServerStandIn
 
         Private ReadOnly _inner As SqliteDataReader
         Private ReadOnly _keyInfo As Boolean
+        Private ReadOnly _bits As New HashSet(Of Integer)
 
-        Friend Sub New(inner As SqliteDataReader, behavior As CommandBehavior)
+        Friend Sub New(inner As SqliteDataReader, behavior As CommandBehavior, Optional bitColumns As ICollection(Of String) = Nothing)
             _inner = inner
             _keyInfo = behavior.HasFlag(CommandBehavior.KeyInfo)
+            For i = 0 To If(bitColumns Is Nothing OrElse inner.IsClosed, 0, inner.FieldCount) - 1
+                If bitColumns.Contains(inner.GetName(i)) Then _bits.Add(i)
+            Next
         End Sub
 
         Public Overrides Function GetSchemaTable() As DataTable
@@ -25,6 +30,9 @@ Namespace SqlServerStandIn
                     row("ColumnSize") = -1
                 Next
             End If
+            For Each i In _bits
+                table.Rows(i)("DataType") = GetType(Boolean)
+            Next
             Return table
         End Function
 
@@ -99,15 +107,23 @@ Namespace SqlServerStandIn
         End Function
 
         Public Overrides Function GetFieldType(ordinal As Integer) As Type
-            Return _inner.GetFieldType(ordinal)
+            Return If(_bits.Contains(ordinal), GetType(Boolean), _inner.GetFieldType(ordinal))
         End Function
 
         Public Overrides Function GetValue(ordinal As Integer) As Object
-            Return _inner.GetValue(ordinal)
+            Return AsBit(ordinal, _inner.GetValue(ordinal))
         End Function
 
         Public Overrides Function GetValues(values As Object()) As Integer
-            Return _inner.GetValues(values)
+            Dim n = _inner.GetValues(values)
+            For Each i In _bits.Where(Function(b) b < n)
+                values(i) = AsBit(i, values(i))
+            Next
+            Return n
+        End Function
+
+        Private Function AsBit(ordinal As Integer, v As Object) As Object
+            Return If(_bits.Contains(ordinal) AndAlso TypeOf v Is Long, CObj(CLng(v) <> 0), v)
         End Function
 
         Public Overrides Function IsDBNull(ordinal As Integer) As Boolean

@@ -91,6 +91,31 @@ Namespace SqlServerStandIn
             Return parts
         End Function
 
+        ''' <summary>Names of the result columns that SQL Server types bit: items of the first select list made only of
+        ''' CONVERT(bit, ...) values, alone or as every result of a CASE.</summary>
+        Public Shared Function BitColumns(sql As String) As HashSet(Of String)
+            Dim result As New HashSet(Of String)(StringComparer.OrdinalIgnoreCase)
+            Dim m = Regex.Match(sql, "^\s*select\s+(?:distinct\s+)?", Opt)
+            If Not m.Success OrElse Not sql.Contains("tsql_convert('bit'") Then Return result
+            Dim listEnd As New Regex("\G\s+from\b", Opt)
+            Dim depth = 0, start = m.Length
+            For i = m.Length To sql.Length
+                Dim atEnd = i = sql.Length OrElse (depth = 0 AndAlso listEnd.IsMatch(sql, i))
+                If atEnd OrElse (depth = 0 AndAlso sql(i) = ","c) Then
+                    Dim item = Regex.Match(sql.Substring(start, i - start), "^(.*?)\s+(?:as\s+)?(\w+)\s*$", Opt)
+                    Dim expr = Regex.Replace(item.Groups(1).Value, "\bwhen\b.*?\bthen\b", " ", Opt)
+                    If item.Success AndAlso expr.Contains("tsql_convert") AndAlso Regex.IsMatch(expr, "^(?:\s|\b(?:case|else|end)\b|tsql_convert\('bit',[^()]*\))*$", Opt) Then result.Add(item.Groups(2).Value)
+                    If atEnd Then Exit For
+                    start = i + 1
+                ElseIf sql(i) = "("c Then
+                    depth += 1
+                ElseIf sql(i) = ")"c Then
+                    depth -= 1
+                End If
+            Next
+            Return result
+        End Function
+
         ' ---- masking ----
 
         Private Function Mask(sql As String) As String
