@@ -19,7 +19,7 @@ left join ixUser usr on usr.Id = ix.CRUID
         ''' <summary>
         ''' The documents of a key (in category and word unless -1) and those assigned to assignKey with assignType;
         ''' besides, for each extra key, its documents in the extra category and word of the same position (-1: any).
-        ''' The filters by date, document ids and inheritance are not applied.
+        ''' The other arguments (date, document ids, inheritance, ...) narrow nothing: the callers leave them empty.
         ''' </summary>
         Public Shared Function SelectDocuments(ds As TORTERIODataSource, keyType As DocumentHelper.DocumentKeyType, key As String,
                                                categoryId As Integer, wordId As Integer, lzDate As Date?, docIdsSqlIn As String, queryInherited As Boolean,

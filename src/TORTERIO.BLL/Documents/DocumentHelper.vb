@@ -23,12 +23,15 @@ Namespace Global.TORTERIO.BLL.Documents
         End Enum
 
         ''' <summary>
-        ''' Saves a new document (with a thumbnail of a JPEG or PNG when it has none) and, when given, its assignment;
+        ''' Saves a new document (with a thumbnail of a JPEG or PNG that has none) and, when given, its assignment;
         ''' returns its id.
         ''' </summary>
         Public Shared Function AddDocument(doc As Document, ds As TORTERIODataSource, assign As DocumentAssign, userId As Integer) As Integer
             If doc.Thumbnail Is Nothing AndAlso doc.Data IsNot Nothing AndAlso (doc.MimeType = "image/jpeg" OrElse doc.MimeType = "image/png") Then
-                doc.Thumbnail = FMDocuments.CreateThumbnail(doc.Data, 400, 400)
+                Try
+                    doc.Thumbnail = FMDocuments.CreateThumbnail(doc.Data, 400, 400)
+                Catch ex As ImageMagick.MagickException ' not a readable image: saved without thumbnail
+                End Try
             End If
             ds.BeginTransaction()
             Try
