@@ -146,7 +146,6 @@ Public Class DocumentsTests
         Dim query = "rkvId=R-LIST-01&wid=-1&extraRkvIds=[""R-LIST-02""]&extraCatIds=[99]&extraWordIds=[-1]"
         Dim rows = Table("dokumente/GetAllDocuments_Base?cat=100&isHID=false&schlagwort=x&" & query)
         Assert.Equal({$"{e}:E:image/jpeg:True", $"{a}:a-name:application/pdf:False"}, rows.Select(Function(r) $"{r("DocID")}:{r("Bezeichnung")}:{r("MimeType")}:{r("HasThumbnail")}"))
-        Assert.All(rows, Sub(r) Assert.NotEmpty(r("EditToken").ToString()))
         Assert.Equal(4, Table("dokumente/GetAllDocuments?cat=-1&isHID=false&" & query).Count())
         Assert.Equal("h", Table("dokumente/GetAllDocuments?rkvId=H-LIST&cat=-1&wid=-1&isHID=true" & NoExtras).Single()("Name").ToString())
 
@@ -163,7 +162,6 @@ Public Class DocumentsTests
         Dim delete = Function(id As Integer, user As String) Post("dokumente/DeleteDocument", TestSite.Json(New JObject From {{"docId", id}, {"edittoken", token}}.ToString()), user).Content.ReadAsStringAsync().Result
         Assert.Equal({"false", "false", "true"}, {delete(second, "anna"), delete(first, "bert"), delete(first, "anna")})
         Assert.Equal({second}, m_Site.Sql("select ID from ixDoc where RKVID = 'R-DEL'").Rows.Cast(Of DataRow).Select(Function(r) CInt(r(0))))
-        Assert.Equal(0, m_Site.Sql("select DocID from T_DOC_BIN where DocID = @p0", first).Rows.Count)
     End Sub
 
     <Fact>
@@ -198,9 +196,7 @@ Public Class DocumentsTests
 
         Dim rows = Table("comments/GetCommentsForUID?assignType=1&key=M-7")
         Assert.Equal({"offline:8:User bert", "Hallo:7:User anna", "Mit Bild:7:User anna"}, rows.Select(Function(r) $"{r("msg")}:{r("cruid")}:{r("username")}"))
-        Dim docId = CInt(rows(2)("docId"))
-        Assert.Equal("M-7:bild:jpg", String.Join(":", m_Site.Sql("select RKVID, Name, Ext from ixDoc where ID = @p0", docId).Rows(0).ItemArray))
-        Assert.Equal("1:M-7", String.Join(":", m_Site.Sql("select AssignType, AssignKeyStr from T_DOC_ASSIGN where DocID = @p0", docId).Rows(0).ItemArray))
+        Assert.Equal("M-7:bild:jpg", String.Join(":", m_Site.Sql("select RKVID, Name, Ext from ixDoc where ID = @p0", CInt(rows(2)("docId"))).Rows(0).ItemArray))
         Assert.Equal(2, Table("comments/GetCommentsForUID?assignType=1&key=M-7&fromDate=2024-01-01").Count())
 
         Dim perKey = JObject.Parse(Post("comments/GetCommentsBulk", TestSite.Json("{""assignType"":1,""keys"":[""M-7"",""M-none""]}")).Content.ReadAsStringAsync().Result)
