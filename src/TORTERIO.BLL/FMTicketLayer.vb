@@ -16,7 +16,7 @@ Namespace Global.TORTERIO.BLL
         End Function
 
         Public Shared Function GetTicketByGUID(ds As TORTERIODataSource, ticketUID As Guid) As DataRow
-            Return ds.GetFirstRow("select * from ISH_DOX.OT_TICKETS where GUID = @uid", ds.GetNewParameter("@uid", ticketUID))
+            Return ds.GetFirstRow("select * from TORTERIO_DOX.OT_TICKETS where GUID = @uid", ds.GetNewParameter("@uid", ticketUID))
         End Function
 
         ''' <summary>
@@ -32,7 +32,7 @@ Namespace Global.TORTERIO.BLL
         Public Shared Function UploadDocument(ds As TORTERIODataSource, ticketId As Integer, bezeichnung As String, data As Byte(), userId As Integer, ticketUID As Guid, filename As String, schlagwort As String) As Integer
             ds.BeginTransaction()
             Try
-                ds.ExcecuteNonQuery("insert into ISH_DOX.OT_FILE_UPLOAD (TicketID, Bezeichnung, Filename, Datei, Schlagwort, CRUID, CRDAT) values (@ticket, @bez, @file, @data, @word, @uid, @now)",
+                ds.ExcecuteNonQuery("insert into TORTERIO_DOX.OT_FILE_UPLOAD (TicketID, Bezeichnung, Filename, Datei, Schlagwort, CRUID, CRDAT) values (@ticket, @bez, @file, @data, @word, @uid, @now)",
                                     ds.GetNewParameter("@ticket", ticketId), ds.GetNewParameter("@bez", bezeichnung), ds.GetNewParameter("@file", filename), ds.GetNewParameter("@data", data),
                                     ds.GetNewParameter("@word", schlagwort), ds.GetNewParameter("@uid", userId), ds.GetNewParameter("@now", Date.Now))
                 Dim id = CInt(ds.GetValue("select @@identity"))
@@ -49,7 +49,7 @@ Namespace Global.TORTERIO.BLL
             ''' A setting of the ticket type (OT_TICKET_SETTINGS), defaultValue when it has none.
             ''' </summary>
             Public Shared Function GetString(ds As TORTERIODataSource, ticketTypeUID As Guid, name As String, defaultValue As String) As String
-                Dim value = ds.GetValue("select VALUE from ISH_DOX.OT_TICKET_SETTINGS where TYPE_UID = @type and NAME = @name", ds.GetNewParameter("@type", ticketTypeUID), ds.GetNewParameter("@name", name))
+                Dim value = ds.GetValue("select VALUE from TORTERIO_DOX.OT_TICKET_SETTINGS where TYPE_UID = @type and NAME = @name", ds.GetNewParameter("@type", ticketTypeUID), ds.GetNewParameter("@name", name))
                 Return If(value Is Nothing OrElse IsDBNull(value), defaultValue, value.ToString())
             End Function
         End Class
