@@ -2,6 +2,7 @@
 ' schema table carries no key, unique, not-null or length information unless CommandBehavior.KeyInfo asks for it,
 ' as SqlClient's does; DataTable.Load would otherwise merge rows by a base table's key and refuse NULLs of outer joins.
 ' Text in the stand-in's date layout from an expression column (no declared type) comes back as DateTime.
+' Computed columns that SQL Server types bit (SqlRewriter.BitColumns) come back Boolean.
 
 Namespace SqlServerStandIn
 
@@ -10,10 +11,14 @@ Namespace SqlServerStandIn
 
         Private ReadOnly _inner As SqliteDataReader
         Private ReadOnly _keyInfo As Boolean
+        Private ReadOnly _bits As New HashSet(Of Integer)
 
-        Friend Sub New(inner As SqliteDataReader, behavior As CommandBehavior)
+        Friend Sub New(inner As SqliteDataReader, behavior As CommandBehavior, Optional bitColumns As ICollection(Of String) = Nothing)
             _inner = inner
             _keyInfo = behavior.HasFlag(CommandBehavior.KeyInfo)
+            For i = 0 To If(bitColumns Is Nothing OrElse inner.IsClosed, 0, inner.FieldCount) - 1
+                If bitColumns.Contains(inner.GetName(i)) Then _bits.Add(i)
+            Next
         End Sub
 
         Public Overrides Function GetSchemaTable() As DataTable
@@ -26,6 +31,9 @@ Namespace SqlServerStandIn
                     row("ColumnSize") = -1
                 Next
             End If
+            For Each i In _bits
+                table.Rows(i)("DataType") = GetType(Boolean)
+            Next
             Return table
         End Function
 
@@ -100,6 +108,7 @@ Namespace SqlServerStandIn
         End Function
 
         Public Overrides Function GetFieldType(ordinal As Integer) As Type
+            If _bits.Contains(ordinal) Then Return GetType(Boolean)
             Dim t = _inner.GetFieldType(ordinal)
             Return If(t Is GetType(String) AndAlso TypeOf GetValue(ordinal) Is Date, GetType(Date), t)
         End Function
@@ -109,6 +118,7 @@ Namespace SqlServerStandIn
         Public Overrides Function GetValue(ordinal As Integer) As Object
             Dim v = _inner.GetValue(ordinal)
             Dim d As Date
+            If _bits.Contains(ordinal) AndAlso TypeOf v Is Long Then Return CLng(v) <> 0
             If TypeOf v Is String AndAlso _inner.GetDataTypeName(ordinal) = "" AndAlso Date.TryParseExact(CStr(v), TSql.DateFormat, CultureInfo.InvariantCulture, DateTimeStyles.None, d) Then Return d
             Return v
         End Function

@@ -1,14 +1,5 @@
 -- The calendar feeds: orders (read by spATVToCalendar) and the event management's courses, course dates, their days,
 -- participants and participant statuses.
-CREATE TABLE ATV_Auftrag (
-    ID int IDENTITY(1,1) NOT NULL PRIMARY KEY,
-    Auftragsnummer nvarchar(50) NULL,
-    Kurztitel nvarchar(200) NULL,
-    Langtitel nvarchar(max) NULL,
-    Bereich int NULL,
-    Startdatum datetime NULL,
-    Endedatum datetime NULL
-);
 CREATE TABLE EM_Kurs (
     AutoID int IDENTITY(1,1) NOT NULL PRIMARY KEY,
     Kurzbez nvarchar(100) NULL
