@@ -15,6 +15,13 @@ Namespace Global.TORTERIO.PM.Runtime.ClientInterface
         Public Shared Sub CreateEventAbortExsisting(ds As TORTERIODataSource, bereich As String, subBereich As String, key As String, data As Object, userId As Integer)
             ds.ExcecuteNonQuery("update T_PM_EVENT set Status = @aborted where Bereich = @bereich and SubBereich = @sub and EventKey = @key and Status = @new",
                                 ds.GetNewParameter("@aborted", StatusAborted), ds.GetNewParameter("@bereich", bereich), ds.GetNewParameter("@sub", subBereich), ds.GetNewParameter("@key", key), ds.GetNewParameter("@new", StatusNew))
+            CreateEvent(ds, bereich, subBereich, key, data, userId)
+        End Sub
+
+        ''' <summary>
+        ''' Adds an event with its data as JSON.
+        ''' </summary>
+        Public Shared Sub CreateEvent(ds As TORTERIODataSource, bereich As String, subBereich As String, key As String, data As Object, userId As Integer)
             Dim iu As New BLL.InsertUpateManager(ds, "T_PM_EVENT")
             iu.AddDataParameter("Bereich", bereich)
             iu.AddDataParameter("SubBereich", subBereich)

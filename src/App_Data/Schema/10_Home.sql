@@ -55,6 +55,7 @@ CREATE TABLE fmsProjectWebPlan (
 CREATE TABLE rkv.T_ITEMS_AREA (
     ID int NOT NULL PRIMARY KEY,
     RKV_ID nvarchar(50) NULL,
+    RAUMBUCHNUMMER nvarchar(50) NULL,
     GEWERK_ID int NULL,
     DWG_NAME nvarchar(400) NOT NULL,
     ATTRIBUTES nvarchar(max) NULL,

@@ -119,6 +119,7 @@ CREATE TABLE T_PM_EVENT (
 CREATE TABLE ATV_Auftrag (
     ID int IDENTITY(1,1) NOT NULL PRIMARY KEY,
     Auftragsnummer nvarchar(50) NULL,
+    NummerIntern nvarchar(50) NULL,
     ParentID int NULL,
     Kurztitel nvarchar(200) NULL,
     Langtitel nvarchar(max) NULL,

@@ -5,10 +5,25 @@ SELECT p.ID, p.ParentId, p.Name, p.NameSort, p.RKV_KEY, wp.PLAN_ID, wp.PROJECT_I
 FROM fmsProject p INNER JOIN fmsProjectWebPlan wp ON wp.PROJECT_ID = p.ID OR wp.DWF_NAME = p.DWF;
 -- Rooms (areas) of drawings, their outline as OGC well-known binary; DWG_NAME is the drawing's full path.
 CREATE VIEW rkv.QRR_RAUM AS
-SELECT ID, RKV_ID, DWG_NAME FROM rkv.T_ITEMS_AREA WHERE END_DATE IS NULL;
+SELECT ID, RKV_ID, RAUMBUCHNUMMER, DWG_NAME FROM rkv.T_ITEMS_AREA WHERE END_DATE IS NULL;
+-- Defects with their orders and plan positions, one row per defect.
 CREATE TABLE qrr_ATV_Baumangel (
     MANGEL_UID uniqueidentifier NOT NULL PRIMARY KEY,
+    mangel_TEXT nvarchar(max) NULL,
+    mangel_ART_UID uniqueidentifier NULL,
+    mangel_DRINGLICHKEIT_UID uniqueidentifier NULL,
+    mangel_GEFAEHRDUNG_UID uniqueidentifier NULL,
+    mangel_GEWERK_UID uniqueidentifier NULL,
+    mangel_VISIBILITY_LEVEL int NULL,
+    mangel_BAUPROJEKT_ID int NULL,
+    mangel_CRUID int NULL,
+    mangel_CRDAT datetime NULL,
+    auftrag_Auftragsnummer nvarchar(50) NULL,
+    auftrag_NummerIntern nvarchar(50) NULL,
     auftrag_StatusNum int NULL,
+    auftrag_Endedatum datetime NULL,
+    auftrag_FIRMA_ID int NULL,
+    auftrag_FIRMA_NAME nvarchar(200) NULL,
     position_DWG_PATH nvarchar(400) NULL,
     position_DWG_NAME nvarchar(400) NULL,
     position_DWF_PATH nvarchar(400) NULL,
