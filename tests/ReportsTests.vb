@@ -1,0 +1,107 @@
+Imports System.IO.Compression
+Imports Newtonsoft.Json.Linq
+
+''' <summary>
+''' Reports (baudoku/, web/, doxWI/): report tree and names, defect lists and reports, delivery note and order reports,
+''' SAP release of defects, and the branches of every report (rights, no data, process manager, template folder).
+''' </summary>
+Public Class ReportsTests
+    Implements IClassFixture(Of TestSite)
+
+    Private Const M1 As String = "11111111-0000-0000-0000-000000000001"
+    Private Const M2 As String = "11111111-0000-0000-0000-000000000002"
+    Private Const M3 As String = "11111111-0000-0000-0000-000000000003"
+    Private Const NoData As String = "<html><body><h1>Der Bericht enth&auml;lt keine Daten, bitte &uuml;berpr&uuml;fen Sie die Filtereinstellungen!</h1></body></html>"
+    Private ReadOnly m_Site As TestSite
+
+    Public Sub New(site As TestSite)
+        m_Site = site
+        If site.Sql("select Id from ixUser where Id = 7").Rows.Count > 0 Then Return
+        site.AddUser(7, "anna")
+        site.AddUser(8, "bert")
+        site.AddUser(9, "carl")
+        site.Sql("insert into T_FM_SEC_POLICY values (7, 'Baudokumentation', null, 1, 1, 100), (7, 'FMSBaum', null, 1, 0, 100), (7, 'Lieferscheine', null, 1, 0, 100),
+            (7, 'DOX-APP-WI', null, 1, 0, 100), (7, 'Auftragsverwaltung', null, 1, 0, 100), (9, 'Baudokumentation', null, 1, 0, 100)")
+        site.Sql("insert into T_telvz_vwMitarbeiterErw values ('P7', 'anna@example.org')")
+        site.Sql("insert into fmsProject (ID, ParentId, Name, RKV_KEY) values (1, 0, 'Root', ''), (2, 1, 'Lieg A', '100000'), (3, 2, 'EG', '100000-001-EG'), (4, 1, 'Lieg B', '200000')")
+        site.Sql("insert into fmsProjectWebPlan (PROJECT_ID, DWF_NAME) values (3, 'C:\plans\eg.dwf')")
+        site.Sql("insert into qrr_ATV_Baumangel (MANGEL_UID, mangel_TEXT, auftrag_Auftragsnummer, auftrag_NummerIntern, auftrag_StatusNum, position_DWF_PATH, position_DWF_NAME, mangel_CRDAT) values
+            (@p0, 'Riss in Wand', 'M-1', '', 10360, 'C:\plans', 'eg.dwf', '2024-01-05 10:00:00'), (@p1, 'Fliese lose', 'M-2', 'SAP-2', 10360, 'C:\plans', 'eg.dwf', '2024-02-05 10:00:00'),
+            (@p2, 'Tür klemmt', 'M-3', 'SAP-3', 10100, 'C:\plans', 'og.dwf', '2024-02-06 10:00:00')", M1, M2, M3)
+        site.Sql("insert into T_FM_BAUDOKU_MANGEL values (@p0, 'Riss in Wand', 'Nordseite', 'R-1'); insert into ATV_Auftrag_Zuw_Typed values (5, @p0);
+            insert into T_FM_BAUDOKU_POSITION (MANGEL_UID, DWF_PATH, DWF_NAME) values (@p0, 'C:\plans', 'eg.dwf')", M1)
+        site.Sql("insert into ATV_Auftrag (ID, Auftragsnummer, NummerIntern, Endedatum) values (5, 'M-1', 'I-1', '2024-03-31 00:00:00')")
+        site.Sql("insert into T_OBJEKT values ('100000', '001', 'Haus 1'); insert into rkv.T_ITEMS_AREA (ID, RKV_ID, RAUMBUCHNUMMER, DWG_NAME) values (1, 'R-1', 'RB-007', 'x.dwg')")
+        site.Sql("insert into T_FM_BAUPROJEKT values (1, 'Neubau Nord'), (2, 'Anbau'); insert into T_FM_DIGITALE_BAUSTELLE values (1, 'DIGIBA-77'); insert into Q_BA_Ausgabe values (5, 'BA-5', 'Heizung')")
+        site.Sql("insert into TORTERIO_DOX.PIDX (UID, HID, NAME) values (@p0, '100000_P1', 'Pumpe 1'), (@p1, '100000_P2', 'Pumpe 2')", Guid.NewGuid(), Guid.NewGuid())
+        site.Sql("insert into Q_LFV_UNIVERSUM values ('L-1', 1, '2024-04-02', 'Stk', 'Schrauben', 12.5, 'Kunde A', 'Wien', 'Bau GmbH', 'R-9', 'A-3'),
+            ('L-1', 2, '2024-04-02', 'm', 'Kabel', 3, 'Kunde A', 'Wien', 'Bau GmbH', 'R-9', 'A-3'), ('L-2', 1, '2024-04-03', 'Stk', 'Dübel', 100, 'Kunde B', 'Graz', 'X', 'R-10', 'A-4')")
+        Dim reports = Path.Combine(site.Root, "Reports")
+        Directory.CreateDirectory(Path.Combine(reports, "Baudoku"))
+        For Each name In {"pinliste.xlsx", "lfv.xlsx", "lfv.docx", "mangel.docx", "ATV_BA_Ausgabe.rdlc", "ATV_Standard.rdlx"}
+            File.WriteAllText(Path.Combine(reports, name), "<Report/>")
+        Next
+        File.WriteAllText(Path.Combine(reports, "Baudoku", "baudoku_Mitteilung.rdlc"), Template("MitteilungsberichtMangel",
+            "select auftrag_Auftragsnummer, mangel_TEXT from qrr_ATV_Baumangel where @MangelUids is null or MANGEL_UID in (select * from dbo.spSplitString(@MangelUids, ';'))"))
+        File.WriteAllText(Path.Combine(reports, "DOX-APP-WI_Anlagenschild.rdlc"), Template("Anlagen", "select HID, NAME from ISH_DOX.PIDX where HID in (select * from dbo.spSplitString(@selectedHids, ';'))"))
+    End Sub
+
+    Private Shared Function Template(dataSet As String, query As String) As String
+        Return $"<Report xmlns=""http://schemas.microsoft.com/sqlserver/reporting/2008/01/reportdefinition""><DataSets><DataSet Name=""{dataSet}""><Query><CommandText>{query}</CommandText></Query></DataSet></DataSets></Report>"
+    End Function
+
+    Private Function Fetch(url As String, Optional user As String = "anna") As HttpResponseMessage
+        Return m_Site.Send(HttpMethod.Get, "api/" & url, Nothing, m_Site.SignIn(user))
+    End Function
+
+    Private Function Post(url As String, json As String, Optional user As String = "anna") As HttpResponseMessage
+        Return m_Site.Send(HttpMethod.Post, "api/" & url, TestSite.Json(json), m_Site.SignIn(user))
+    End Function
+
+    Private Shared Function Text(response As HttpResponseMessage) As String
+        Return response.Content.ReadAsStringAsync().Result
+    End Function
+
+    Private Shared Function Param(json As String) As String
+        Return Uri.EscapeDataString(json)
+    End Function
+
+    ''' <summary>The file name, and the text of a .docx body or the first .xlsx sheet, or the PDF.</summary>
+    Private Shared Function Document(response As HttpResponseMessage) As String
+        Assert.Equal(HttpStatusCode.OK, response.StatusCode)
+        Dim name = response.Content.Headers.ContentDisposition.FileName.Trim(""""c)
+        If name.EndsWith(".pdf") Then Return name & " " & Text(response)
+        Using zip As New ZipArchive(New MemoryStream(response.Content.ReadAsByteArrayAsync().Result)), r As New StreamReader(zip.GetEntry(If(name.EndsWith(".docx"), "word/document.xml", "xl/worksheets/sheet1.xml")).Open())
+            Return name & " " & r.ReadToEnd()
+        End Using
+    End Function
+
+    Private Function PMEvents() As String()
+        Return m_Site.Sql("select Bereich, SubBereich, EventKey, Data from T_PM_EVENT order by ID").Rows.Cast(Of DataRow).Select(Function(r) String.Join("|", r.ItemArray)).ToArray()
+    End Function
+
+    Private Sub WithPMReports(action As Action)
+        m_Site.SetConfig("RKVView_PMReports", "true")
+        m_Site.Sql("delete from T_PM_EVENT")
+        Try
+            action()
+        Finally
+            m_Site.SetConfig("RKVView_PMReports", "false")
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub GetReportProjectTree_CutsTheTreeToTheProjectsBranchUnlessTheWholeTreeIsConfigured()
+        Dim tree = Function() JObject.Parse(Text(Fetch("baudoku/GetReportProjectTree?projectId=3")))
+        Assert.Equal("Lieg A", tree()("name").ToString())
+        Assert.Equal({"EG"}, tree()("childnodes").Select(Function(n) n("name").ToString()))
+        m_Site.SetConfig("Baudoku_ReportShowWholeFMSBaum", "true")
+        Assert.Equal({"Lieg A", "Lieg B"}, tree()("childnodes").Select(Function(n) n("name").ToString()))
+        m_Site.SetConfig("Baudoku_ReportShowWholeFMSBaum", "false")
+    End Sub
+
+    <Fact>
+    Public Sub GetBaudokuReportNames_ListsTheBaudokuTemplatesWithTheirFolder()
+        Assert.Equal("[{""Key"":""Baudoku/baudoku_Mitteilung"",""Text"":""Mitteilung""}]", Text(Fetch("baudoku/GetBaudokuReportNames")))
+    End Sub
+End Class
