@@ -104,4 +104,23 @@ Public Class ReportsTests
     Public Sub GetBaudokuReportNames_ListsTheBaudokuTemplatesWithTheirFolder()
         Assert.Equal("[{""Key"":""Baudoku/baudoku_Mitteilung"",""Text"":""Mitteilung""}]", Text(Fetch("baudoku/GetBaudokuReportNames")))
     End Sub
+
+    <Fact>
+    Public Sub GetMitteilungsberichtPINListe_GivesOneRowPerDefectOfTheFiltersOrTheRowsWithTheSearchText_AndNeedsReadRight()
+        Dim numbers = Function(query As String) JObject.Parse(Text(Fetch("baudoku/GetMitteilungsberichtPINListe?reportParam=" & Param(query))))("table").Select(Function(r) r("mangelnummer").ToString()).ToArray()
+        Assert.Equal({"M-1", "M-2"}, numbers("{""projectId"":[3]}"))
+        Assert.Equal({"M-2"}, numbers("{""projectId"":[3],""vonDatum"":""2024-02-01""}"))
+        Assert.Equal({"M-2", "M-3"}, numbers("{""searchString"":""SAP-""}"))
+        Assert.Equal({"M-3"}, numbers("{""nummerIntern"":""3"",""atvStatus"":[10100]}"))
+        Assert.Equal(HttpStatusCode.Unauthorized, Fetch("baudoku/GetMitteilungsberichtPINListe?reportParam={}", "bert").StatusCode)
+    End Sub
+
+    <Fact>
+    Public Sub GetMitteilungsberichtExcelListe_GivesThePinListWithFloorObjectRoomAndDueDate()
+        Dim sheet = Document(Fetch("baudoku/GetMitteilungsberichtExcelListe?reportParam=" & Param($"{{""mangelUIDs"":[""{M1}""]}}")))
+        Assert.StartsWith("GetPinListe.xlsx ", sheet)
+        For Each value In {"M-1", "Riss in Wand", "Nordseite", "I-1", ">EG<", "Haus 1", "RB-007", "31.03.2024"}
+            Assert.Contains(value, sheet)
+        Next
+    End Sub
 End Class
