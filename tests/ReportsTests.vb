@@ -123,4 +123,25 @@ Public Class ReportsTests
             Assert.Contains(value, sheet)
         Next
     End Sub
+
+    <Fact>
+    Public Sub GetMitteilungsbericht_RendersTheTemplatesQueryWithTheDefectFilters()
+        Dim pdf = Document(Fetch("baudoku/GetMitteilungsbericht?reportParams=" & Param($"{{""projectId"":[3],""reportName"":""Baudoku/baudoku_Mitteilung"",""mangelUIDs"":[""{M2}""]}}")))
+        Assert.StartsWith("baudoku_Mitteilung.pdf %PDF-1.4", pdf)
+        Assert.Contains("(M-2   Fliese lose) '", pdf)
+        Assert.DoesNotContain("M-1", pdf)
+    End Sub
+
+    <Fact>
+    Public Sub GetMitteilungsberichtFromList_GivesTheProcessManagerTheConstructionProjectsAndTheDigitalSitesKey()
+        WithPMReports(Sub()
+                          Dim query = Param($"{{""projectId"":[3],""reportName"":""Baudoku/baudoku_Mitteilung"",""mangelUIDs"":[""{M2}"",""{M2}""],""bauprojektFilterIDs"":[1,2]}}")
+                          Assert.Equal("{""success"":true}", Text(Fetch("baudoku/GetMitteilungsberichtFromList?reportParams=" & query)))
+                          Dim ev = PMEvents().Single().Split({"|"c}, 4)
+                          Assert.Equal({"Report", "Baudoku", "baudoku_Mitteilung"}, ev.Take(3))
+                          Dim data = JObject.Parse(ev(3))
+                          Assert.Equal({"DIGIBA-77", "900", "anna@example.org", "Anbau, Neubau Nord", "100000-001-EG", M2},
+                                       {data("DocKey"), data("DocCat"), data("Email"), data("ReportParameters")("BauProjNames"), data("RkvID"), data("SqlParameters")("@MangelUids")}.Select(Function(t) t.ToString()))
+                      End Sub)
+    End Sub
 End Class
