@@ -144,4 +144,29 @@ Public Class ReportsTests
                                        {data("DocKey"), data("DocCat"), data("Email"), data("ReportParameters")("BauProjNames"), data("RkvID"), data("SqlParameters")("@MangelUids")}.Select(Function(t) t.ToString()))
                       End Sub)
     End Sub
+
+    <Fact>
+    Public Sub GetBaudokuReport_FillsAWordTemplateWithTheDefectsAsText()
+        Dim doc = Document(Post("web/GetBaudokuReport", "{""templateName"":""mangel.docx""}"))
+        Assert.StartsWith("GetBaudokuReport.docx ", doc)
+        Assert.Contains("Riss in Wand", doc)
+        Assert.Contains("05.01.2024", doc)
+    End Sub
+
+    <Fact>
+    Public Sub GetLieferscheinUniversum_NamesTheSheetAfterTheCustomers_OrAnswersNoDataWithoutRows()
+        Dim sheet = Document(Post("web/GetLieferscheinUniversum", "{""scheinnr"":""L-1;L-2"",""templateName"":""lfv.xlsx""}"))
+        Assert.StartsWith("Kunde A_Kunde B.xlsx ", sheet)
+        Assert.Contains("<c><v>12.5</v></c>", sheet)
+        Assert.Equal(NoData, Text(Post("web/GetLieferscheinUniversum", "{""scheinnr"":""L-7"",""templateName"":""lfv.xlsx""}")))
+    End Sub
+
+    <Fact>
+    Public Sub GetLieferscheinUniversumKunde_GivesTheCustomersColumnsUnderTheirNames()
+        Dim doc = Document(Post("web/GetLieferscheinUniversumKunde", "{""scheinnr"":[""L-1""],""templateName"":""lfv.docx""}"))
+        Assert.StartsWith("Kunde A.docx ", doc)
+        Assert.Contains(String.Join(vbTab, {"Kunde", "Ort", "AuftragVon", "ScheinNR", "RechnungNr", "Datum", "PosNR", "Verrechenbar_Anzahl", "Einheit", "Beschreibung", "AngebotNr"}), doc)
+        Assert.Contains(String.Join(vbTab, {"Kunde A", "Wien", "Bau GmbH", "L-1", "R-9", "02.04.2024", "2"}), doc)
+        Assert.DoesNotContain("Kunde B", doc)
+    End Sub
 End Class
