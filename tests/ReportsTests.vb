@@ -169,4 +169,18 @@ Public Class ReportsTests
         Assert.Contains(String.Join(vbTab, {"Kunde A", "Wien", "Bau GmbH", "L-1", "R-9", "02.04.2024", "2"}), doc)
         Assert.DoesNotContain("Kunde B", doc)
     End Sub
+
+    <Fact>
+    Public Sub PostFreigebenMangel_RaisesTheSapEventOfTheDefectsKindOrSaysWhyNot()
+        m_Site.Sql("delete from T_PM_EVENT")
+        Dim release = Function(uids As String) JObject.Parse(Text(Fetch("baudoku/PostFreigebenMangel?mangelUIDs=" & uids)))("errorTxt").ToString()
+        Assert.Equal("{""success"":true,""errorTxt"":""""}", Text(Fetch("baudoku/PostFreigebenMangel?mangelUIDs=" & M1)))
+        Assert.Equal("", release(M2))
+        Assert.Equal({"Baudokumentation|MangelSAPExport_AL|7|""" & M1 & """", "Baudokumentation|MangelSAPExport_GW|7|""" & M2 & """"}, PMEvents())
+        Assert.Equal("Die Pins sind, für die Übertragungsart, nicht eindeutig." & vbCrLf, release(M1 & "," & M2))
+        Assert.Equal("Folgende Pins können nicht freigegeben werden: " & vbCrLf & "M-3", release(M2 & "," & M3))
+        Assert.Equal("Es wurden keine Pins gefunden.", release(Guid.NewGuid().ToString()))
+        Assert.Equal("Es wurden keine Pins angegeben.", release("[]"))
+        Assert.Equal(2, PMEvents().Length)
+    End Sub
 End Class
