@@ -183,4 +183,35 @@ Public Class ReportsTests
         Assert.Equal("Es wurden keine Pins angegeben.", release("[]"))
         Assert.Equal(2, PMEvents().Length)
     End Sub
+
+    <Fact>
+    Public Sub GetAnlagenschild_RendersTheSelectedAssetsThroughTheTemplatesQuery()
+        Dim pdf = Document(Post("doxWI/GetAnlagenschild", "{""hids"":[""100000_P2""]}"))
+        Assert.StartsWith("Anlagenschild.pdf ", pdf)
+        Assert.Contains("(100000_P2   Pumpe 2) '", pdf)
+        Assert.DoesNotContain("Pumpe 1", pdf)
+    End Sub
+
+    <Fact>
+    Public Sub GetBaBericht_IsNamedAfterTheOrderNumber()
+        Dim pdf = Document(Post("baudoku/GetBaBericht", "{""atvIds"":[""5""]}"))
+        Assert.StartsWith("BA-5.pdf ", pdf)
+        Assert.Contains("(5   BA-5   Heizung) '", pdf)
+    End Sub
+
+    <Fact>
+    Public Sub GetWebConfigForAuftragBerichtButton_GivesTheSetting()
+        Assert.Equal("false", Text(Post("baudoku/GetWebConfigForAuftragBerichtButton", "{}")))
+        m_Site.SetConfig("RKVView_AuftragShowBerichtButton", "true")
+        Assert.Equal("true", Text(Post("baudoku/GetWebConfigForAuftragBerichtButton", "{}")))
+    End Sub
+
+    <Fact>
+    Public Sub RdlxTest_HasNoDataOfItsOwn_SoOnlyTheProcessManagerTakesIt()
+        Assert.Equal(NoData, Text(Post("baudoku/RdlxTest", "{}")))
+        WithPMReports(Sub()
+                          Assert.Equal("{""success"":true}", Text(Post("baudoku/RdlxTest", "{}")))
+                          Assert.StartsWith("Report||ATV_Standard|{", PMEvents().Single())
+                      End Sub)
+    End Sub
 End Class
