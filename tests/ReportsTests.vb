@@ -214,4 +214,16 @@ Public Class ReportsTests
                           Assert.StartsWith("Report||ATV_Standard|{", PMEvents().Single())
                       End Sub)
     End Sub
+
+    <Fact>
+    Public Sub GetBericht_RefusesWithoutReadRight_ATemplateFolderOutsideReports_AndProcessManagerReportsWithoutEmail()
+        Assert.Equal(HttpStatusCode.Unauthorized, Post("baudoku/GetBaBericht", "{""atvIds"":[""5""]}", "bert").StatusCode)
+        Dim outside = Param("{""projectId"":[3],""reportName"":""../../x"",""mangelUIDs"":[]}")
+        Assert.Equal(HttpStatusCode.BadRequest, Fetch("baudoku/GetMitteilungsbericht?reportParams=" & outside).StatusCode)
+        WithPMReports(Sub()
+                          Dim query = Param($"{{""projectId"":[3],""reportName"":""Baudoku/baudoku_Mitteilung"",""mangelUIDs"":[""{M1}""]}}")
+                          Assert.Equal("{""success"":false,""type"":1}", Text(Fetch("baudoku/GetMitteilungsbericht?reportParams=" & query, "carl")))
+                          Assert.Empty(PMEvents())
+                      End Sub)
+    End Sub
 End Class
