@@ -22,7 +22,7 @@ Namespace Global.TORTERIO.BLL.Report
                     End If
                 Next
             End If
-            param.Extension = {".pdf", ".docx", ".xlsx"}(param.ReportFormat)
+            param.Extension = {".pdf", ".docx", ".xlsx"}(param.ReportFormat) ' in the order of ReportFormats
             param.Bytes = Global.ReportingStandIn.ReportRenderer.Render(template, data, param.ReportParameters, param.Extension)
         End Sub
 
