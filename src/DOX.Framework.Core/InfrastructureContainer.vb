@@ -29,6 +29,26 @@ inner join TORTERIO_DOX.SEC_ASSIGN usergroup on usergroup.XID = 1 and usergroup.
         Public ReadOnly Property Name As String
         Public ReadOnly Property SecurityProvider As ApplicationSpaceSecurity
 
+        ''' <summary>
+        ''' The symbol representation the app space's elements are drawn in on plans.
+        ''' </summary>
+        Public Property RepresentationId As Guid
+
+        Private m_ObjectTypes As Dictionary(Of Guid, ObjectType)
+
+        ''' <summary>
+        ''' The object types of the app space (TORTERIO_DOX.TYPES), by TYPE_UID.
+        ''' </summary>
+        Public ReadOnly Property ObjectTypes As Dictionary(Of Guid, ObjectType)
+            Get
+                If m_ObjectTypes Is Nothing Then
+                    m_ObjectTypes = m_DataSource.RunQuery("select TYPE_UID, NAME, TABLENAME from TORTERIO_DOX.TYPES where APPSPACE_UID = @id", m_DataSource.GetNewParameter("@id", Id)).
+                        Rows.Cast(Of DataRow).ToDictionary(Function(r) CType(r("TYPE_UID"), Guid), Function(r) New ObjectType(r))
+                End If
+                Return m_ObjectTypes
+            End Get
+        End Property
+
         Public Sub New(ds As TORTERIODataSource, row As DataRow)
             m_DataSource = ds
             Id = CType(row("APPSPACE_UID"), Guid)

@@ -32,6 +32,13 @@ Namespace Global.TORTERIO.BLL
             Return m_DataSource.ExcecuteNonQuery($"insert into {m_Table} ({String.Join(", ", m_Columns)}) values ({String.Join(", ", names)})", m_Params.ToArray)
         End Function
 
+        ''' <summary>
+        ''' The highest value of a column of the table (the id the last insert got).
+        ''' </summary>
+        Public Function SelectMaxId(column As String) As Integer
+            Return CInt(m_DataSource.GetValue($"select max({column}) from {m_Table}"))
+        End Function
+
         Public Function PerformUpdate() As Integer
             Dim sets = m_Columns.Select(Function(c, i) $"{c} = @p{i}")
             Return m_DataSource.ExcecuteNonQuery($"update {m_Table} set {String.Join(", ", sets)} where {String.Join(" and ", m_Where)}", m_Params.ToArray)

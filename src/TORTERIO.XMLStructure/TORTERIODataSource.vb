@@ -4,7 +4,8 @@ Imports System.Data.Common
 Namespace Global.TORTERIO.XMLStructure
     ''' <summary>
     ''' The product's database, through the ADO.NET provider named with the connection string "TORTERIO" in web.config.
-    ''' A transaction keeps one connection open until it is committed or rolled back.
+    ''' A transaction keeps one connection open until it is committed or rolled back; one begun inside it joins it (the
+    ''' outermost commit commits, a rollback rolls the whole back).
     ''' </summary>
     Public Class TORTERIODataSource
         Public Const ConnectionStringName As String = "TORTERIO"
@@ -13,6 +14,7 @@ Namespace Global.TORTERIO.XMLStructure
         Private ReadOnly m_ConnectionString As String
         Private m_Connection As DbConnection
         Private m_Transaction As DbTransaction
+        Private m_Depth As Integer
 
         Public Sub New()
             Dim settings = ConfigurationManager.ConnectionStrings(ConnectionStringName)
@@ -68,21 +70,28 @@ Namespace Global.TORTERIO.XMLStructure
         End Function
 
         Public Sub BeginTransaction()
+            m_Depth += 1
+            If m_Depth > 1 Then Return
             m_Connection = OpenConnection()
             m_Transaction = m_Connection.BeginTransaction()
         End Sub
 
         Public Sub CommitTransaction()
+            If m_Transaction Is Nothing Then Return
+            m_Depth -= 1
+            If m_Depth > 0 Then Return
             m_Transaction.Commit()
             EndTransaction()
         End Sub
 
         Public Sub RollbackTransaction()
+            If m_Transaction Is Nothing Then Return
             m_Transaction.Rollback()
             EndTransaction()
         End Sub
 
         Private Sub EndTransaction()
+            m_Depth = 0
             m_Connection.Dispose()
             m_Transaction = Nothing
             m_Connection = Nothing

@@ -1,0 +1,15 @@
+Namespace Global.TORTERIO.TORTERIOGeometrics
+    Partial Public Class TORTERIOPoint
+        ''' <summary>
+        ''' The height (of a placed element: above its storey).
+        ''' </summary>
+        Public Property Z As Double
+        Public Property Rotation As Double
+
+        Public Sub New(x As Double, y As Double, z As Double, Optional rotation As Double = 0)
+            Me.New(x, y)
+            Me.Z = z
+            Me.Rotation = rotation
+        End Sub
+    End Class
+End Namespace
