@@ -12,16 +12,26 @@ CREATE TABLE T_FM_MODUL_TEXT (
     Text nvarchar(max) NOT NULL,
     PRIMARY KEY (Modul, Name)
 );
+-- StatusNum / StatusMitMangel: the status an order of the area gets when closed / closed with a defect.
 CREATE TABLE ATV_Bereich (
     ID int NOT NULL PRIMARY KEY,
     NAME nvarchar(200) NOT NULL,
-    ProvidedName nvarchar(200) NOT NULL
+    ProvidedName nvarchar(200) NOT NULL,
+    StatusNum int NULL,
+    StatusMitMangel int NULL
 );
+-- DOX elements: STATE 10 = active; REF_TEMPLATE_UID: the template element it was made from.
 CREATE TABLE TORTERIO_DOX.PIDX (
     UID uniqueidentifier NOT NULL PRIMARY KEY,
     HID nvarchar(400) NOT NULL,
     NAME nvarchar(400) NULL,
-    COMMENT nvarchar(max) NULL
+    COMMENT nvarchar(max) NULL,
+    TYPE_UID uniqueidentifier NULL,
+    STATE int NOT NULL DEFAULT 10,
+    REF_TEMPLATE_UID uniqueidentifier NULL,
+    RKV_ID nvarchar(50) NULL,
+    SERIALNR nvarchar(100) NULL,
+    SERIALNR2 nvarchar(100) NULL
 );
 CREATE TABLE T_BU_INVENTAR (
     ID int NOT NULL PRIMARY KEY,
@@ -59,6 +69,8 @@ CREATE TABLE rkv.T_ITEMS_AREA (
     DWG_NAME nvarchar(400) NOT NULL,
     ATTRIBUTES nvarchar(max) NULL,
     GEOM_BIN varbinary(max) NULL,
+    NUTZUNG nvarchar(200) NULL,
+    TUERSNR nvarchar(50) NULL,
     END_DATE datetime NULL
 );
 -- Geometry shown on web plans: GEOM_TYPE A = polygon, P = point.

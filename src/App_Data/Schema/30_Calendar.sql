@@ -7,7 +7,13 @@ CREATE TABLE ATV_Auftrag (
     Langtitel nvarchar(max) NULL,
     Bereich int NULL,
     Startdatum datetime NULL,
-    Endedatum datetime NULL
+    Endedatum datetime NULL,
+    ParentID int NULL,
+    Bemerkung nvarchar(max) NULL,
+    TechBemerkung nvarchar(max) NULL,
+    StatusNum int NULL,
+    chuid int NULL,
+    chdat datetime NULL
 );
 CREATE TABLE EM_Kurs (
     AutoID int IDENTITY(1,1) NOT NULL PRIMARY KEY,
