@@ -72,4 +72,90 @@ Public Class DoxTests
         Assert.Equal({"5", "5", "WK Nord", "12345 Stadt Weg 1", ""}, {pump("x"), pump("y"), pump("AdditionlData")("Wirtschaftskoerper"), pump("AdditionlData")("Adresse"), pump("raumID")}.Select(Function(v) v.ToString()))
         Assert.Single(result(layer.ToString()))
     End Sub
+    <Fact>
+    Public Sub FullName_OfTheHid_Or204()
+        m_Site.Sql("insert into TORTERIO_DOX.PIDX_FULLNAMES values (@p0, 'EG / Pumpe', 2)", P1)
+        Assert.Equal("EG / Pumpe", Read("dox/GetPIDXFullName?hid=" & P1)("FULLNAME").ToString())
+        Assert.Equal(HttpStatusCode.NoContent, Call_("dox/GetPIDXFullName?hid=X").StatusCode)
+    End Sub
+
+    <Fact>
+    Public Sub Buttons_ActiveAssignmentsOfTheHidInTheRange_PendingFirst_WithTheClosedOrder()
+        Dim range = Guid.NewGuid().ToString()
+        m_Site.Sql("insert into TORTERIO_DOX.MT_ASSIGN (ASSIGN_UID, PIDX_UID, NAME, MA_RANGES_IDS) values (@p0, @p3, 'Wartung', null), (@p1, @p3, 'Prüfung', @p4), (@p2, @p3, 'Alt', null)",
+                   Guid.NewGuid(), Guid.NewGuid(), Guid.NewGuid(), E1, range)
+        m_Site.Sql("insert into TORTERIO_DOX.OT_MT_ASSIGN_DEACT select PIDX_UID, ASSIGN_UID from TORTERIO_DOX.MT_ASSIGN where NAME = 'Alt'")
+        m_Site.Sql("insert into TORTERIO_DOX.MT_INSTANCES (ASSIGN_UID, PIDX_HID, ATV_AUFTRAGSNUMMER, STATE, CRUID, CRDAT) select ASSIGN_UID, @p0, 'A-1', 0, 70, '2024-01-01' from TORTERIO_DOX.MT_ASSIGN where NAME = 'Prüfung'", P1)
+        m_Site.Sql("insert into ATV_Status (StatusNum, ClosedState) values (90, 1); insert into ATV_Auftrag (Auftragsnummer, StatusNum, chuid, chdat) values ('A-1', 90, 70, '2024-03-05 08:30:00')")
+        Dim all = Read("dox/GetButtonsForHID?hid=" & P1 & "&range=" & Guid.Empty.ToString())("table")
+        Assert.Equal({"Prüfung:1", "Wartung:0"}, all.Select(Function(b) b("NAME").ToString() & ":" & b("ATV_IS_CLOSED").ToString()))
+        Assert.Equal("Der Auftrag A-1 wurde am 05.03.2024 08:30:00 von User dox auf einen abgeschlossenen Status gesetzt.", all(0)("ATV_INFO_TEXT").ToString())
+        Assert.Equal("Prüfung", Read($"dox/GetButtonsForHID?hid={P1}&range={range}")("table").Single()("NAME").ToString())
+        Assert.Equal("Wartung", Read($"dox/GetButtonsForHID?hid={P1}&range=00000000-0000-0000-0000-000000009999")("table").Single()("NAME").ToString())
+    End Sub
+
+    <Fact>
+    Public Sub Details_FixedFieldsConvertedAndLinked_DynamicFieldsWhenSet_403ForHidsOfNoAppSpace()
+        m_Site.Sql("insert into TORTERIO_DOX.TYPE_TABLE_FIELDS values ('OT_WI_COMMON', 'GeraeteVerantwortlicher_PNR', 'Verantwortlich', 'TORTERIO.BLL.PersonNameConverter')")
+        m_Site.Sql("insert into TORTERIO_DOX.PIDX_ASSIGN_TYPES values ('00000000-0000-0000-0004-000000000001', 'HID2ROOM'); insert into TORTERIO_DOX.PIDX_ASSIGNS values ('00000000-0000-0000-0004-000000000001', @p0, @p1)", P1, R1)
+        m_Site.SetConfig("RKVView_WebURL", "https://fm/")
+        Dim details = Read($"dox/GetDetailsForHID?hid={P1}@1")
+        Assert.Equal({"Pumpe", "S1", "P-7", "Grundfos", "Anna Alt", New Date(2020, 5, 4).ToShortDateString(), "Büro (0.01)", "https://fm/PlanView?project=1&selectId=" & R1, "https://fm/PlanView?project=2&selectId=" & P1},
+                     {"NAME", "SERIALNR", "PRUEFNUMMER", "Hersteller", "GeraeteVerantwortlicher_PNR", "Inbetriebname", "HID2ROOM", "HID2ROOM_LINK", "VERORTUNG_LINK"}.Select(Function(k) details("data")(k).ToString()))
+        Assert.Equal("Prüf- und Wartungsnummer", details("display")("PRUEFNUMMER").ToString())
+        Assert.Null(details("data")("HID"))
+        Assert.Equal("{}", details("docs").ToString())
+        m_Site.SetConfig("DOX_GetDetailsForHID_Dynamic", "true")
+        Assert.Equal(P1, Read("dox/GetDetailsForHID?hid=" & P1)("data")("HID").ToString())
+        m_Site.SetConfig("DOX_GetDetailsForHID_Dynamic", "false")
+        Assert.Equal(HttpStatusCode.Forbidden, Call_("dox/GetDetailsForHID?hid=LG02-GB01-EG01-P2").StatusCode)
+    End Sub
+
+    <Fact>
+    Public Sub SetAtvAbgeschlossen_AddsTheCommentAndSetsTheAreasClosedState_FalseWithoutOrder()
+        m_Site.Sql("insert into ATV_Bereich values (2, 'Wartung', 'Wartung', 80, 85); insert into ATV_Auftrag (ID, Auftragsnummer, Bereich, TechBemerkung) values (50, 'A-50', 2, 'alt')")
+        m_Site.Sql("insert into ATV_Auftrag_Zuw values (50, 'MTID', '5')")
+        Assert.Equal("true", Read("dox/SetAtvAbgeschlossen", body:="{""insId"":5,""kommentar"":""erledigt"",""hasMangel"":true}").ToString().ToLower())
+        Dim order = m_Site.Sql("select TechBemerkung, StatusNum, chuid from ATV_Auftrag where ID = 50").Rows(0)
+        Assert.Equal({"alt" & vbCrLf & "erledigt", "85", "70"}, order.ItemArray.Select(Function(v) v.ToString()))
+        Assert.Equal("false", Read("dox/SetAtvAbgeschlossen", body:="{""insId"":6,""kommentar"":"""",""hasMangel"":false}").ToString().ToLower())
+    End Sub
+
+    <Fact>
+    Public Sub Maintenance_RangesWithAllAndNone_ClosingOnlyWithoutOrder_AndTheOrdersPositions()
+        Dim assign = Guid.NewGuid()
+        m_Site.Sql("insert into TORTERIO_DOX.MT_RANGES values (@p0, 'Halle')", Guid.NewGuid())
+        Dim ranges = Read("dox/GetWartungsRanges")("table")
+        Assert.Equal({"Alle anzeigen", "Ohne Bereichszuweisung", "Halle"}, ranges.Select(Function(r) r("NAME").ToString()))
+        Assert.Equal("00000000-0000-0000-0000-000000009999", ranges(1)("ID").ToString())
+        Assert.Equal("true", Read("dox/GetDoAbschliessenWartung?assignUID=" & assign.ToString()).ToString().ToLower())
+        m_Site.Sql("insert into ATV_Auftrag_Zuw values (60, 'MTASSIGNUID', @p0); insert into ATV_Auftrag (ID, Auftragsnummer, Kurztitel, ParentID) values (61, 'A-61', 'Filter', 60)", assign)
+        m_Site.Sql("insert into ATV_Einheit values (1, 'h'); insert into ATV_Aufwand_Typ values (1, 'Arbeit'); insert into ATV_Aufwand (AuftragID, EinheitID, Typ) values (61, 1, 1)")
+        Assert.Equal("false", Read("dox/GetDoAbschliessenWartung?assignUID=" & assign.ToString()).ToString().ToLower())
+        Dim position = Read("dox/GetWartungsAuftragsPositionen?assignUID=" & assign.ToString())("table").Single()
+        Assert.Equal({"A-61", "Filter", "h", "Arbeit"}, {"Auftragsnummer", "Kurztitel", "Einheit", "Typbezeichnung"}.Select(Function(k) position(k).ToString()))
+    End Sub
+
+    <Fact>
+    Public Sub Anlagen_PositionsOfAssignedElementsOnly()
+        Assert.Equal({P1}, Read("dox/GetAnlagen?viewInfoJSON=x")("table").Select(Function(r) r("HID").ToString()))
+    End Sub
+
+    <Fact>
+    Public Sub InventarListe_ScanStatusByRoom_RoomsWithoutPropertyRightDropOut()
+        Dim scan = Guid.NewGuid()
+        m_Site.Sql("insert into TORTERIO_DOX.OT_INVENTAR (UID, HID, Inventarnummer) values (@p0, 'LG01-GB01-EG01-I1', 'INV-1'), (@p1, 'LG01-GB01-EG01-I2', 'INV-2'), (@p2, 'LG02-GB01-EG01-I3', 'INV-3')", I1, Guid.NewGuid(), Guid.NewGuid())
+        m_Site.Sql("insert into TORTERIO_DOX.PIDX_ASSIGNS values ('BA1843A6-66B5-42FA-B232-005B224181C7', 'LG01-GB01-EG01-I1', @p0), ('BA1843A6-66B5-42FA-B232-005B224181C7', 'LG01-GB01-EG01-I2', @p0),
+            ('BA1843A6-66B5-42FA-B232-005B224181C7', 'LG02-GB01-EG01-I3', 'LG02-GB01-EG01-R9')", R1)
+        m_Site.Sql("insert into TORTERIO_DOX.PIDX_SCANS values (@p0, 'LG01-GB01-EG01-I1', @p1); insert into T_FM_SEC_POLICY values (70, 'Liegenschaftsmanagement', 'LG01-G', 1, 0, 200)", scan, R1)
+        Dim list = Read($"dox/GetInventarListe?standort={R1}&scanUID={scan}")("table")
+        Assert.Equal({"INV-1:2", "INV-2:0"}, list.Select(Function(r) r("Inventarnummer").ToString() & ":" & r("ScanStatus").ToString()).OrderBy(Function(x) x))
+    End Sub
+
+    <Fact>
+    Public Sub TuerSNR_FirstRoomOfTheDoorNumberTheUserMayReadInInventories()
+        Assert.Equal("""""", Call_("dox/GetTuerSNR?tuersnr=0.01").Content.ReadAsStringAsync().Result)
+        m_Site.Sql("insert into T_FM_SEC_POLICY values (70, 'Inventarmanagement', 'LG02', 1, 0, 200)")
+        Assert.Equal("LG02-GB01-EG01-R9", Read("dox/GetTuerSNR?tuersnr=0.01").ToString())
+    End Sub
 End Class

@@ -1,7 +1,8 @@
 ' Stand-in for SQL Server (SQLite-backed): the data reader. It passes the SQLite reader through, except that its
 ' schema table carries no key, unique, not-null or length information unless CommandBehavior.KeyInfo asks for it,
 ' as SqlClient's does; DataTable.Load would otherwise merge rows by a base table's key and refuse NULLs of outer joins.
-' Text in the stand-in's date layout from an expression column (no declared type) comes back as DateTime.
+' Text in the stand-in's date layout from an expression column (no declared type) comes back as DateTime, an integer
+' that fits as Int32 (SQL Server types integer expressions such as isnull(intColumn, -1) or count(*) int).
 
 Namespace SqlServerStandIn
 
@@ -101,15 +102,17 @@ Namespace SqlServerStandIn
 
         Public Overrides Function GetFieldType(ordinal As Integer) As Type
             Dim t = _inner.GetFieldType(ordinal)
+            If t Is GetType(Long) AndAlso _inner.GetDataTypeName(ordinal) = "" Then Return GetType(Integer)
             Return If(t Is GetType(String) AndAlso TypeOf GetValue(ordinal) Is Date, GetType(Date), t)
         End Function
 
         ''' <summary>The value; text in the stand-in's date layout from a column without declared type (an expression such
-        ''' as isnull(a.CRDAT, b.CRDAT)) is a DateTime, as SQL Server gives it.</summary>
+        ''' as isnull(a.CRDAT, b.CRDAT)) is a DateTime, an integer Int32, as SQL Server gives them.</summary>
         Public Overrides Function GetValue(ordinal As Integer) As Object
             Dim v = _inner.GetValue(ordinal)
             Dim d As Date
             If TypeOf v Is String AndAlso _inner.GetDataTypeName(ordinal) = "" AndAlso Date.TryParseExact(CStr(v), TSql.DateFormat, CultureInfo.InvariantCulture, DateTimeStyles.None, d) Then Return d
+            If TypeOf v Is Long AndAlso _inner.GetDataTypeName(ordinal) = "" AndAlso CLng(v) >= Integer.MinValue AndAlso CLng(v) <= Integer.MaxValue Then Return CInt(v)
             Return v
         End Function
 
