@@ -158,4 +158,73 @@ Public Class DoxTests
         m_Site.Sql("insert into T_FM_SEC_POLICY values (70, 'Inventarmanagement', 'LG02', 1, 0, 200)")
         Assert.Equal("LG02-GB01-EG01-R9", Read("dox/GetTuerSNR?tuersnr=0.01").ToString())
     End Sub
+    Private Function AddInventory(comment As String, userId As Integer) As Guid
+        Dim id = Guid.NewGuid()
+        m_Site.Sql("insert into TORTERIO_DOX.PIDX_INVENTORY_HEADER (INVENTORY_UID, APPSPACE_UID, STATE, COMMENT, CRUID, CRDAT) values (@p0, @p1, 10, @p2, @p3, '2024-01-01')", id, Inv, comment, userId)
+        Return id
+    End Function
+
+    <Fact>
+    Public Sub Inventory_OwnListed_CheckedOutUploadedAndClosed_ChangesWrittenIntoTheElement()
+        Dim inventory = AddInventory("Haus A", 70), element = Guid.NewGuid()
+        AddInventory("Fremd", 71)
+        m_Site.Sql("insert into TORTERIO_DOX.PIDX_INVENTORY_ELEMENTS (INVENTORY_ELEMENT_UID, INVENTORY_UID, PIDX_UID, CRUID, CRDAT) values (@p0, @p1, @p2, 70, '2024-01-01')", element, inventory, I1)
+        Dim listed = Read("dox/GetAvailableInventuren")("table").Select(Function(r) r("COMMENT").ToString())
+        Assert.Contains("Haus A", listed)
+        Assert.DoesNotContain("Fremd", listed)
+        Assert.Equal("{""logView"":true,""editInvs"":true,""createKurz"":true}", Read("dox/GetInventurViews").ToString(Newtonsoft.Json.Formatting.None))
+        Dim checkout = Read("dox/GetInventurCheckout?invUID=" & inventory.ToString())
+        Dim checkoutId = checkout("checkoutId").Value(Of Integer)
+        Assert.Equal("Stuhl", checkout("data")("pidx_inventory_elements")(0)("PIDX_NAME").ToString())
+        Assert.True(Read("dox/GetInventarCheckInPossible?checkoutId=" & checkoutId).Value(Of Boolean))
+        Assert.Equal("User dox", Read("dox/GetInventurCheckedOutUsers?invUID=" & inventory.ToString())("table").Single()("Name").ToString())
+        Dim change = $"{{""inventory_element_uid"":""{element}"",""key"":""pidx:name"",""row_id"":""{Guid.NewGuid()}"",""value"":""Sessel"",""value_date"":""2024-02-01T10:00:00"",""isChange"":true}}"
+        Assert.Equal("Erfolg!", Read("dox/UploadInventarChanges", body:=$"{{""checkoutId"":{checkoutId},""changes"":[{change}]}}").ToString())
+        Dim log = Read("dox/GetInventurLog")
+        Assert.False(log("isAdmin").Value(Of Boolean))
+        Assert.NotEqual(JTokenType.Null, log("logs").Single(Function(l) l("INVENTORY_UID").ToString() = inventory.ToString())("End_Date").Type)
+        Assert.True(Read("dox/CloseInventur?invUID=" & inventory.ToString()).Value(Of Boolean))
+        Assert.Equal("Sessel", m_Site.Sql("select NAME from TORTERIO_DOX.PIDX where UID = @p0", I1).Rows(0)(0))
+        Assert.Equal(20, CInt(m_Site.Sql("select STATE from TORTERIO_DOX.PIDX_INVENTORY_HEADER where INVENTORY_UID = @p0", inventory).Rows(0)(0)))
+    End Sub
+
+    <Fact>
+    Public Sub Inventory_EachRefusedWithoutTheAppSpacesCommands()
+        Dim inventory = AddInventory("Gesperrt", 71).ToString()
+        Assert.Equal(HttpStatusCode.NoContent, Call_("dox/GetAvailableInventuren", "fremd").StatusCode)
+        Assert.Equal("{""logView"":false,""editInvs"":false,""createKurz"":false}", Read("dox/GetInventurViews", "fremd").ToString(Newtonsoft.Json.Formatting.None))
+        Assert.Equal("{}", Read("dox/GetInventurLog", "fremd").ToString())
+        Assert.Equal("{}", Read("dox/GetInventarAuswahlDaten", "fremd").ToString())
+        Assert.Equal(-1, Read("dox/GetInventurCheckout?invUID=" & inventory, "fremd")("checkoutId").Value(Of Integer))
+        Assert.False(Read("dox/CloseInventur?invUID=" & inventory, "fremd").Value(Of Boolean))
+        Assert.False(Read("dox/CancelInventur?invUID=" & inventory, "fremd").Value(Of Boolean))
+        Assert.Equal(HttpStatusCode.InternalServerError, Call_("dox/GetInventurCheckedOutUsers?invUID=" & inventory, "fremd").StatusCode)
+        Assert.Equal(HttpStatusCode.InternalServerError, Call_("dox/UploadInventarChanges", "fremd", "{""checkoutId"":1,""changes"":[]}").StatusCode)
+        Assert.Equal(HttpStatusCode.InternalServerError, Call_("dox/UploadKurzInventur", "fremd", "{""header"":{},""elements"":[],""data"":[]}").StatusCode)
+        Assert.Equal(10, CInt(m_Site.Sql("select STATE from TORTERIO_DOX.PIDX_INVENTORY_HEADER where INVENTORY_UID = @p0", inventory).Rows(0)(0)))
+    End Sub
+
+    <Fact>
+    Public Sub ShortInventoryUploadedClosed_InventoryCancelled_CheckoutCancelled_DefaultsKept_ChoicesListed()
+        Dim kurz = Guid.NewGuid(), element = Guid.NewGuid()
+        Dim body = $"{{""header"":{{""inventory_uid"":""{kurz}"",""comment"":""Kurz"",""date_beginn"":""2024-03-01T00:00:00""}},""elements"":[{{""inventory_element_uid"":""{element}"",""inventory_uid"":""{kurz}"",""crdat"":""2024-03-01T00:00:00"",""scanned_date"":""20240301120000""}}],""data"":[]}}"
+        Assert.Equal("Erfolg!", Read("dox/UploadKurzInventur", body:=body).ToString())
+        Assert.Equal("20 " & Inv, String.Join(" ", m_Site.Sql("select STATE, APPSPACE_UID from TORTERIO_DOX.PIDX_INVENTORY_HEADER where INVENTORY_UID = @p0", kurz).Rows(0).ItemArray))
+        Assert.Equal(New Date(2024, 3, 1, 12, 0, 0), m_Site.Sql("select SCANNED_DATE from TORTERIO_DOX.PIDX_INVENTORY_ELEMENTS where INVENTORY_ELEMENT_UID = @p0", element).Rows(0)(0))
+        Dim cancelled = AddInventory("Abbruch", 70)
+        Assert.True(Read("dox/CancelInventur?invUID=" & cancelled.ToString()).Value(Of Boolean))
+        Assert.Equal(30, CInt(m_Site.Sql("select STATE from TORTERIO_DOX.PIDX_INVENTORY_HEADER where INVENTORY_UID = @p0", cancelled).Rows(0)(0)))
+        m_Site.Sql("insert into TORTERIO_DOX.PIDX_INVENTORY_CHECKOUT (INVENTORY_UID, UID, DATE_CHECKOUT) values (@p0, 70, '2024-01-01')", cancelled)
+        Dim checkoutId = CInt(m_Site.Sql("select max(AutoID) from TORTERIO_DOX.PIDX_INVENTORY_CHECKOUT").Rows(0)(0))
+        Assert.True(Read("dox/CancelInventarCheckout?checkoutId=" & checkoutId).Value(Of Boolean))
+        Assert.False(Read("dox/CancelInventarCheckout?checkoutId=0").Value(Of Boolean))
+        Assert.False(Read("dox/GetInventarCheckInPossible?checkoutId=" & checkoutId).Value(Of Boolean))
+        Assert.True(Read("dox/SetInventarDefaults?kostenstelle=K1&raumzuweisung=" & R1 & "&standort=S&overwrite=false").Value(Of Boolean))
+        Assert.Equal("{""kostenstelle"":""K1"",""raumzuweisung"":""" & R1 & """,""standort"":""S"",""overwrite"":false}", Read("dox/GetInventarDefaults").ToString(Newtonsoft.Json.Formatting.None))
+        m_Site.Sql("insert into T_KOSTEN values ('K1', 'Bau', '2999-01-01'), ('K0', 'Alt', '2000-01-01')")
+        Dim choices = Read("dox/GetInventarAuswahlDaten")
+        Assert.Equal({"", "K1 - Bau"}, choices("t_kosten").Select(Function(k) k("NAME").ToString()))
+        Assert.Equal({"@INV-PUMPE"}, choices("pidx_inv_templates").Select(Function(k) k("HID").ToString()))
+        Assert.Contains(R1, choices("qrr_raum").Select(Function(k) k("RKV_ID").ToString()))
+    End Sub
 End Class
