@@ -14,6 +14,7 @@ Public Class DoxTests
     Private Const I1 As String = "e1000000-0000-0000-0000-000000000005"
     Private Const P1 As String = "LG01-GB01-EG01-P1"
     Private Const R1 As String = "LG01-GB01-EG01-R001"
+    Private Const Stuhl As String = "LG01-GB01-EG01-I1"
     Private Const View As String = "{""pixelWidth"":0.5,""viewWidth"":100,""viewHeight"":80,""centerX"":5,""centerY"":5}"
     Private Const Doku As String = "doku360Info=%7B%7D"
     Private ReadOnly m_Site As TestSite
@@ -226,5 +227,81 @@ Public Class DoxTests
         Assert.Equal({"", "K1 - Bau"}, choices("t_kosten").Select(Function(k) k("NAME").ToString()))
         Assert.Equal({"@INV-PUMPE"}, choices("pidx_inv_templates").Select(Function(k) k("HID").ToString()))
         Assert.Contains(R1, choices("qrr_raum").Select(Function(k) k("RKV_ID").ToString()))
+    End Sub
+    <Fact>
+    Public Sub StockTaking_QuantitiesEnteredThenChanged_FilteredByEntry_ClosedHeadersHidden_NothingWithoutRight()
+        Dim header = Guid.NewGuid(), item = Guid.NewGuid()
+        m_Site.Sql("insert into T_FM_SEC_POLICY values (70, 'InventarmanagementLagerInventur', null, 1, 1, 200)")
+        m_Site.Sql("insert into DI.API_In_PVA_FINVHeader values (@p0, 'I-1', '2024-02-01', 10); insert into DI.API_In_PVA_FINVItem values (@p1, @p0, 'M1', ' 5 '), (@p2, @p0, 'M2', '3')", header, item, Guid.NewGuid())
+        Assert.True(Read("dox/GetLagerInventurRechte").Value(Of Boolean))
+        Assert.True(Read("dox/GetShowLagerinventur").Value(Of Boolean))
+        Assert.Equal({"I-1"}, Read("dox/GetLagerInventurHeader?showClosed=false")("table").Select(Function(h) h("IBLNR").ToString()))
+        Assert.Equal(1, Read($"dox/SaveLagerInventurMenge?itemUID={item}&menge=4.5").Value(Of Integer))
+        Assert.Equal(1, Read($"dox/SaveLagerInventurMenge?itemUID={item}&menge=6.5").Value(Of Integer))
+        Dim entered = Read($"dox/GetLagerInventurDaten?headerUID={header}&filterEingegebene=true")("table").Single()
+        Assert.Equal({"M1", "6.5", "5"}, {"MATNR", "ERFMG_NEU", "ERFMG"}.Select(Function(k) entered(k).ToString()))
+        Assert.Equal({"M2"}, Read($"dox/GetLagerInventurDaten?headerUID={header}&filterEingegebene=false")("table").Select(Function(r) r("MATNR").ToString()))
+        Assert.Equal(2, Read($"dox/GetLagerInventurDaten?headerUID={header}")("table").Count())
+        Assert.Equal(1, Read("dox/CloseLagerinventur?headerUID=" & header.ToString()).Value(Of Integer))
+        Assert.Empty(Read("dox/GetLagerInventurHeader?showClosed=false")("table"))
+        Assert.Single(Read("dox/GetLagerInventurHeader?showClosed=true")("table"))
+        Assert.False(Read("dox/GetShowLagerinventur", "fremd").Value(Of Boolean))
+        Assert.Equal(HttpStatusCode.NoContent, Call_("dox/GetLagerInventurHeader?showClosed=true", "fremd").StatusCode)
+        Assert.Equal(HttpStatusCode.InternalServerError, Call_($"dox/SaveLagerInventurMenge?itemUID={item}&menge=1", "fremd").StatusCode)
+    End Sub
+
+    <Fact>
+    Public Sub StartMaintain_AddsAPendingInstanceOnAnAssignedHid_NotASecond_NotOnOthers()
+        Dim assign = Guid.NewGuid()
+        m_Site.Sql("insert into TORTERIO_DOX.MT_ASSIGN (ASSIGN_UID, PIDX_UID, NAME) values (@p0, @p1, 'Start')", assign, I1)
+        Dim start = Function(hid As String) Call_($"doxWI/StartMaintain?pidxHID={hid}&assignUid={assign}&dateRemind=2024-05-01&dateMaintain=2024-06-01")
+        Dim insId = CInt(start(Stuhl).Content.ReadAsStringAsync().Result)
+        Dim instance = m_Site.Sql("select PIDX_HID, STATE, SOURCE, CRUID, DATE_MAINTAIN from TORTERIO_DOX.MT_INSTANCES where INS_ID = @p0", insId).Rows(0)
+        Assert.Equal({Stuhl, "0", "MAN", "70", New Date(2024, 6, 1).ToString()}, instance.ItemArray.Select(Function(v) v.ToString()))
+        Assert.Equal(HttpStatusCode.NoContent, start(Stuhl).StatusCode)
+        Assert.Equal(HttpStatusCode.NoContent, start("LG02-GB01-EG01-P2").StatusCode)
+        Assert.Equal(insId, Read($"dox/GetButtonsForHID?hid={Stuhl}&range=" & Guid.Empty.ToString())("table").Single()("INS_ID").Value(Of Integer))
+    End Sub
+
+    Private Const Laptop As String = "LG01-GB01-EG01-C1"
+    Private Const Batch As String = "ba000000-0000-0000-0000-000000000001"
+
+    Private Sub AddDevice()
+        If m_Site.Sql("select id from TORTERIO_DOX.OT_IT_Geraete_Bestaetigung_Log").Rows.Count > 0 Then Return
+        Dim uid = Guid.NewGuid()
+        m_Site.Sql("insert into TORTERIO_DOX.PIDX (UID, HID, NAME, SERIALNR) values (@p0, @p1, 'Laptop', 'SN9'); insert into TORTERIO_DOX.OT_IT_KOMPONENTE (UID, HID, Abteilung) values (@p0, @p1, 'IT')", uid, Laptop)
+        m_Site.Sql("insert into TORTERIO_DOX.OT_IT_Geraete_Bestaetigung_Log (pidx_hid, batchid, bestaetigt_von_pnr, bestaetigt_status, CRDAT) values (@p0, @p1, 'P70', 0, '2024-01-01'), (@p0, null, 'P70', 1, '2023-01-01')", Laptop, Batch)
+        m_Site.Sql("insert into TORTERIO_DOX.OT_IT_Geraete_Bestaetigung_Massenaussendung_Log values (@p0, '2024-01-02', '<p><Abteilungen>IT</Abteilungen><Personalbereich>B1</Personalbereich><Personalteilbereich>T1</Personalteilbereich></p>')", Batch)
+        m_Site.Sql("insert into T_telvz_vwMitarbeiterErw values ('P70', 'anna@fm.de', null, '0170'); insert into T_FM_SEC_POLICY values (70, 'DOXInventar_GeräteBestätigung', null, 1, 1, 50)")
+    End Sub
+
+    <Fact>
+    Public Sub GeraeteWeb_OfTheUserOrTheWebLinksPerson_CheckedByTheConfiguredProcedure_ExpiredPersonsFlagged()
+        AddDevice()
+        Dim token = Function(pnr As String) m_Site.Sql("select UID from T_FMS_Person where PNR = @p0", pnr).Rows(0)(0).ToString()
+        Dim devices = Function(url As String, user As String) Read("doxInv/GeraeteWeb" & url, user)("table")
+        Assert.Equal({"Laptop:" & Batch & ":0"}, devices("", "dox").Select(Function(d) d("NAME").ToString() & ":" & d("batchid").ToString() & ":" & d("bestaetigt_status").ToString()))
+        Assert.Equal("Laptop", devices($"?userToken={token("P70")}&batchId={Batch}", Nothing).Single()("NAME").ToString())
+        Assert.Equal(HttpStatusCode.NoContent, Call_("doxInv/GeraeteWeb", Nothing).StatusCode)
+        Assert.True(devices($"?userToken={token("P71")}&batchId={Batch}", "dox").Single()("Expired").Value(Of Boolean))
+        m_Site.SetConfig("DOXInv_WinAuthProcedure", "dbo.spDOXInv_WinAuth")
+        Assert.Equal("Laptop", devices("", "dox").Single()("NAME").ToString())
+        Assert.Equal(HttpStatusCode.NoContent, Call_($"doxInv/GeraeteWeb?userToken={token("P70")}&batchId={Batch}", Nothing).StatusCode)
+        m_Site.SetConfig("DOXInv_WinAuthProcedure", "")
+    End Sub
+
+    <Fact>
+    Public Sub DeviceConfirmation_ConfirmedByUserOrLink_InHistory_ListsForAdminsOnly_MailingsAndPersonInfo()
+        AddDevice()
+        Assert.False(Read($"doxInv/ConfirmGeraetWeb?batchId={Batch}&device_status=2&hid={Laptop}", Nothing).Value(Of Boolean))
+        Assert.True(Read($"doxInv/ConfirmGeraetWeb?batchId={Batch}&device_status=2&hid={Laptop}").Value(Of Boolean))
+        Dim history = Read("doxInv/GetDeviceHistory?hid=" & Laptop, Nothing)("table")
+        Assert.Equal({"2:Anna Alt:Laptop", "1:Anna Alt:Laptop"}, history.Select(Function(h) h("bestaetigt_status").ToString() & ":" & h("IDENT").ToString() & ":" & h("NAME").ToString()))
+        Assert.NotEqual("", history(0)("Bestaetigt_am_formatted").ToString())
+        Dim device = Read("doxInv/GetIndividualDevices")("table").Single()
+        Assert.Equal({"Laptop", "Anna Alt", "IT", "2", Batch}, {"NAME", "IDENT", "Abteilung", "bestaetigt_status", "batchid"}.Select(Function(k) device(k).ToString()))
+        Assert.Equal(HttpStatusCode.Forbidden, Call_("doxInv/GetIndividualDevices", "fremd").StatusCode)
+        Assert.Equal({"Alle", "02.01.2024 - ITB1T1"}, Read("doxInv/GetComponentConfirmationBroadcast")("table").Select(Function(b) b("beschr").ToString()))
+        Assert.Equal("anna@fm.de", Read("doxInv/PersonenInformation?pnr=P70")("table").Single()("Email").ToString())
     End Sub
 End Class

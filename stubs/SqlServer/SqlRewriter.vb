@@ -32,7 +32,8 @@ Namespace SqlServerStandIn
             AddressOf CreateTable,
             RegexRule("^\s*create\s+(unique\s+)?index\s+(\w+)\s+on\s+(\w+)\.", "CREATE $1INDEX $3.$2 ON "),
             AddressOf SchemaFunctions,
-            AddressOf Plus
+            AddressOf Plus,
+            AddressOf ColumnNames
         }
 
         ''' <summary>SQLite reserved words that need quotes when a [bracketed] name uses them.</summary>
@@ -260,6 +261,31 @@ Namespace SqlServerStandIn
         Private Shared Function SchemaFunctions(sql As String, rw As SqlRewriter) As String
             If rw._conn Is Nothing Then Return sql
             Return Regex.Replace(sql, "(?<!\b(?:into|table)\s+)\b(\w+)\.(\w+)(?=\s*\()", Function(m) If(rw._conn.Schemas.ContainsKey(m.Groups(1).Value), m.Groups(2).Value, m.Value), Opt)
+        End Function
+
+        ''' <summary>Each plain column of the outer select list named as the list writes it (a.NAME AS "NAME"): SQL Server
+        ''' names the result column so, SQLite after the table's column.</summary>
+        Private Shared Function ColumnNames(sql As String, rw As SqlRewriter) As String
+            Dim m = Regex.Match(sql, "^\s*select\s+(?:distinct\s+)?", Opt)
+            If Not m.Success Then Return sql
+            Dim listEnd As New Regex("\G\s+from\b", Opt)
+            Dim bounds As New List(Of Integer) From {m.Length}
+            Dim depth = 0
+            For i = m.Length To sql.Length
+                If i = sql.Length OrElse (depth = 0 AndAlso listEnd.IsMatch(sql, i)) Then
+                    bounds.Add(i + 1)
+                    Exit For
+                End If
+                If sql(i) = "("c Then depth += 1
+                If sql(i) = ")"c Then depth -= 1
+                If depth = 0 AndAlso sql(i) = ","c Then bounds.Add(i + 1)
+            Next
+            For k = bounds.Count - 2 To 0 Step -1
+                Dim itemEnd = bounds(k + 1) - 1
+                Dim col = Regex.Match(sql.Substring(bounds(k), itemEnd - bounds(k)), "^\s*(?:\w+\.)?(""?)(\w+)\1\s*$")
+                If col.Success Then sql = sql.Substring(0, itemEnd) & " AS """ & col.Groups(2).Value & """" & sql.Substring(itemEnd)
+            Next
+            Return sql
         End Function
 
         ''' <summary>a + b to a || b where an operand is a string: a literal, a string function, a string column or string parameter.</summary>

@@ -161,7 +161,7 @@ SELECT chk.AutoID, chk.INVENTORY_UID, h.COMMENT, chk.UID AS UserID, u.Name AS Us
 FROM TORTERIO_DOX.PIDX_INVENTORY_CHECKOUT chk
 INNER JOIN TORTERIO_DOX.PIDX_INVENTORY_HEADER h ON h.INVENTORY_UID = chk.INVENTORY_UID
 LEFT JOIN dbo.ixUser u ON u.Id = chk.UID;
--- Device confirmations: per device (HID) and mailing (batchid) the person asked (PNR, ';'-terminated) and the answer;
+-- Device confirmations: per device (HID) and mailing (batchid) the person asked (PNR) and the answer;
 -- the mass mailings with their parameters (XML: Abteilungen, Personalbereich, Personalteilbereich).
 CREATE TABLE TORTERIO_DOX.OT_IT_Geraete_Bestaetigung_Log (
     id int IDENTITY(1,1) NOT NULL PRIMARY KEY,
