@@ -125,7 +125,12 @@ CREATE TABLE ATV_Auftrag (
     Langtitel nvarchar(max) NULL,
     Bereich int NULL,
     Startdatum datetime NULL,
-    Endedatum datetime NULL
+    Endedatum datetime NULL,
+    Bemerkung nvarchar(max) NULL,
+    TechBemerkung nvarchar(max) NULL,
+    StatusNum int NULL,
+    chuid int NULL,
+    chdat datetime NULL
 );
 CREATE TABLE T_PM_DOC_AUFTRAG (
     ID int NOT NULL PRIMARY KEY,

@@ -12,6 +12,7 @@ Namespace Global.TORTERIO.BLL.Documents
         Public Enum DocumentKeyType
             RKV = 0
             HID = 1
+            Hid_Key = 1
             ObjektDoc = 2
         End Enum
 
