@@ -22,7 +22,7 @@ Public Class ReportsTests
         site.AddUser(9, "carl")
         site.Sql("insert into T_FM_SEC_POLICY values (7, 'Baudokumentation', null, 1, 1, 100), (7, 'FMSBaum', null, 1, 0, 100), (7, 'Lieferscheine', null, 1, 0, 100),
             (7, 'DOX-APP-WI', null, 1, 0, 100), (7, 'Auftragsverwaltung', null, 1, 0, 100), (9, 'Baudokumentation', null, 1, 0, 100)")
-        site.Sql("insert into T_telvz_vwMitarbeiterErw values ('P7', 'anna@example.org')")
+        site.Sql("insert into T_telvz_vwMitarbeiterErw (Id, Email) values ('P7', 'anna@example.org')")
         site.Sql("insert into fmsProject (ID, ParentId, Name, RKV_KEY) values (1, 0, 'Root', ''), (2, 1, 'Lieg A', '100000'), (3, 2, 'EG', '100000-001-EG'), (4, 1, 'Lieg B', '200000')")
         site.Sql("insert into fmsProjectWebPlan (PROJECT_ID, DWF_NAME) values (3, 'C:\plans\eg.dwf')")
         site.Sql("insert into qrr_ATV_Baumangel (MANGEL_UID, mangel_TEXT, auftrag_Auftragsnummer, auftrag_NummerIntern, auftrag_StatusNum, position_DWF_PATH, position_DWF_NAME, mangel_CRDAT) values
@@ -31,7 +31,7 @@ Public Class ReportsTests
         site.Sql("insert into T_FM_BAUDOKU_MANGEL values (@p0, 'Riss in Wand', 'Nordseite', 'R-1'); insert into ATV_Auftrag_Zuw_Typed values (5, @p0);
             insert into T_FM_BAUDOKU_POSITION (MANGEL_UID, DWF_PATH, DWF_NAME) values (@p0, 'C:\plans', 'eg.dwf')", M1)
         site.Sql("insert into ATV_Auftrag (ID, Auftragsnummer, NummerIntern, Endedatum) values (5, 'M-1', 'I-1', '2024-03-31 00:00:00')")
-        site.Sql("insert into T_OBJEKT values ('100000', '001', 'Haus 1'); insert into rkv.T_ITEMS_AREA (ID, RKV_ID, RAUMBUCHNUMMER, DWG_NAME) values (1, 'R-1', 'RB-007', 'x.dwg')")
+        site.Sql("insert into T_OBJEKT (LIEGID, OBJID, Bez) values ('100000', '001', 'Haus 1'); insert into rkv.T_ITEMS_AREA (ID, RKV_ID, RAUMBUCHNUMMER, DWG_NAME) values (1, 'R-1', 'RB-007', 'x.dwg')")
         site.Sql("insert into T_FM_BAUPROJEKT values (1, 'Neubau Nord'), (2, 'Anbau'); insert into T_FM_DIGITALE_BAUSTELLE values (1, 'DIGIBA-77'); insert into Q_BA_Ausgabe values (5, 'BA-5', 'Heizung')")
         site.Sql("insert into TORTERIO_DOX.PIDX (UID, HID, NAME) values (@p0, '100000_P1', 'Pumpe 1'), (@p1, '100000_P2', 'Pumpe 2')", Guid.NewGuid(), Guid.NewGuid())
         site.Sql("insert into Q_LFV_UNIVERSUM values ('L-1', 1, '2024-04-02', 'Stk', 'Schrauben', 12.5, 'Kunde A', 'Wien', 'Bau GmbH', 'R-9', 'A-3'),

@@ -211,9 +211,11 @@ CREATE TABLE T_LIEGENSCHAFT (
     Hausnr nvarchar(20) NULL
 );
 CREATE TABLE T_OBJEKT (
-    OBJID nvarchar(50) NOT NULL PRIMARY KEY,
     LIEGID nvarchar(50) NOT NULL,
-    NAME nvarchar(200) NULL
+    OBJID nvarchar(50) NOT NULL,
+    Bez nvarchar(200) NULL,
+    NAME nvarchar(200) NULL,
+    PRIMARY KEY (LIEGID, OBJID)
 );
 CREATE TABLE T_KOSTEN (
     ID nvarchar(50) NOT NULL PRIMARY KEY,

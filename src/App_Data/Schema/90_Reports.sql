@@ -12,17 +12,7 @@ CREATE TABLE ATV_Auftrag_Zuw_Typed (
     ASSIGN_VALUE_UID uniqueidentifier NULL
 );
 -- Objects (buildings) of a property: LIEGID = the first six characters of an RKV key, OBJID characters 8 to 10.
-CREATE TABLE T_OBJEKT (
-    LIEGID nvarchar(6) NOT NULL,
-    OBJID nvarchar(3) NOT NULL,
-    Bez nvarchar(200) NULL,
-    PRIMARY KEY (LIEGID, OBJID)
-);
 -- Staff directory: Id = personnel number.
-CREATE TABLE T_telvz_vwMitarbeiterErw (
-    Id nvarchar(50) NOT NULL PRIMARY KEY,
-    Email nvarchar(200) NULL
-);
 CREATE TABLE T_FM_BAUPROJEKT (
     ID int NOT NULL PRIMARY KEY,
     NAME nvarchar(200) NOT NULL
