@@ -1,5 +1,5 @@
--- Reports: defects (the columns the reports read) and the orders they are assigned to, objects of a property,
--- the staff directory's e-mail addresses, construction projects and their digital sites, order output, delivery notes.
+-- Reports: defects (the columns the reports read) and the orders they are assigned to, construction projects and
+-- their digital sites, order output, delivery notes.
 CREATE TABLE T_FM_BAUDOKU_MANGEL (
     MANGEL_UID uniqueidentifier NOT NULL PRIMARY KEY,
     MANGEL_TEXT nvarchar(max) NULL,
