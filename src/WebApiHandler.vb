@@ -1,3 +1,4 @@
+Imports System.IO.Compression
 Imports System.Net.Http
 Imports System.Web
 Imports TORTERIO.BLL
@@ -15,12 +16,20 @@ Public Class WebApiHandler
     Shared Sub New()
         WebServerInteractions.WebServerPath = HttpRuntime.AppDomainAppPath
         AddHandler WebServerInteractions.UserForToken, AddressOf OnUserForToken
+        AddHandler WebServerInteractions.UnzipData, AddressOf OnUnzipData
         m_Methods = ApiMethod.GetAll().ToDictionary(Function(m) m.Attribute.bereich & "/" & m.FunctionName, StringComparer.OrdinalIgnoreCase)
     End Sub
 
     Private Shared Sub OnUserForToken(sender As Object, args As WebServerInteractions.UserForTokenArgs)
         Dim row = FMWebLayer.GetUserRowFromKey(New TORTERIODataSource(), args.Token)
         If row IsNot Nothing Then args.User = New RKVViewWebUser(row)
+    End Sub
+
+    Private Shared Sub OnUnzipData(sender As Object, args As WebServerInteractions.Unzip360DataEventArgs)
+        args.PathGuid = Guid.NewGuid().ToString()
+        Using zip As New ZipArchive(New MemoryStream(args.Document.Data))
+            zip.ExtractToDirectory(Path.Combine(args.TargetPath, args.PathGuid))
+        End Using
     End Sub
 
     Public ReadOnly Property IsReusable As Boolean Implements IHttpHandler.IsReusable

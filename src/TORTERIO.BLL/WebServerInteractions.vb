@@ -1,6 +1,7 @@
 Namespace Global.TORTERIO.BLL
     ''' <summary>
-    ''' What the web layer asks of the web server that hosts it: its root folder, and the user an API token stands for.
+    ''' What the web layer asks of the web server that hosts it: its root folder, the user an API token stands for, and
+    ''' unpacking a 360° photo documentation.
     ''' </summary>
     Public Class WebServerInteractions
         ''' <summary>
@@ -31,6 +32,36 @@ Namespace Global.TORTERIO.BLL
 
         Public Shared Sub RaiseUserForToken(sender As Object, args As UserForTokenArgs)
             RaiseEvent UserForToken(sender, args)
+        End Sub
+
+        Public Class Unzip360DataEventArgs
+            Inherits EventArgs
+            Public ReadOnly Property Security As Secure.Interface.SecurityProviderBase
+            ''' <summary>
+            ''' The folder the documentation is unpacked below.
+            ''' </summary>
+            Public ReadOnly Property TargetPath As String
+            ''' <summary>
+            ''' The document whose data is the documentation's zip.
+            ''' </summary>
+            Public ReadOnly Property Document As Documents.Document
+            ''' <summary>
+            ''' Set by the handler of UnzipData: the name (a new GUID) of the folder below TargetPath that holds the
+            ''' unpacked documentation.
+            ''' </summary>
+            Public Property PathGuid As String
+
+            Public Sub New(security As Secure.Interface.SecurityProviderBase, targetPath As String, document As Documents.Document)
+                Me.Security = security
+                Me.TargetPath = targetPath
+                Me.Document = document
+            End Sub
+        End Class
+
+        Public Shared Event UnzipData As EventHandler(Of Unzip360DataEventArgs)
+
+        Public Shared Sub RaiseUnzipDataEvent(sender As Object, args As Unzip360DataEventArgs)
+            RaiseEvent UnzipData(sender, args)
         End Sub
     End Class
 End Namespace

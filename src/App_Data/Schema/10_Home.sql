@@ -21,7 +21,9 @@ CREATE TABLE TORTERIO_DOX.PIDX (
     UID uniqueidentifier NOT NULL PRIMARY KEY,
     HID nvarchar(400) NOT NULL,
     NAME nvarchar(400) NULL,
-    COMMENT nvarchar(max) NULL
+    Description nvarchar(max) NULL,
+    COMMENT nvarchar(max) NULL,
+    INTEND int NULL
 );
 CREATE TABLE T_BU_INVENTAR (
     ID int NOT NULL PRIMARY KEY,
@@ -94,9 +96,13 @@ CREATE TABLE QRR_360CAMS (
     X float NOT NULL,
     Y float NOT NULL,
     BL_NAME nvarchar(200) NULL,
+    ATTRIBUTES nvarchar(max) NULL,
+    METADATA nvarchar(max) NULL,
+    EditableWeb bit NOT NULL DEFAULT 0,
     END_DATE datetime NULL
 );
 CREATE TABLE T_FM_BAUDOKU_POSITION (
+    POS_UID uniqueidentifier NULL,
     MANGEL_UID uniqueidentifier NOT NULL,
     DWG_PATH nvarchar(400) NULL,
     DWG_NAME nvarchar(400) NULL,

@@ -6,6 +6,7 @@ CREATE TABLE ixDoc (
     RKVID nvarchar(400) NULL,
     HID nvarchar(400) NULL,
     DataType int NOT NULL,
+    Tooltip nvarchar(400) NULL,
     Name nvarchar(400) NULL,
     Label nvarchar(400) NULL,
     Ext nvarchar(50) NULL,
@@ -124,7 +125,12 @@ CREATE TABLE ATV_Auftrag (
     Langtitel nvarchar(max) NULL,
     Bereich int NULL,
     Startdatum datetime NULL,
-    Endedatum datetime NULL
+    Endedatum datetime NULL,
+    StatusNum int NULL,
+    Bearbeiter int NULL,
+    Erledigungsdatum datetime NULL,
+    CHUID int NULL,
+    CHDAT datetime NULL
 );
 CREATE TABLE T_PM_DOC_AUFTRAG (
     ID int NOT NULL PRIMARY KEY,

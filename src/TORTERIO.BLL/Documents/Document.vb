@@ -39,6 +39,12 @@ Namespace Global.TORTERIO.BLL.Documents
         Public Property LaufzeitBis As Date?
         Public Property FileCreateDate As Date?
         Public Property FileChangeDate As Date?
+        ''' <summary>
+        ''' Where the file came to be stored (the web: "Web"), and the key below the document's key it belongs to.
+        ''' </summary>
+        Public Property DestFile As String
+        Public Property Sub_Key_Type As String
+        Public Property Sub_Key_Value As String
         Public Property Data As Byte()
         Public Property Thumbnail As Byte()
         ''' <summary>
@@ -73,6 +79,26 @@ Namespace Global.TORTERIO.BLL.Documents
             Me.Compress = compress
             If setFileSize Then FileSize = If(data?.Length, 0)
         End Sub
+
+        ''' <summary>
+        ''' The document of its XML (as ToXmlString writes it), Nothing when the text is no such XML.
+        ''' </summary>
+        Public Shared Function FromXmlString(xml As String) As Document
+            Try
+                Using reader As New StringReader(xml)
+                    Return CType(New Xml.Serialization.XmlSerializer(GetType(Document)).Deserialize(reader), Document)
+                End Using
+            Catch ex As InvalidOperationException
+                Return Nothing
+            End Try
+        End Function
+
+        Public Function ToXmlString() As String
+            Using writer As New StringWriter()
+                Call New Xml.Serialization.XmlSerializer(GetType(Document)).Serialize(writer, Me)
+                Return writer.ToString()
+            End Using
+        End Function
 
         Friend Shared Function Zip(data As Byte()) As Byte()
             Using ms As New MemoryStream()

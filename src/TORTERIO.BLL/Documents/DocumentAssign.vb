@@ -17,5 +17,13 @@ Namespace Global.TORTERIO.BLL.Documents
         Public Property AssignKeyInt As Integer?
         Public Property AssignKeyStr As String
         Public Property AssignKeyUid As Guid?
+
+        ''' <summary>
+        ''' The key as the assign type keeps it: a Guid for a defect, else a String.
+        ''' </summary>
+        Public Shared Function GetKeyValueTyped(assignType As DocumentAssignType, key As Object) As Object
+            If assignType = DocumentAssignType.Mangel Then Return If(TypeOf key Is Guid, key, New Guid(key.ToString()))
+            Return key.ToString()
+        End Function
     End Class
 End Namespace

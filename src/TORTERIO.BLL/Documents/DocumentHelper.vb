@@ -11,14 +11,16 @@ Namespace Global.TORTERIO.BLL.Documents
         ''' </summary>
         Public Enum DocumentKeyType
             RKV = 0
+            RKVID = 0
             HID = 1
             ObjektDoc = 2
         End Enum
 
         ''' <summary>
-        ''' Where a document came from.
+        ''' Where a document came from: a master document, or the web.
         ''' </summary>
         Public Enum DocumentDataType
+            Masterdocument = 0
             Web = 1
         End Enum
 

@@ -1,0 +1,78 @@
+-- Defects of the construction documentation (STATUS 0 open, 1 closed), their orders, the quick actions that set an
+-- order's status, the order states, 360° camera positions set on web plans, and the web sync sessions with what the
+-- Baudoku clients upload into them.
+CREATE TABLE T_FM_BAUDOKU_MANGEL (
+    MANGEL_UID uniqueidentifier NOT NULL PRIMARY KEY,
+    RKV_ID nvarchar(50) NULL,
+    MANGEL_TEXT nvarchar(max) NULL,
+    STATUS int NOT NULL DEFAULT 0,
+    MASSNAHME_ERLEDIGTDT datetime NULL,
+    CRUID int NOT NULL,
+    CRDAT datetime NOT NULL,
+    CHUID int NULL,
+    CHDAT datetime NULL
+);
+-- Orders and what they are for (here: a defect by its UID).
+CREATE TABLE ATV_Auftrag_Zuw_Typed (
+    ID int IDENTITY(1,1) NOT NULL PRIMARY KEY,
+    AuftragID int NOT NULL,
+    ASSIGN_VALUE_UID uniqueidentifier NULL
+);
+CREATE TABLE ATV_Status (
+    StatusNum int NOT NULL PRIMARY KEY,
+    Name nvarchar(200) NULL,
+    ClosedState bit NOT NULL DEFAULT 0
+);
+CREATE TABLE T_FM_BAUDOKU_QUICKACTIONS (
+    AutoID int IDENTITY(1,1) NOT NULL PRIMARY KEY,
+    Name nvarchar(200) NULL,
+    TargetStatusNum int NOT NULL
+);
+-- A 360° camera block set on a web plan: drawing point, rotation and scale, the room (RKV id, gewerk) under it.
+CREATE TABLE T_FM_BAUDOKU_FOTOPOSITION (
+    POS_UID uniqueidentifier NOT NULL PRIMARY KEY,
+    RKV_ID nvarchar(50) NULL,
+    GEWERK_ID int NULL,
+    X float NOT NULL,
+    Y float NOT NULL,
+    ROTATION float NULL,
+    SCALE float NULL,
+    EditableWeb bit NOT NULL DEFAULT 1,
+    DWG_NAME nvarchar(400) NULL,
+    DWF_NAME nvarchar(400) NULL,
+    FLOOR_ID nvarchar(100) NULL,
+    CRUID int NOT NULL,
+    CRDAT datetime NOT NULL
+);
+-- The rooms as dbo names them.
+CREATE VIEW T_ITEMS_AREA AS SELECT * FROM rkv.T_ITEMS_AREA;
+CREATE TABLE T_WEB_SYNC_SESSION (
+    SESSION_UID uniqueidentifier NOT NULL PRIMARY KEY,
+    SESSION_TYPE nvarchar(50) NULL,
+    SESSION_STATE nvarchar(50) NULL,
+    SESSION_RESULT nvarchar(max) NULL,
+    SESSION_ERROR nvarchar(max) NULL,
+    CRUID int NOT NULL,
+    CRDAT datetime NOT NULL,
+    CHUID int NULL,
+    CHDAT datetime NULL
+);
+CREATE TABLE T_WEB_SYNC_BAUDOKU_MANGEL (
+    ID int IDENTITY(1,1) NOT NULL PRIMARY KEY,
+    SESSION_UID uniqueidentifier NOT NULL,
+    MANGEL_JSON nvarchar(max) NULL,
+    MANGEL_POS nvarchar(max) NULL,
+    COMMENT_JSON nvarchar(max) NULL,
+    VIEWINFO nvarchar(max) NULL,
+    CRUID int NOT NULL,
+    CRDAT datetime NOT NULL
+);
+CREATE TABLE T_WEB_SYNC_BAUDOKU_DOCUMENTS (
+    ID int IDENTITY(1,1) NOT NULL PRIMARY KEY,
+    SESSION_UID uniqueidentifier NOT NULL,
+    MANGEL_UID uniqueidentifier NOT NULL,
+    FILENAME nvarchar(400) NULL,
+    FILEDATA varbinary(max) NULL,
+    CRUID int NOT NULL,
+    CRDAT datetime NOT NULL
+);
