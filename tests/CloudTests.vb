@@ -120,4 +120,104 @@ Public Class CloudTests
         Assert.Equal({second}, ids("&cat=99&wid=2"))
         Assert.Equal("User anna", JArray.Parse(Text(Fetch("cloud/GetCloudDokumente?hid=C1-D")))(0)("Erstellername").ToString())
     End Sub
+
+    Private Function AddMangel(rkvId As String, Optional auftragId As Integer = 0) As Guid
+        Dim uid = Guid.NewGuid()
+        m_Site.Sql("insert into T_FM_BAUDOKU_MANGEL (MANGEL_UID, RKV_ID, MANGEL_TEXT, STATUS, CRUID, CRDAT) values (@p0, @p1, 'Riss', 0, 7, getdate())", uid, rkvId)
+        If auftragId > 0 Then
+            m_Site.Sql("insert into ATV_Auftrag (ID, StatusNum) values (@p0, 10)", auftragId)
+            m_Site.Sql("insert into ATV_Auftrag_Zuw_Typed (AuftragID, ASSIGN_VALUE_UID) values (@p0, @p1)", auftragId, uid)
+        End If
+        Return uid
+    End Function
+
+    Private Shared Function Maengel(ParamArray defects As JObject()) As String
+        Return New JObject From {{"Maengel", New JObject(defects.Select(Function(d) New JProperty(If(d("Key"), d("UID")).ToString(), d)))}}.ToString()
+    End Function
+
+    Private Shared Function Positions(posUid As Guid, mangelUid As Guid, x As Double, y As Double) As String
+        Return New JObject From {{"Positions", New JObject From {{posUid.ToString(), New JObject From {{"MangelUID", mangelUid}, {"DwfPath", "D:\p"}, {"DwfName", "a.dwf"}, {"X", x}, {"Y", y}}}}}}.ToString()
+    End Function
+
+    Private Function Synchronize(defects As String, positionsJson As String, Optional dokuid As Guid? = Nothing, Optional functionName As String = "SynchronizeMaengel") As HttpResponseMessage
+        Dim body As New JObject From {{"maengelJSON", defects}, {"maengelPOS", positionsJson}, {"viewInfo", "{""pixelWidth"":2,""viewWidth"":100,""viewHeight"":50,""centerX"":1000,""centerY"":500}"}}
+        If dokuid.HasValue Then body("dokuid") = dokuid.Value
+        Return Post("baudoku/" & functionName, TestSite.Json(body.ToString()))
+    End Function
+
+    <Fact>
+    Public Sub SynchronizeMaengel_ImportsDefectsPositionsAndOrders_AndAClosedDefectSetsItsOrdersStatus()
+        Dim known = Guid.NewGuid(), temp = Guid.NewGuid(), pos = Guid.NewGuid()
+        Dim mapping = JObject.Parse(Text(Synchronize(Maengel(New JObject From {{"UID", known}, {"RkvId", "R-S"}, {"Text", "Riss"}, {"ATVStatus", 10}},
+                                                            New JObject From {{"Key", temp}, {"UID", Guid.Empty}, {"Text", "Fleck"}}), Positions(pos, temp, 10, 20))))
+        Dim created = CType(mapping(temp.ToString()), Guid)
+        Assert.Equal(known, CType(mapping(known.ToString()), Guid))
+        Assert.NotEqual(Guid.Empty, created)
+        Dim orders = m_Site.Sql("select m.MANGEL_TEXT, a.Kurztitel, a.Bereich, a.StatusNum from T_FM_BAUDOKU_MANGEL m join ATV_Auftrag_Zuw_Typed z on z.ASSIGN_VALUE_UID = m.MANGEL_UID join ATV_Auftrag a on a.ID = z.AuftragID where m.MANGEL_UID in (@p0, @p1) order by m.MANGEL_TEXT", known, created)
+        Assert.Equal({"Fleck:Fleck:10000:0", "Riss:Riss:10000:10"}, orders.Rows.Cast(Of DataRow).Select(Function(r) String.Join(":", r.ItemArray)))
+        Dim position = m_Site.Sql("select MANGEL_UID, X, Y from T_FM_BAUDOKU_POSITION where POS_UID = @p0", pos).Rows(0)
+        Assert.Equal(New Object() {created, 920.0, 490.0}, position.ItemArray)
+
+        Synchronize(Maengel(New JObject From {{"UID", known}, {"Text", "Riss zu"}, {"State", 1}, {"ATVStatus", 30}, {"ATVBearbeiter", 8}}), "{}")
+        Dim row = m_Site.Sql("select m.STATUS, a.StatusNum, a.Bearbeiter, a.CHUID, (select count(*) from ATV_Auftrag_Zuw_Typed where ASSIGN_VALUE_UID = m.MANGEL_UID) from T_FM_BAUDOKU_MANGEL m join ATV_Auftrag_Zuw_Typed z on z.ASSIGN_VALUE_UID = m.MANGEL_UID join ATV_Auftrag a on a.ID = z.AuftragID where m.MANGEL_UID = @p0", known).Rows(0)
+        Assert.Equal("1:30:8:7:1", String.Join(":", row.ItemArray))
+    End Sub
+
+    <Fact>
+    Public Sub WithoutOwnCloudMode_DefectsGoToThePhotoDocumentationsFolder_Set360MaengelMergesOne_AndWithoutTheFolder400()
+        Dim doku = Guid.NewGuid(), first = Guid.NewGuid(), second = Guid.NewGuid()
+        Dim folder = Path.Combine(m_Site.Root, "360FotoDoku", doku.ToString())
+        Directory.CreateDirectory(folder)
+        Dim defects = Maengel(New JObject From {{"UID", first}, {"Text", "eins"}}, New JObject From {{"UID", second}, {"Text", "zwei"}})
+        Assert.Equal(HttpStatusCode.NoContent, Synchronize(defects, Positions(first, first, 1, 2), doku).StatusCode)
+        Assert.Equal(defects, File.ReadAllText(Path.Combine(folder, "maengel.json")))
+
+        Synchronize(Maengel(New JObject From {{"UID", second}, {"Text", "zwei neu"}}), Positions(second, second, 3, 4), doku, "Set360Maengel")
+        Dim merged = JObject.Parse(File.ReadAllText(Path.Combine(folder, "maengel.json")))("Maengel")
+        Assert.Equal({"eins", "zwei neu"}, {merged(first.ToString())("Text").ToString(), merged(second.ToString())("Text").ToString()})
+        Assert.Equal(2, JObject.Parse(File.ReadAllText(Path.Combine(folder, "maengelPosition.json")))("Positions").Count())
+        Assert.Equal(0, CInt(m_Site.Sql("select count(*) from T_FM_BAUDOKU_MANGEL where MANGEL_UID = @p0", first).Rows(0)(0)))
+
+        Assert.Equal({HttpStatusCode.BadRequest, HttpStatusCode.BadRequest}, {Synchronize(defects, "{}", Guid.NewGuid()).StatusCode, Synchronize(defects, "{}", Guid.NewGuid(), "Set360Maengel").StatusCode})
+    End Sub
+
+    <Fact>
+    Public Sub Set360Maengel_InOwnCloudMode_ImportsTheDefectAndItsFile()
+        Dim uid = Guid.NewGuid()
+        Dim content = Form({"maengelJSON", Maengel(New JObject From {{"UID", uid}, {"Text", "Loch"}}), "maengelPOS", "{}", "mangelUID", uid.ToString()}, Png, "loch.png")
+        Assert.Equal(HttpStatusCode.OK, Post("baudoku/Set360Maengel", content).StatusCode)
+        Assert.Equal("Loch:loch.png:png", String.Join(":", m_Site.Sql("select m.MANGEL_TEXT, ix.Name, ix.Ext from T_FM_BAUDOKU_MANGEL m join ixDoc ix on ix.RKVID = m.MANGEL_UID where m.MANGEL_UID = @p0", uid).Rows(0).ItemArray))
+    End Sub
+
+    <Fact>
+    Public Sub AddMangelDokument_KeysTheFileByTheDefect_CompressedInWasserbuch_AndCopiesItToTheOrder()
+        Dim uid = AddMangel("R-D", 41)
+        Assert.Equal(HttpStatusCode.OK, Post("baudoku/AddMangelDokument", Form({"mangelUID", uid.ToString()}, Png, "riss.png")).StatusCode)
+        Dim docs = m_Site.Sql("select ix.RKVID, ix.Name, ix.Ext, ext.CategoryId, ext.WID, bin.Zipped, ix.CRUID from ixDoc ix join T_DOC_EXT ext on ext.DocID = ix.ID join T_DOC_BIN bin on bin.DocID = ix.ID where ix.RKVID in (@p0, '41') order by ext.CategoryId desc", uid.ToString())
+        Assert.Equal({$"{uid}:riss.png:png:4000:1:True:7", "41:riss.png:png:2001:1:False:7"}, docs.Rows.Cast(Of DataRow).Select(Function(r) String.Join(":", r.ItemArray)))
+    End Sub
+
+    <Fact>
+    Public Sub AddMangelZuweisungen_AssignsTheDocumentsOfTheDefectAndOfItsRoomKeyToTheNewDefect()
+        Dim old = AddMangel("100200-01"), target = Guid.NewGuid()
+        For Each key In {old.ToString(), "100200_" & old.ToString(), "100200-01"}
+            m_Site.Sql("insert into ixDoc (KeyType, RKVID, DataType, Name, CRUID, CRDAT) values (0, @p0, 1, 'f', 7, getdate()); insert into T_DOC_EXT (DocID, CategoryId, WID) values (@@identity, 99, 1)", key)
+        Next
+        Assert.Equal(HttpStatusCode.OK, Post("baudoku/AddMangelZuweisungen", TestSite.Json(New JObject From {{"uidChanges", New JObject From {{old.ToString(), target}}}}.ToString())).StatusCode)
+        Dim keys = m_Site.Sql("select ix.RKVID from T_DOC_ASSIGN a join ixDoc ix on ix.ID = a.DocID where a.AssignType = 1 and a.AssignKeyUid = @p0", target)
+        Assert.Equal({old.ToString(), "100200_" & old.ToString()}, keys.Rows.Cast(Of DataRow).Select(Function(r) r(0).ToString()).OrderBy(Function(k) k.Length))
+    End Sub
+
+    <Fact>
+    Public Sub DoQuickaction_SetsTheOrdersTargetStatus_OrClosesADefectWithoutOrder_AndAnUnknownActionDoesNothing()
+        m_Site.Sql("insert into ATV_Status (StatusNum, ClosedState) values (90, 1)")
+        Dim action = CInt(m_Site.Sql("insert into T_FM_BAUDOKU_QUICKACTIONS (Name, TargetStatusNum) values ('Erledigt', 90); select @@identity").Rows(0)(0))
+        Dim withOrder = AddMangel("R-Q", 51), alone = AddMangel("R-Q")
+        Dim quick = Function(uid As Guid, id As Integer) Text(Post("baudoku/DoQuickaction", Form({"mangelUID", uid.ToString(), "quickAction", id, "erledigungsDatum", "2024-02-03"})))
+        Assert.Equal({"true", "true", "false"}, {quick(withOrder, action), quick(alone, action), quick(alone, 999)})
+        Dim order = m_Site.Sql("select StatusNum, Erledigungsdatum from ATV_Auftrag where ID = 51").Rows(0)
+        Assert.Equal(New Object() {90, New Date(2024, 2, 3)}, order.ItemArray)
+        Dim defects = m_Site.Sql("select STATUS, MASSNAHME_ERLEDIGTDT from T_FM_BAUDOKU_MANGEL where MANGEL_UID in (@p0, @p1) order by STATUS", withOrder, alone)
+        Assert.Equal({"0:03.02.2024", "1:03.02.2024"}, defects.Rows.Cast(Of DataRow).Select(Function(r) $"{r(0)}:{CDate(r(1)):dd.MM.yyyy}"))
+    End Sub
 End Class
