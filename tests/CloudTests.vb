@@ -220,4 +220,49 @@ Public Class CloudTests
         Dim defects = m_Site.Sql("select STATUS, MASSNAHME_ERLEDIGTDT from T_FM_BAUDOKU_MANGEL where MANGEL_UID in (@p0, @p1) order by STATUS", withOrder, alone)
         Assert.Equal({"0:03.02.2024", "1:03.02.2024"}, defects.Rows.Cast(Of DataRow).Select(Function(r) $"{r(0)}:{CDate(r(1)):dd.MM.yyyy}"))
     End Sub
+
+    ' A project (60) whose web plan shows D:/cad/eg.dwg at half scale around (1000, 500): plan (10, 20) is drawing (920, 490).
+    Private Sub AddPlan()
+        If m_Site.Sql("select ID from fmsProject where ID = 60").Rows.Count > 0 Then Return
+        m_Site.Sql("insert into T_FM_SEC_POLICY values (7, 'FMSBaum', null, 1, 0, 100)")
+        m_Site.Sql("insert into fmsProject (ID, Name) values (60, 'Bau')")
+        m_Site.Sql("insert into fmsProjectWebPlan (PROJECT_ID, PLAN_ID, DWG_NAME, DWF_NAME, VIEW_INFO) values (60, @p0, 'D:/cad/eg.dwg', 'D:\p\a.dwf', '{""pixelWidth"":2,""viewWidth"":100,""viewHeight"":50,""centerX"":1000,""centerY"":500}')", Guid.NewGuid())
+        Dim ms As New MemoryStream, w As New BinaryWriter(ms)
+        w.Write(CByte(1)) : w.Write(3) : w.Write(1) : w.Write(5)
+        For Each v In {900.0, 400.0, 950.0, 400.0, 950.0, 600.0, 900.0, 600.0, 900.0, 400.0}
+            w.Write(v)
+        Next
+        m_Site.Sql("insert into rkv.T_ITEMS_AREA (ID, RKV_ID, GEWERK_ID, DWG_NAME, ATTRIBUTES, GEOM_BIN) values (61, 'R-ROOM', 1, 'D:/cad/eg.dwg', 'TUERSCHILDNUMMER:0.12;RAUMNUTZUNG:Buero', @p0)", ms.ToArray())
+    End Sub
+
+    <Fact>
+    Public Sub FotoPositions_AreSavedInTheRoomUnderThePoint_MovedAndRemovedWithTheirDocuments()
+        AddPlan()
+        Dim place = {"project", "60", "DWG_FULL_PATH", "D:/cad/eg.dwg", "DWF_FULL_PATH", "D:\p\a.dwf"}
+        Post("baudoku/SaveFotoPosition", Form(place.Concat({"X", "10", "Y", "20", "floorID", "EG"}).ToArray()))
+        Dim row = m_Site.Sql("select POS_UID, RKV_ID, GEWERK_ID, X, Y, EditableWeb, FLOOR_ID, CRUID from T_FM_BAUDOKU_FOTOPOSITION").Rows(0)
+        Assert.Equal("R-ROOM:1:920:490:True:EG:7", String.Join(":", row.ItemArray.Skip(1)))
+        Post("baudoku/UpdateFotoPosition", Form(place.Concat({"RKV_ID", "R-ROOM", "X", "15", "Y", "20"}).ToArray()))
+        Assert.Equal(930.0, m_Site.Sql("select X from T_FM_BAUDOKU_FOTOPOSITION").Rows(0)(0))
+        m_Site.Sql("insert into ixDoc (KeyType, RKVID, DataType, Name, CRUID, CRDAT) values (0, 'R-ROOM', 1, 'f', 7, getdate()); insert into T_DOC_EXT (DocID, CategoryId, WID) values (@@identity, 99, 1)")
+        Post("baudoku/RemoveFotoPosition", Form(place.Concat({"RKV_ID", "R-ROOM", "POS_UID", row(0).ToString()}).ToArray()))
+        Assert.Equal("0:0", String.Join(":", m_Site.Sql("select (select count(*) from T_FM_BAUDOKU_FOTOPOSITION), (select count(*) from ixDoc where RKVID = 'R-ROOM')").Rows(0).ItemArray))
+    End Sub
+
+    <Fact>
+    Public Sub PlanJobs_GiveTheDefectThumbnailsOfTheProject_AndItsCameraStandpointsWithTitleAndPhotos()
+        AddPlan()
+        Dim uid = AddMangel("R-T")
+        m_Site.Sql("insert into T_FM_BAUDOKU_POSITION (MANGEL_UID, DWF_PATH, DWF_NAME) values (@p0, 'D:\p', 'a.dwf')", uid)
+        Dim id = Upload(DocXml("x", 99, 1, "riss", "png").Replace("HID", "RKV").Replace(">x<", $">100200_{uid}<"), Png)
+        Dim thumbs = JObject.Parse(Text(Fetch("plan/GetMangelDocThumbnailsForProject?projectId=60")))("table")
+        Assert.Equal($"{uid}:riss:{id}", String.Join(":", thumbs.Single().Values()))
+
+        m_Site.Sql("insert into QRR_360CAMS (POS_UID, RKV_ID, GEWERK_ID, DWG_NAME, X, Y, BL_NAME, ATTRIBUTES, METADATA) values (@p0, 'R-ROOM', 1, 'D:/cad/eg.dwg', 920, 490, '360Kamera_1', 'ZU_RAUM_ID:R-ROOM', 'MARKUP_ELEMENTID:m1'),
+            (@p1, 'R-ROOM', 1, 'D:/cad/eg.dwg', 1, 1, 'Tisch', null, null), (@p2, 'R-ROOM', 2, 'D:/cad/eg.dwg', 1, 1, '360Kamera_1', null, null)", Guid.NewGuid(), Guid.NewGuid(), Guid.NewGuid())
+        Dim photo = Upload(DocXml("R-ROOM", 99, 1, "rundum", "png").Replace("HID", "RKV"), Png)
+        Dim cam = JArray.Parse(Text(Fetch("plan/GetWebStandpunkte?projectId=60"))).Single()
+        Assert.Equal("10:20:0.12 Buero:eg.dwg:R-ROOM:m1", String.Join(":", {"X", "Y", "titel", "DWG_File", "ZU_RAUM_ID", "MarkupID"}.Select(Function(k) cam(k))))
+        Assert.Equal({photo}, cam("fotos").Select(Function(f) CInt(f("ID"))))
+    End Sub
 End Class
