@@ -265,4 +265,41 @@ Public Class CloudTests
         Assert.Equal("10:20:0.12 Buero:eg.dwg:R-ROOM:m1", String.Join(":", {"X", "Y", "titel", "DWG_File", "ZU_RAUM_ID", "MarkupID"}.Select(Function(k) cam(k))))
         Assert.Equal({photo}, cam("fotos").Select(Function(f) CInt(f("ID"))))
     End Sub
+
+    Private Function Sync(session As Guid, name As String, ParamArray fields As Object()) As HttpResponseMessage
+        Return Post("websync/" & name, Form(New Object() {"sessionUid", session}.Concat(fields).ToArray()))
+    End Function
+
+    Private Function State(session As Guid) As String
+        Return JToken.Parse(Text(Sync(session, "SessionGetState"))).ToString()
+    End Function
+
+    Private Function ProcessSession(defects As String, comments As String, Optional file As Guid? = Nothing) As Guid
+        Dim session = Guid.NewGuid()
+        Sync(session, "SessionBegin", "sessionType", "BAUDOKU_SYNC")
+        Sync(session, "UploadBaudokuMangel", "maengelJSON", defects, "maengelPOS", "{}", "comments", comments, "viewInfo", "")
+        Assert.Equal("UPLOAD_COMPLETED", State(session))
+        If file.HasValue Then Post("websync/UploadBaudokuDocument", Form({"sessionUid", session.ToString(), "maengelUid", file.ToString()}, Png, "spalt.png"))
+        Assert.Equal(HttpStatusCode.OK, Sync(session, "SessionProcess").StatusCode)
+        Assert.Equal("PROCESS_COMPLETED", State(session))
+        Return session
+    End Function
+
+    <Fact>
+    Public Sub WebSync_ProcessesTheDefectsCommentsAndFilesOfASession_AndKeepsItsResultOrError()
+        Dim uid = Guid.NewGuid()
+        Dim comments = $"{{""a"":{{""key"":""{uid}"",""msg"":""offen"",""assignType"":1,""cruid"":7,""crdat"":""2024-01-02T03:04:05""}}}}"
+        Dim session = ProcessSession(Maengel(New JObject From {{"UID", uid}, {"Text", "Spalt"}}), comments, uid)
+        Assert.Equal(uid.ToString(), JObject.Parse(JToken.Parse(Text(Sync(session, "SessionGetResult"))).ToString())(uid.ToString()).ToString())
+        Dim row = m_Site.Sql("select m.MANGEL_TEXT, ix.Name, c.Msg from T_FM_BAUDOKU_MANGEL m join ixDoc ix on ix.RKVID = m.MANGEL_UID join T_DOC_COMMENT c on c.AssignKey = m.MANGEL_UID where m.MANGEL_UID = @p0", uid).Rows(0)
+        Assert.Equal("Spalt:spalt.png:offen", String.Join(":", row.ItemArray))
+        Assert.Equal(HttpStatusCode.Found, Sync(session, "SessionBegin", "sessionType", "BAUDOKU_SYNC").StatusCode)
+        Sync(session, "SessionDispose")
+        Assert.Equal("SESSION_DISPOSED", State(session))
+        Assert.Equal("SESSION_NOT_AVAILABLE", State(Guid.NewGuid()))
+        Assert.Equal(HttpStatusCode.Forbidden, Post("websync/SessionGetState", Form({"sessionUid", session.ToString()}), "bert").StatusCode)
+
+        Assert.Equal(HttpStatusCode.NoContent, Sync(ProcessSession("{}", "{}"), "SessionGetResult").StatusCode)
+        Assert.Contains("JsonReaderException", m_Site.Sql("select SESSION_ERROR from T_WEB_SYNC_SESSION where SESSION_UID = @p0", ProcessSession("{}", "kaputt")).Rows(0)(0).ToString())
+    End Sub
 End Class
