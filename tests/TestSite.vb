@@ -15,6 +15,9 @@ Public Class TestSite
         Dim src = Path.GetFullPath(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "..", "..", "..", "..", "src"))
         CopyFolder(Path.Combine(src, "App_Data", "Schema"), Path.Combine(Root, "App_Data", "Schema"))
         CopyFolder(Path.Combine(src, "bin"), Path.Combine(Root, "bin"))
+        ' One copy of a native library per process: a second copy (another path) of Magick.Native initialises its GLib again.
+        Dim magickConfig = Path.Combine(Root, "bin", "Magick.NET-Q8-AnyCPU.dll.config")
+        File.WriteAllText(magickConfig, File.ReadAllText(magickConfig).Replace("target=""lib", $"target=""{Path.Combine(src, "bin")}/lib"))
         File.Copy(Path.Combine(src, "web.config"), Path.Combine(Root, "web.config"))
         Dim listener As New TcpListener(IPAddress.Loopback, 0)
         listener.Start()
