@@ -28,7 +28,7 @@ Public Class ReportsTests
         site.Sql("insert into qrr_ATV_Baumangel (MANGEL_UID, mangel_TEXT, auftrag_Auftragsnummer, auftrag_NummerIntern, auftrag_StatusNum, position_DWF_PATH, position_DWF_NAME, mangel_CRDAT) values
             (@p0, 'Riss in Wand', 'M-1', '', 10360, 'C:\plans', 'eg.dwf', '2024-01-05 10:00:00'), (@p1, 'Fliese lose', 'M-2', 'SAP-2', 10360, 'C:\plans', 'eg.dwf', '2024-02-05 10:00:00'),
             (@p2, 'Tür klemmt', 'M-3', 'SAP-3', 10100, 'C:\plans', 'og.dwf', '2024-02-06 10:00:00')", M1, M2, M3)
-        site.Sql("insert into T_FM_BAUDOKU_MANGEL values (@p0, 'Riss in Wand', 'Nordseite', 'R-1'); insert into ATV_Auftrag_Zuw_Typed values (5, @p0);
+        site.Sql("insert into T_FM_BAUDOKU_MANGEL (MANGEL_UID, MANGEL_TEXT, MANGEL_ZUS, RKV_ID) values (@p0, 'Riss in Wand', 'Nordseite', 'R-1'); insert into ATV_Auftrag_Zuw_Typed (AuftragID, ASSIGN_VALUE_UID) values (5, @p0);
             insert into T_FM_BAUDOKU_POSITION (MANGEL_UID, DWF_PATH, DWF_NAME) values (@p0, 'C:\plans', 'eg.dwf')", M1)
         site.Sql("insert into ATV_Auftrag (ID, Auftragsnummer, NummerIntern, Endedatum) values (5, 'M-1', 'I-1', '2024-03-31 00:00:00')")
         site.Sql("insert into T_OBJEKT (LIEGID, OBJID, Bez) values ('100000', '001', 'Haus 1'); insert into rkv.T_ITEMS_AREA (ID, RKV_ID, RAUMBUCHNUMMER, DWG_NAME) values (1, 'R-1', 'RB-007', 'x.dwg')")

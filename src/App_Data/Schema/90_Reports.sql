@@ -1,16 +1,6 @@
 -- Reports: defects (the columns the reports read) and the orders they are assigned to, construction projects and
 -- their digital sites, order output, delivery notes.
-CREATE TABLE T_FM_BAUDOKU_MANGEL (
-    MANGEL_UID uniqueidentifier NOT NULL PRIMARY KEY,
-    MANGEL_TEXT nvarchar(max) NULL,
-    MANGEL_ZUS nvarchar(max) NULL,
-    RKV_ID nvarchar(50) NULL
-);
 -- An order's assignments typed by value; ASSIGN_VALUE_UID e.g. the defect the order was made for.
-CREATE TABLE ATV_Auftrag_Zuw_Typed (
-    AuftragID int NOT NULL,
-    ASSIGN_VALUE_UID uniqueidentifier NULL
-);
 -- Objects (buildings) of a property: LIEGID = the first six characters of an RKV key, OBJID characters 8 to 10.
 -- Staff directory: Id = personnel number.
 CREATE TABLE T_FM_BAUPROJEKT (
