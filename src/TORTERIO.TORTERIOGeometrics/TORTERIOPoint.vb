@@ -1,5 +1,5 @@
 Namespace Global.TORTERIO.TORTERIOGeometrics
-    Partial Public Class TORTERIOPoint
+    Public Class TORTERIOPoint
         ''' <summary>
         ''' The height (of a placed element: above its storey).
         ''' </summary>
@@ -10,6 +10,14 @@ Namespace Global.TORTERIO.TORTERIOGeometrics
             Me.New(x, y)
             Me.Z = z
             Me.Rotation = rotation
+        End Sub
+
+        Public Property X As Double
+        Public Property Y As Double
+
+        Public Sub New(x As Double, y As Double)
+            Me.X = x
+            Me.Y = y
         End Sub
     End Class
 End Namespace

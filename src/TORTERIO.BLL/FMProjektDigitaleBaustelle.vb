@@ -1,7 +1,7 @@
 Imports TORTERIO.XMLStructure
 
 Namespace Global.TORTERIO.BLL
-    Partial Public Class FMProjektDigitaleBaustelle
+    Public Class FMProjektDigitaleBaustelle
         ''' <summary>The document key of the construction project's digital site (one row, none when it has none).</summary>
         Public Shared Function GetProjektDocId(ds As TORTERIODataSource, bauprojektId As Integer) As DataTable
             Return ds.RunQuery("select DOC_ID from T_FM_DIGITALE_BAUSTELLE where BAUPROJEKT_ID = @id", ds.GetNewParameter("@id", bauprojektId))

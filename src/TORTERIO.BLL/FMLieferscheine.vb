@@ -1,7 +1,7 @@
 Imports TORTERIO.XMLStructure
 
 Namespace Global.TORTERIO.BLL
-    Partial Public Class FMLieferscheine
+    Public Class FMLieferscheine
         ''' <summary>
         ''' The positions of the delivery notes (numbers separated by ';') with their heads, from the delivery note
         ''' universe (Q_LFV_UNIVERSUM): data set LieferscheinUniversum, table Lieferscheine. For a Word template

@@ -1,7 +1,7 @@
 Imports TORTERIO.XMLStructure
 
 Namespace Global.TORTERIO.BLL
-    Partial Public Class DBLayer
+    Public Class DBLayer
         ''' <summary>
         ''' Removes the camera points listed more than once (the same POS_UID: a project can reach one drawing through
         ''' several of its web plans), keeping the first.

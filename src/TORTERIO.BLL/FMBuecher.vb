@@ -1,7 +1,7 @@
 Imports TORTERIO.XMLStructure
 
 Namespace Global.TORTERIO.BLL
-    Partial Public Class FMBuecher
+    Public Class FMBuecher
         ''' <summary>
         ''' Whether the user may read the book of an inventory number: the "Büchermanagement" read right.
         ''' </summary>

@@ -1,5 +1,5 @@
 Namespace Global.TORTERIO.BLL.Baudoku
-    Partial Public Class Base
+    Public Class Base
         ''' <summary>
         ''' Whether a CAD block is a 360° camera: its name begins with 360KAMERA (in any case).
         ''' </summary>

@@ -5,7 +5,7 @@ Namespace Global.TORTERIO.BLL
     ''' How a drawing is shown as a web plan: the plan is viewWidth x viewHeight pixels, one pixel is pixelWidth drawing
     ''' units wide, and the plan's centre shows the drawing point (centerX, centerY). Stored and sent as JSON.
     ''' </summary>
-    Partial Public Class ViewInfo
+    Public Class ViewInfo
         Public Property pixelWidth As Double
         Public Property viewWidth As Double
         Public Property viewHeight As Double

@@ -2,7 +2,7 @@ Imports TORTERIO.BLL
 Imports TORTERIO.TORTERIOGeometrics
 
 Namespace Global.Baudokumentation.Core
-    Partial Public Class Base
+    Public Class Base
         ''' <summary>
         ''' The RKV id of the first room whose outline holds the point (even-odd rule), Nothing when none does; the rooms
         ''' searched are the given ones, or without them the plan's. options: further lookup options, which plan

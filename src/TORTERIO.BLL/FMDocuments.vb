@@ -1,12 +1,16 @@
-Imports System.Data.Common
 Imports TORTERIO.BLL.Documents
 Imports TORTERIO.XMLStructure
+Imports System.Data.Common
 
 Namespace Global.TORTERIO.BLL
-    ''' <summary>
-    ''' Document lists, categories and words, assignments and thumbnails.
-    ''' </summary>
-    Partial Public Class FMDocuments
+    Public Class FMDocuments
+        ''' <summary>
+        ''' All documents of the key.
+        ''' </summary>
+        Public Shared Function SelectDocuments(ds As TORTERIODataSource, keyType As DocumentHelper.DocumentKeyType, key As String) As DataTable
+            Return SelectDocuments(ds, keyType, key, -1, -1, Nothing, String.Empty, False, False, String.Empty, Nothing, Nothing, Nothing, Nothing, False)
+        End Function
+
         Private Const DocumentSelect As String = "select ix.ID, ix.KeyType, ix.RKVID, ix.HID, ix.Name, ix.Label, ix.Ext, ix.FileSize, ix.CRDAT, ix.CRUID, usr.Name as Erstellername,
 ext.CategoryId, cat.Category, ext.WID, word.Word, ext.Bezeichnung, ext.Kurzinfo, ext.Aktenzeichnung, ext.Schlagwoerter, ext.Schlagwoerter2, ext.DatumVertrag, ext.LaufzeitVon, ext.LaufzeitBis
 from ixDoc ix

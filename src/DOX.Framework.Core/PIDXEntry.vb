@@ -2,7 +2,7 @@ Namespace Global.DOX.Framework.Core
     ''' <summary>
     ''' One DOX element of TORTERIO_DOX.PIDX.
     ''' </summary>
-    Partial Public Class PIDXEntry
+    Public Class PIDXEntry
         Public ReadOnly Property Name As String
 
         Public Sub New(row As DataRow)
