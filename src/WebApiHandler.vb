@@ -66,7 +66,7 @@ Public Class WebApiHandler
 
     ''' <summary>
     ''' The injected parameters of one request: the user from the forms sign-in or a valid session-token cookie,
-    ''' the user's rights and DOX app spaces.
+    ''' the user's rights and DOX app spaces (none without a user).
     ''' </summary>
     Private Class RequestParameterProvider
         Implements IDefaultParameterProvider
@@ -94,11 +94,11 @@ Public Class WebApiHandler
         End Function
 
         Public Function GetSecurity() As Secure.Interface.SecurityProviderBase Implements IDefaultParameterProvider.GetSecurity
-            Return If(m_User Is Nothing, Nothing, New Secure.Interface.SecurityProviderBase(m_DataSource, m_User))
+            Return New Secure.Interface.SecurityProviderBase(m_DataSource, m_User)
         End Function
 
         Public Function GetDoxInfrastructureContainer() As Global.DOX.Framework.Core.InfrastructureContainer Implements IDefaultParameterProvider.GetDoxInfrastructureContainer
-            Return If(m_User Is Nothing, Nothing, New Global.DOX.Framework.Core.InfrastructureContainer(m_DataSource, m_User.ID))
+            Return If(m_User Is Nothing, New Global.DOX.Framework.Core.InfrastructureContainer(), New Global.DOX.Framework.Core.InfrastructureContainer(m_DataSource, m_User.ID))
         End Function
     End Class
 End Class

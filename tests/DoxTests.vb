@@ -229,10 +229,11 @@ Public Class DoxTests
     Public Sub StartMaintain_OnePendingInstance()
         Dim assign = NewId()
         Sql("insert into ish_dox.MT_ASSIGN (ASSIGN_UID, PIDX_UID, NAME) values (@p0, @p1, 'Start')", assign, I1)
-        Dim start = Function(hid As String) Ask($"doxWI/StartMaintain?pidxHID={hid}&assignUid={assign}&dateRemind=2024-05-01&dateMaintain=2024-06-01")
-        Dim insId = start(Stuhl).Substring(4)
+        Dim start = Function(hid As String, user As String) Ask($"doxWI/StartMaintain?pidxHID={hid}&assignUid={assign}&dateRemind=2024-05-01&dateMaintain=2024-06-01", user)
+        Assert.Equal("204 ", start(Stuhl, Nothing))
+        Dim insId = start(Stuhl, "dox").Substring(4)
         Assert.Equal({Stuhl, "0", "70"}, Row("select PIDX_HID, STATE, CRUID from ish_dox.MT_INSTANCES where INS_ID = @p0", insId))
-        Assert.Equal({"204 ", "204 "}, {start(Stuhl), start("LG02-GB01-EG01-P2")})
+        Assert.Equal({"204 ", "204 "}, {start(Stuhl, "dox"), start("LG02-GB01-EG01-P2", "dox")})
     End Sub
 
     <Fact>

@@ -10,6 +10,12 @@ Namespace Global.DOX.Framework.Core
 
         Public ReadOnly Property AppSpaces As New Dictionary(Of Guid, ApplicationSpace)
 
+        ''' <summary>
+        ''' The container of a caller without user: no app spaces.
+        ''' </summary>
+        Public Sub New()
+        End Sub
+
         Public Sub New(ds As TORTERIODataSource, userId As Integer)
             Dim rows = ds.RunQuery("select apps.*, assign.Id2 as GROUPID from TORTERIO_DOX.APPSPACES apps
 inner join TORTERIO_DOX.SEC_ASSIGN assign on assign.XID = 3 and assign.Id1 = apps.APPSPACE_UID
