@@ -80,6 +80,8 @@ Public Class DoxTests
         Dim elements = CType(Read("dox/GetWebPlanAnlagen?projectId=1&doku360Info=%7B%7D"), JObject)
         Assert.Equal({P1}, elements.Properties.Select(Function(p) p.Name))
         Assert.Equal({"50", "40", "Pumpe (P-7)", "pump", R1, "2"}, Vals(elements(P1), "x", "y", "name", "symbol", "raumID", "scale"))
+        ' Project 2's plan is stored as a Windows path, P\eg.dwf
+        Assert.Equal({P1}, CType(Read("dox/GetWebPlanAnlagen?projectId=2&doku360Info=%7B%7D"), JObject).Properties.Select(Function(p) p.Name))
     End Sub
 
     <Fact>

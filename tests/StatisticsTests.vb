@@ -74,7 +74,7 @@ Public Class StatisticsTests
         LogPerformance(#3/6/2024 10:00:00 AM#, 1)
         LogPerformance(#3/12/2024 11:00:00 PM#, 4)
         LogPerformance(#3/13/2024 10:00:00 AM#, 9)
-        Dim result = GetJson("GetDatabasePerformanceAllStatistik?datefrom=05.03.2024&dateTo=12.03.2024")
+        Dim result = GetJson("GetDatabasePerformanceAllStatistik?datefrom=5.3.2024&dateTo=12.03.2024")
         Assert.Equal({"ElapsedTimeFileUpload", "BytesPerSecTransferRaw", "TimeIORawselector", "ElapsedTimeSingleRowQuery"}, result.Select(Function(r) r("Name").ToString()))
         Dim upload = result(0)("Stats").Select(Function(s) $"{s("Day")}:{s("Min")}/{s("Max")}/{s("Avg")}")
         Assert.Equal({$"{CInt(DayOfWeek.Tuesday)}:2/4/3", $"{CInt(DayOfWeek.Wednesday)}:1/1/1"}, upload)

@@ -695,10 +695,10 @@ WHERE INTEND = 2"
                             titel &= CStr(IIf(String.IsNullOrWhiteSpace(titel), "", " ")) & dr("RAUMNUTZUNG").ToString()
                         End If
 
-                        dr("DWG_Path") = IO.Path.GetDirectoryName(dr("DWG_NAME").ToString)
-                        dr("DWG_File") = IO.Path.GetFileName(dr("DWG_NAME").ToString)
-                        dr("DWF_Path") = IO.Path.GetDirectoryName(dr("DWF_NAME").ToString)
-                        dr("DWF_File") = IO.Path.GetFileName(dr("DWF_NAME").ToString)
+                        dr("DWG_Path") = IO.Path.GetDirectoryName(dr("DWG_NAME").ToString.Replace("\"c, "/"c))?.Replace("/"c, "\"c)
+                        dr("DWG_File") = IO.Path.GetFileName(dr("DWG_NAME").ToString.Replace("\"c, "/"c))
+                        dr("DWF_Path") = IO.Path.GetDirectoryName(dr("DWF_NAME").ToString.Replace("\"c, "/"c))?.Replace("/"c, "\"c)
+                        dr("DWF_File") = IO.Path.GetFileName(dr("DWF_NAME").ToString.Replace("\"c, "/"c))
 
                         dr("titel") = titel
                     Else

@@ -127,7 +127,7 @@ Namespace WebFunctions
 
                 For Each row As DataRow In elementsForLayer.Rows
                     Dim uidPidx As String = row("PIDX_UID").ToString()
-                    Dim dwfName As String = Path.GetFileName(row("DWF_NAME").ToString())
+                    Dim dwfName As String = Path.GetFileName(row("DWF_NAME").ToString().Replace("\"c, "/"c))
                     If Not rPositions.ContainsKey(uidPidx) Then
                         rPositions.Add(uidPidx, row)
                     End If
@@ -161,7 +161,7 @@ Namespace WebFunctions
 
                 Dim alreadyLookedUpDwfs As New HashSet(Of String)
                 For Each dwf As String In dwfNames
-                    Dim fn As String = Path.GetFileName(dwf)
+                    Dim fn As String = Path.GetFileName(dwf.Replace("\"c, "/"c))
                     If Not alreadyLookedUpDwfs.Contains(fn) Then
                         alreadyLookedUpDwfs.Add(fn)
 

@@ -9,6 +9,10 @@ Namespace SqlServerStandIn
     Public Module TSql
         Public Const DateFormat As String = "yyyy-MM-dd HH:mm:ss.fff"
         Private ReadOnly Styles As New Dictionary(Of Integer, String) From {{104, "dd.MM.yyyy"}, {108, "HH:mm:ss"}, {120, "yyyy-MM-dd HH:mm:ss"}}
+        ''' <summary>What a known style reads: its parts in its order, one or two digits each, with or without a time.</summary>
+        Private ReadOnly StyleInputs As New Dictionary(Of Integer, String()) From {{104, {"d.M.yyyy", "d.M.yyyy H:m:s", "d.M.yyyy H:m"}}, {108, {"H:m:s", "H:m"}}, {120, {"yyyy-M-d H:m:s", "yyyy-M-d H:m", "yyyy-M-d"}}}
+        ''' <summary>A value that is a date already (as stored, or ISO), which converts whatever the style.</summary>
+        Private ReadOnly DateValues As String() = {DateFormat, "yyyy-M-d H:m:s", "yyyy-M-d H:m", "yyyy-M-d", "s"}
         Private ReadOnly Inv As CultureInfo = CultureInfo.InvariantCulture
 
         Public Function IsNull(v As Object) As Boolean
@@ -18,8 +22,9 @@ Namespace SqlServerStandIn
         Public Function ParseDate(v As Object, style As Integer) As Date
             Dim s = CStr(v).Trim()
             Dim d As Date
-            If Styles.ContainsKey(style) AndAlso Date.TryParseExact(s, {Styles(style), Styles(style) & " HH:mm:ss", Styles(style) & " HH:mm"}, Inv, DateTimeStyles.None, d) Then Return d
-            Return Date.Parse(s, Inv)
+            If Not StyleInputs.ContainsKey(style) Then Return Date.Parse(s, Inv)
+            If Date.TryParseExact(s, DateValues, Inv, DateTimeStyles.None, d) Then Return d
+            Return Date.ParseExact(s, StyleInputs(style), Inv, DateTimeStyles.None)
         End Function
 
         ''' <summary>CONVERT(type, value[, style]) and CAST(value AS type).</summary>
