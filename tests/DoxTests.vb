@@ -125,6 +125,16 @@ Public Class DoxTests
     End Sub
 
     <Fact>
+    Public Sub Details_ContractDocuments_OfCategoryWordReport()
+        Sql("insert into T_PM_DOC_AUFTRAG (ID, RKV_KEY, HID, REPORT_ID) values (20, 'LG0001', @p0, 3), (21, 'LG0001', @p0, 4)", P1)
+        Sql("insert into ixDoc (ID, KeyType, RKVID, DataType, Name, CRUID, CRDAT) values (80, 0, 'PMDoc-20', 1, 'a', 70, getdate()), (81, 0, 'PMDoc-20', 1, 'b', 70, getdate()),
+            (82, 0, 'PMDoc-20', 1, 'c', 70, getdate()), (83, 0, 'PMDoc-21', 1, 'd', 70, getdate()); insert into T_DOC_EXT (DocID, CategoryId, WID, ReportId) values (80, 1360, 11, 3), (81, 1360, 11, 3), (82, 1360, 10, 3), (83, 1360, 11, 3)")
+        Dim verts = CType(Read("dox/GetDetailsForHID?hid=" & P1)("verts"), JObject)
+        Assert.Equal({"80:a", "81:b"}, verts.Properties.Select(Function(p) p.Name & ":" & p.Value("Name").ToString()))
+        Assert.Equal("{}", Read("dox/GetDetailsForHID?hid=" & Stuhl)("verts").ToString())
+    End Sub
+
+    <Fact>
     Public Sub Maintenance_Close_Ranges_Positions()
         Sql("insert into ATV_Bereich values (2, 'Wartung', 'Wartung', 80, 85); insert into ATV_Auftrag (ID, Auftragsnummer, Bereich, TechBemerkung) values (50, 'A-50', 2, 'alt'); insert into ATV_Auftrag_Zuw values (50, 'MTID', '5')")
         Assert.Equal("200 true", Ask("dox/SetAtvAbgeschlossen", body:="{""insId"":5,""kommentar"":""erledigt"",""hasMangel"":true}"))

@@ -17,8 +17,9 @@ Namespace Global.TORTERIO.BLL
         End Function
 
         ''' <summary>
-        ''' The contracts for a choice list, filtered (flags, HID, dates, ids): a first row with the empty choice's text
-        ''' and no AutoID, then the contracts. No contracts are kept here: the list holds the empty choice alone.
+        ''' The contracts for a choice list: a first row with the empty choice's text and no AutoID, then the process
+        ''' orders (rkvid: the key "PMDoc-{id}" of their documents, reportid: their report), of the HID in filters(6)
+        ''' when one is given. The other filters (flags False, dates without their flag, ids 0) select nothing.
         ''' </summary>
         Public Shared Function GetVertraege(ds As TORTERIODataSource, emptyChoiceText As String, ParamArray filters As Object()) As DataTable
             Dim dt As New DataTable
@@ -27,17 +28,19 @@ Namespace Global.TORTERIO.BLL
             dt.Columns.Add("rkvid", GetType(String))
             dt.Columns.Add("reportid", GetType(Integer))
             dt.Rows.Add(DBNull.Value, emptyChoiceText, DBNull.Value, DBNull.Value)
+            For Each row As DataRow In ds.RunQuery("select ID, REPORT_ID from T_PM_DOC_AUFTRAG where @hid = '' or HID = @hid order by ID", ds.GetNewParameter("@hid", If(CStr(filters(6)), ""))).Rows
+                dt.Rows.Add(row("ID"), DBNull.Value, "PMDoc-" & row("ID").ToString(), row("REPORT_ID"))
+            Next
             Return dt
         End Function
 
         ''' <summary>
-        ''' The documents of a process document (module, RKV id, key type, report). No document store is kept here: the
-        ''' list is empty.
+        ''' The documents of a process order's key in the category and word that belong to the report, with DocId.
         ''' </summary>
-        Public Shared Function GetDokumente(ds As TORTERIODataSource, moduleId As Integer, rkvId As String, keyType As Integer, reportId As Object) As DataTable
-            Dim dt As New DataTable
-            dt.Columns.Add("DocId", GetType(Integer))
-            Return dt
+        Public Shared Function GetDokumente(ds As TORTERIODataSource, categoryId As Integer, rkvId As String, wordId As Integer, reportId As Object) As DataTable
+            Return ds.RunQuery("select ext.*, ix.* from ixDoc ix inner join T_DOC_EXT ext on ext.DocID = ix.ID
+where ix.RKVID = @key and ext.CategoryId = @cat and ext.WID = @wid and ext.ReportId = @report order by ix.ID",
+                               ds.GetNewParameter("@key", rkvId), ds.GetNewParameter("@cat", categoryId), ds.GetNewParameter("@wid", wordId), ds.GetNewParameter("@report", reportId))
         End Function
     End Class
 End Namespace

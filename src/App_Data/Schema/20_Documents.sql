@@ -36,7 +36,8 @@ CREATE TABLE T_DOC_EXT (
     DatumEnde datetime NULL,
     DatumErinnerung datetime NULL,
     LaufzeitVon datetime NULL,
-    LaufzeitBis datetime NULL
+    LaufzeitBis datetime NULL,
+    ReportId int NULL
 );
 CREATE TABLE T_DOC_BIN (
     DocID int NOT NULL PRIMARY KEY,
@@ -137,5 +138,7 @@ CREATE TABLE ATV_Auftrag (
 );
 CREATE TABLE T_PM_DOC_AUFTRAG (
     ID int NOT NULL PRIMARY KEY,
-    RKV_KEY nvarchar(50) NULL
+    RKV_KEY nvarchar(50) NULL,
+    HID nvarchar(400) NULL,
+    REPORT_ID int NULL
 );
