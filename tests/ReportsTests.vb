@@ -36,19 +36,7 @@ Public Class ReportsTests
         site.Sql("insert into TORTERIO_DOX.PIDX (UID, HID, NAME) values (@p0, '100000_P1', 'Pumpe 1'), (@p1, '100000_P2', 'Pumpe 2')", Guid.NewGuid(), Guid.NewGuid())
         site.Sql("insert into Q_LFV_UNIVERSUM values ('L-1', 1, '2024-04-02', 'Stk', 'Schrauben', 12.5, 'Kunde A', 'Wien', 'Bau GmbH', 'R-9', 'A-3'),
             ('L-1', 2, '2024-04-02', 'm', 'Kabel', 3, 'Kunde A', 'Wien', 'Bau GmbH', 'R-9', 'A-3'), ('L-2', 1, '2024-04-03', 'Stk', 'Dübel', 100, 'Kunde B', 'Graz', 'X', 'R-10', 'A-4')")
-        Dim reports = Path.Combine(site.Root, "Reports")
-        Directory.CreateDirectory(Path.Combine(reports, "Baudoku"))
-        For Each name In {"pinliste.xlsx", "lfv.xlsx", "lfv.docx", "mangel.docx", "ATV_BA_Ausgabe.rdlc", "ATV_Standard.rdlx"}
-            File.WriteAllText(Path.Combine(reports, name), "<Report/>")
-        Next
-        File.WriteAllText(Path.Combine(reports, "Baudoku", "baudoku_Mitteilung.rdlc"), Template("MitteilungsberichtMangel",
-            "select auftrag_Auftragsnummer, mangel_TEXT from qrr_ATV_Baumangel where @MangelUids is null or MANGEL_UID in (select * from dbo.spSplitString(@MangelUids, ';'))"))
-        File.WriteAllText(Path.Combine(reports, "DOX-APP-WI_Anlagenschild.rdlc"), Template("Anlagen", "select HID, NAME from ISH_DOX.PIDX where HID in (select * from dbo.spSplitString(@selectedHids, ';'))"))
     End Sub
-
-    Private Shared Function Template(dataSet As String, query As String) As String
-        Return $"<Report xmlns=""http://schemas.microsoft.com/sqlserver/reporting/2008/01/reportdefinition""><DataSets><DataSet Name=""{dataSet}""><Query><CommandText>{query}</CommandText></Query></DataSet></DataSets></Report>"
-    End Function
 
     Private Function Fetch(url As String, Optional user As String = "anna") As HttpResponseMessage
         Return m_Site.Send(HttpMethod.Get, "api/" & url, Nothing, m_Site.SignIn(user))
@@ -102,7 +90,7 @@ Public Class ReportsTests
 
     <Fact>
     Public Sub GetBaudokuReportNames_ListsTheBaudokuTemplatesWithTheirFolder()
-        Assert.Equal("[{""Key"":""Baudoku/baudoku_Mitteilung"",""Text"":""Mitteilung""}]", Text(Fetch("baudoku/GetBaudokuReportNames")))
+        Assert.Equal("[{""Key"":""Reports/baudoku_Mitteilungsbericht"",""Text"":""Mitteilungsbericht""}]", Text(Fetch("baudoku/GetBaudokuReportNames")))
     End Sub
 
     <Fact>
@@ -126,19 +114,19 @@ Public Class ReportsTests
 
     <Fact>
     Public Sub GetMitteilungsbericht_RendersTheTemplatesQueryWithTheDefectFilters()
-        Dim pdf = Document(Fetch("baudoku/GetMitteilungsbericht?reportParams=" & Param($"{{""projectId"":[3],""reportName"":""Baudoku/baudoku_Mitteilung"",""mangelUIDs"":[""{M2}""]}}")))
-        Assert.StartsWith("baudoku_Mitteilung.pdf %PDF-1.4", pdf)
-        Assert.Contains("(M-2   Fliese lose) '", pdf)
+        Dim pdf = Document(Fetch("baudoku/GetMitteilungsbericht?reportParams=" & Param($"{{""projectId"":[3],""reportName"":""Reports/baudoku_Mitteilungsbericht"",""mangelUIDs"":[""{M2}""]}}")))
+        Assert.StartsWith("baudoku_Mitteilungsbericht.pdf %PDF-1.4", pdf)
+        Assert.Contains("(M-2   Fliese lose   SAP-2", pdf)
         Assert.DoesNotContain("M-1", pdf)
     End Sub
 
     <Fact>
     Public Sub GetMitteilungsberichtFromList_GivesTheProcessManagerTheConstructionProjectsAndTheDigitalSitesKey()
         WithPMReports(Sub()
-                          Dim query = Param($"{{""projectId"":[3],""reportName"":""Baudoku/baudoku_Mitteilung"",""mangelUIDs"":[""{M2}"",""{M2}""],""bauprojektFilterIDs"":[1,2]}}")
+                          Dim query = Param($"{{""projectId"":[3],""reportName"":""Reports/baudoku_Mitteilungsbericht"",""mangelUIDs"":[""{M2}"",""{M2}""],""bauprojektFilterIDs"":[1,2]}}")
                           Assert.Equal("{""success"":true}", Text(Fetch("baudoku/GetMitteilungsberichtFromList?reportParams=" & query)))
                           Dim ev = PMEvents().Single().Split({"|"c}, 4)
-                          Assert.Equal({"Report", "Baudoku", "baudoku_Mitteilung"}, ev.Take(3))
+                          Assert.Equal({"Report", "Baudoku", "baudoku_Mitteilungsbericht"}, ev.Take(3))
                           Dim data = JObject.Parse(ev(3))
                           Assert.Equal({"DIGIBA-77", "900", "anna@example.org", "Anbau, Neubau Nord", "100000-001-EG", M2},
                                        {data("DocKey"), data("DocCat"), data("Email"), data("ReportParameters")("BauProjNames"), data("RkvID"), data("SqlParameters")("@MangelUids")}.Select(Function(t) t.ToString()))
@@ -147,7 +135,7 @@ Public Class ReportsTests
 
     <Fact>
     Public Sub GetBaudokuReport_FillsAWordTemplateWithTheDefectsAsText()
-        Dim doc = Document(Post("web/GetBaudokuReport", "{""templateName"":""mangel.docx""}"))
+        Dim doc = Document(Post("web/GetBaudokuReport", "{""templateName"":""Universum.docx""}"))
         Assert.StartsWith("GetBaudokuReport.docx ", doc)
         Assert.Contains("Riss in Wand", doc)
         Assert.Contains("05.01.2024", doc)
@@ -155,15 +143,15 @@ Public Class ReportsTests
 
     <Fact>
     Public Sub GetLieferscheinUniversum_NamesTheSheetAfterTheCustomers_OrAnswersNoDataWithoutRows()
-        Dim sheet = Document(Post("web/GetLieferscheinUniversum", "{""scheinnr"":""L-1;L-2"",""templateName"":""lfv.xlsx""}"))
+        Dim sheet = Document(Post("web/GetLieferscheinUniversum", "{""scheinnr"":""L-1;L-2"",""templateName"":""Universum.xlsx""}"))
         Assert.StartsWith("Kunde A_Kunde B.xlsx ", sheet)
         Assert.Contains("<c><v>12.5</v></c>", sheet)
-        Assert.Equal(NoData, Text(Post("web/GetLieferscheinUniversum", "{""scheinnr"":""L-7"",""templateName"":""lfv.xlsx""}")))
+        Assert.Equal(NoData, Text(Post("web/GetLieferscheinUniversum", "{""scheinnr"":""L-7"",""templateName"":""Universum.xlsx""}")))
     End Sub
 
     <Fact>
     Public Sub GetLieferscheinUniversumKunde_GivesTheCustomersColumnsUnderTheirNames()
-        Dim doc = Document(Post("web/GetLieferscheinUniversumKunde", "{""scheinnr"":[""L-1""],""templateName"":""lfv.docx""}"))
+        Dim doc = Document(Post("web/GetLieferscheinUniversumKunde", "{""scheinnr"":[""L-1""],""templateName"":""Universum.docx""}"))
         Assert.StartsWith("Kunde A.docx ", doc)
         Assert.Contains(String.Join(vbTab, {"Kunde", "Ort", "AuftragVon", "ScheinNR", "RechnungNr", "Datum", "PosNR", "Verrechenbar_Anzahl", "Einheit", "Beschreibung", "AngebotNr"}), doc)
         Assert.Contains(String.Join(vbTab, {"Kunde A", "Wien", "Bau GmbH", "L-1", "R-9", "02.04.2024", "2"}), doc)
@@ -221,7 +209,7 @@ Public Class ReportsTests
         Dim outside = Param("{""projectId"":[3],""reportName"":""../../x"",""mangelUIDs"":[]}")
         Assert.Equal(HttpStatusCode.BadRequest, Fetch("baudoku/GetMitteilungsbericht?reportParams=" & outside).StatusCode)
         WithPMReports(Sub()
-                          Dim query = Param($"{{""projectId"":[3],""reportName"":""Baudoku/baudoku_Mitteilung"",""mangelUIDs"":[""{M1}""]}}")
+                          Dim query = Param($"{{""projectId"":[3],""reportName"":""Reports/baudoku_Mitteilungsbericht"",""mangelUIDs"":[""{M1}""]}}")
                           Assert.Equal("{""success"":false,""type"":1}", Text(Fetch("baudoku/GetMitteilungsbericht?reportParams=" & query, "carl")))
                           Assert.Empty(PMEvents())
                       End Sub)

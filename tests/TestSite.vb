@@ -1,8 +1,8 @@
 Imports System.Net.Sockets
 
 ''' <summary>
-''' A copy of the web application (web.config, schema, bin) in a fresh temporary folder with its own stand-in database,
-''' served by the host stand-in on a free port of 127.0.0.1.
+''' A copy of the web application (web.config, schema, report templates, bin) in a fresh temporary folder with its own
+''' stand-in database, served by the host stand-in on a free port of 127.0.0.1.
 ''' </summary>
 Public Class TestSite
     Implements IDisposable
@@ -14,6 +14,7 @@ Public Class TestSite
     Public Sub New()
         Dim src = Path.GetFullPath(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "..", "..", "..", "..", "src"))
         CopyFolder(Path.Combine(src, "App_Data", "Schema"), Path.Combine(Root, "App_Data", "Schema"))
+        CopyFolder(Path.Combine(src, "Reports"), Path.Combine(Root, "Reports"))
         CopyFolder(Path.Combine(src, "bin"), Path.Combine(Root, "bin"))
         ' One copy of a native library per process: a second copy (another path) of Magick.Native initialises its GLib again.
         Dim magickConfig = Path.Combine(Root, "bin", "Magick.NET-Q8-AnyCPU.dll.config")
