@@ -113,9 +113,12 @@ Public Class ReportsTests
     End Sub
 
     <Fact>
-    Public Sub GetMitteilungsbericht_RendersTheTemplatesQueryWithTheDefectFilters()
-        Dim pdf = Document(Fetch("baudoku/GetMitteilungsbericht?reportParams=" & Param($"{{""projectId"":[3],""reportName"":""Reports/baudoku_Mitteilungsbericht"",""mangelUIDs"":[""{M2}""]}}")))
+    Public Sub GetMitteilungsbericht_RendersTheTemplatesQueryWithTheDefectFilters_UnderItsTitleAndDescription()
+        Dim query = $"{{""projectId"":[3],""reportName"":""Reports/baudoku_Mitteilungsbericht"",""mangelUIDs"":[""{M2}""],""titel"":""Abnahme EG"",""beschreibung"":""Stand Mai""}}"
+        Dim pdf = Document(Fetch("baudoku/GetMitteilungsbericht?reportParams=" & Param(query)))
         Assert.StartsWith("baudoku_Mitteilungsbericht.pdf %PDF-1.4", pdf)
+        Assert.Contains("(Titel: Abnahme EG) '", pdf)
+        Assert.Contains("(Beschreibung: Stand Mai) '", pdf)
         Assert.Contains("(M-2   Fliese lose   SAP-2", pdf)
         Assert.DoesNotContain("M-1", pdf)
     End Sub

@@ -47,7 +47,8 @@ Namespace Global.TORTERIO.BLL.Baudoku
         End Sub
 
         ''' <summary>
-        ''' The filters as the SQL parameters the defect queries take: lists joined with ';', Nothing when empty.
+        ''' The filters as the SQL parameters the defect queries take: lists joined with ';', Nothing when empty; the
+        ''' title and the description as report parameters.
         ''' </summary>
         Public Sub GenerateSqlParameters()
             For Each f In New Dictionary(Of String, IEnumerable) From {
@@ -67,6 +68,8 @@ Namespace Global.TORTERIO.BLL.Baudoku
             AddSqlParameter("@ExakterText", ExakterText)
             AddSqlParameter("@Nummer", If(String.IsNullOrEmpty(Nummer), Nothing, Nummer))
             AddSqlParameter("@NummerIntern", If(String.IsNullOrEmpty(NummerIntern), Nothing, NummerIntern))
+            AddReportParameter("Titel", Titel)
+            AddReportParameter("Beschreibung", Beschreibung)
         End Sub
     End Class
 
