@@ -198,8 +198,12 @@ Public Class ReportsTests
     End Sub
 
     <Fact>
-    Public Sub RdlxTest_HasNoDataOfItsOwn_SoOnlyTheProcessManagerTakesIt()
-        Assert.Equal(NoData, Text(Post("baudoku/RdlxTest", "{}")))
+    Public Sub RdlxTest_RendersTheOrdersOfItsDefinitionsQuery_OrHandsTheReportToTheProcessManager()
+        Dim sheet = Document(Post("baudoku/RdlxTest", "{}"))
+        Assert.StartsWith("ATV_Standard.xlsx ", sheet)
+        For Each value In {">Auftragsnummer<", "<c><v>5</v></c>", ">M-1<", ">31.03.2024 00:00<"}
+            Assert.Contains(value, sheet)
+        Next
         WithPMReports(Sub()
                           Assert.Equal("{""success"":true}", Text(Post("baudoku/RdlxTest", "{}")))
                           Assert.StartsWith("Report||ATV_Standard|{", PMEvents().Single())

@@ -104,12 +104,12 @@ Namespace Global.TORTERIO.BLL.Report
 
         ''' <summary>
         ''' True while the caller has not said whether the process manager renders the report: such callers hand
-        ''' over the data themselves, and a report without rows is not rendered. The others run the template's own
-        ''' queries with the SQL parameters.
+        ''' over the data themselves, and a report without rows is not rendered. The others, and every RDLX report
+        ''' (its definition brings its own data), run the template's own queries with the SQL parameters.
         ''' </summary>
         Public ReadOnly Property IsLegacy As Boolean
             Get
-                Return IsPMReport Is Nothing
+                Return IsPMReport Is Nothing AndAlso ReportType <> UpdateReportDataSetEventArgs.ReportTypes.Rdlx
             End Get
         End Property
 
