@@ -22,8 +22,8 @@ Public Class CloudTests
         site.Sql("insert into TORTERIO_DOX.APPSPACES values (@p0, 'Cloud', 'Die Cloud'), (@p1, 'Andere', null); insert into TORTERIO_DOX.COMMAND values (1, 'Documents_Show'), (2, 'Documents_Add');
 insert into TORTERIO_DOX.SEC_ASSIGN values (3, @p0, 'G1'), (3, @p0, 'G2'), (3, @p1, 'G3'), (1, '7', 'G1'), (1, '7', 'G2'), (1, '7', 'G3'), (130, 'G1', 'C1-'), (130, 'G2', 'C1-A'), (130, 'G3', 'C9-'), (2, '1', 'G1'), (2, '2', 'G2')", Guid.NewGuid(), Guid.NewGuid())
         site.Sql("insert into T_FM_SEC_POLICY values (7, 'Baudokumentation', null, 1, 1, 100), (7, 'FMSBaum', null, 1, 0, 100)")
-        site.Sql("insert into fmsProject (ID, Name) values (60, 'Bau'); insert into fmsProjectWebPlan (PROJECT_ID, PLAN_ID, DWG_NAME, DWF_NAME, VIEW_INFO) values (60, newid(), 'D:/cad/eg.dwg', 'D:\p\a.dwf', @p0)", View)
-        site.Sql("insert into rkv.T_ITEMS_AREA (ID, RKV_ID, GEWERK_ID, DWG_NAME, ATTRIBUTES, GEOM_BIN) values (61, 'R-ROOM', 1, 'D:/cad/eg.dwg', 'TUERSCHILDNUMMER:0.12;RAUMNUTZUNG:Buero', @p0)", Room)
+        site.Sql("insert into fmsProject (ID, Name) values (60, 'Bau'); insert into fmsProjectWebPlan (PROJECT_ID, PLAN_ID, DWG_NAME, DWF_NAME, VIEW_INFO) values (60, newid(), 'D:\cad\eg.dwg', 'D:\p\a.dwf', @p0)", View)
+        site.Sql("insert into rkv.T_ITEMS_AREA (ID, RKV_ID, GEWERK_ID, DWG_NAME, ATTRIBUTES, GEOM_BIN) values (61, 'R-ROOM', 1, 'D:\cad\eg.dwg', 'TUERSCHILDNUMMER:0.12;RAUMNUTZUNG:Buero', @p0)", Room)
     End Sub
 
     ' fields as browsers send them (no content type), and the file
@@ -59,7 +59,7 @@ insert into TORTERIO_DOX.SEC_ASSIGN values (3, @p0, 'G1'), (3, @p0, 'G2'), (3, @
     <Fact>
     Public Sub Upload_DocumentNoData_Download()
         Dim id = Upload("C1-A-1", 99, 1, "bild", Png)
-        Dim row = m_Site.Sql("select ix.HID, ext.CategoryId, bin.Data, (select count(*) from T_PM_EVENT where EventKey = @p1), bin.Thumbnail " & Docs & "ix.ID = @p0", id, id.ToString()).Rows(0)
+        Dim row = m_Site.Sql("select ix.HID, ext.CategoryId, bin.Data, (select count(*) from T_PM_EVENT where SubBereich = 'CloudExport' and EventKey = @p1), bin.Thumbnail " & Docs & "ix.ID = @p0", id, id.ToString()).Rows(0)
         Assert.Equal(New Object() {"C1-A-1", 99, Png, 0L, False}, row.ItemArray.Take(4).Append(IsDBNull(row(4))))
         Dim doc = Xml.Linq.XElement.Parse(JToken.Parse(Text(Api("cloud/DocumentNoData?docId=" & id))).ToString())
         Assert.Equal({"C1-A-1", "HID", "bild", ""}, {"Key", "KeyType", "Name", "Data"}.Select(Function(n) If(doc.Element(n)?.Value, "")))
@@ -116,7 +116,7 @@ join T_PM_EVENT ev on ev.SubBereich = 'CloudExport' and ev.EventKey = @p1 and ev
     End Function
 
     Private Shared Function Position(posUid As Guid, mangelUid As Guid) As String
-        Return $"{{""Positions"":{{""{posUid}"":{{""MangelUID"":""{mangelUid}"",""DwfPath"":""D:\\p"",""DwfName"":""a.dwf"",""X"":10,""Y"":20}}}}}}"
+        Return $"{{""Positions"":{{""{posUid}"":{{""MangelUID"":""{mangelUid}"",""DwgPath"":""D:\\cad"",""DwgName"":""eg.dwg"",""DwfPath"":""D:\\p"",""DwfName"":""a.dwf"",""X"":10,""Y"":20}}}}}}"
     End Function
 
     Private Function Synchronize(defects As String, positions As String, Optional dokuid As Guid? = Nothing, Optional name As String = "SynchronizeMaengel") As HttpResponseMessage
@@ -185,16 +185,31 @@ join T_PM_EVENT ev on ev.SubBereich = 'CloudExport' and ev.EventKey = @p1 and ev
 
     ' project 60's plan shows drawing point (920, 490) in room R-ROOM at (10, 20)
     <Fact>
-    Public Sub FotoPositions_SavedInTheRoom_MovedAndRemoved()
-        Dim place = {"project", "60", "DWG_FULL_PATH", "D:/cad/eg.dwg", "DWF_FULL_PATH", "D:\p.dwf", "RKV_ID", "R-ROOM"}
+    Public Sub FotoPositions_SavedInTheRoom_ListedMovedAndRemoved()
+        Dim place = {"project", "60", "DWG_FULL_PATH", "D:\cad\eg.dwg", "DWF_FULL_PATH", "D:\p.dwf", "RKV_ID", "R-ROOM"}
+        Dim roomCams = Function() JObject.Parse(Text(Api("plan/Get360CamsByRkvId?rkvId=R-ROOM")))("table").Count()
+        Dim webCam = Function() JArray.Parse(Text(Api("plan/GetWebStandpunkte?projectId=60"))).Single(Function(c) CBool(c("EditableWeb")))
+        Dim before = roomCams()
         Api("baudoku/SaveFotoPosition", Form(place.Concat({"X", "10", "Y", "20", "floorID", "EG"}).ToArray()))
         Const Positions = "select RKV_ID, GEWERK_ID, X, Y, EditableWeb, FLOOR_ID from T_FM_BAUDOKU_FOTOPOSITION"
         Assert.Equal({"R-ROOM:1:920:490:True:EG"}, Rows(Positions))
+        Assert.Equal({"10:20:R-ROOM", (before + 1).ToString()}, {String.Join(":", {"X", "Y", "ZU_RAUM_ID"}.Select(Function(k) webCam()(k))), roomCams().ToString()})
         Api("baudoku/UpdateFotoPosition", Form(place.Concat({"X", "15", "Y", "20"}).ToArray()))
-        Assert.Equal({"R-ROOM:1:930:490:True:EG"}, Rows(Positions))
+        Assert.Equal({"R-ROOM:1:930:490:True:EG", "15"}, Rows(Positions).Append(webCam()("X").ToString()))
         AddDoc("R-ROOM")
-        Api("baudoku/RemoveFotoPosition", Form(place.Concat({"POS_UID", m_Site.Sql("select POS_UID from T_FM_BAUDOKU_FOTOPOSITION").Rows(0)(0).ToString()}).ToArray()))
+        Api("baudoku/RemoveFotoPosition", Form(place.Concat({"POS_UID", webCam()("POS_UID").ToString()}).ToArray()))
         Assert.Empty(Rows(Positions & " union all select RKVID, 1, 1, 1, 1, 1 from ixDoc where RKVID = 'R-ROOM'"))
+    End Sub
+
+    <Fact>
+    Public Sub SavedDefect_ListedInItsRoom_InThePinListWithItsOrderNumber_Released()
+        Dim uid = Guid.NewGuid()
+        Synchronize(Maengel(D(uid, "Kratzer")), Position(Guid.NewGuid(), uid))
+        Dim order = Rows("select AuftragID from ATV_Auftrag_Zuw_Typed where ASSIGN_VALUE_UID = @p0", uid).Single()
+        Assert.Contains(uid.ToString(), JObject.Parse(Text(Api("plan/GetMangelByRkvId?rkvId=R-ROOM")))("table").Select(Function(m) m("MANGEL_UID").ToString()))
+        Dim pins = JObject.Parse(Text(Api("baudoku/GetMitteilungsberichtPINListe?reportParam=" & Uri.EscapeDataString($"{{""mangelUIDs"":[""{uid}""]}}"))))("table")
+        Assert.Equal({order & ":Kratzer"}, pins.Select(Function(m) $"{m("mangelnummer")}:{m("mangel_TEXT")}"))
+        Assert.Equal("{""success"":true,""errorTxt"":""""}", Text(Api("baudoku/PostFreigebenMangel?mangelUIDs=" & uid.ToString())))
     End Sub
 
     <Fact>
@@ -204,8 +219,8 @@ join T_PM_EVENT ev on ev.SubBereich = 'CloudExport' and ev.EventKey = @p1 and ev
         Dim id = Upload($"100200_{uid}", 99, 1, "riss", Png, keyType:="RKV")
         Assert.Equal($"{uid}:riss:{id}", String.Join(":", JObject.Parse(Text(Api("plan/GetMangelDocThumbnailsForProject?projectId=60")))("table").Single().Values()))
 
-        m_Site.Sql("insert into QRR_360CAMS (POS_UID, RKV_ID, GEWERK_ID, DWG_NAME, X, Y, BL_NAME, ATTRIBUTES, METADATA) values (newid(), 'R-ROOM', 1, 'D:/cad/eg.dwg', 920, 490, '360Kamera_1', 'ZU_RAUM_ID:R-ROOM', 'MARKUP_ELEMENTID:m1'),
-            (newid(), 'R-ROOM', 1, 'D:/cad/eg.dwg', 1, 1, 'Tisch', null, null)")
+        m_Site.Sql("insert into rkv.T_ITEMS_360CAMS (POS_UID, RKV_ID, GEWERK_ID, DWG_NAME, X, Y, BL_NAME, ATTRIBUTES, METADATA) values (newid(), 'R-ROOM', 1, 'D:\cad\eg.dwg', 920, 490, '360Kamera_1', 'ZU_RAUM_ID:R-ROOM', 'MARKUP_ELEMENTID:m1'),
+            (newid(), 'R-ROOM', 1, 'D:\cad\eg.dwg', 1, 1, 'Tisch', null, null)")
         Dim photo = Upload("R-ROOM", 99, 1, "rundum", Png, keyType:="RKV")
         Dim cam = JArray.Parse(Text(Api("plan/GetWebStandpunkte?projectId=60"))).Single()
         Assert.Equal($"10:20:0.12 Buero:eg.dwg:R-ROOM:m1:{photo}", String.Join(":", {"X", "Y", "titel", "DWG_File", "ZU_RAUM_ID", "MarkupID"}.Select(Function(k) cam(k)).Concat(cam("fotos").Select(Function(f) f("ID")))))

@@ -141,7 +141,7 @@ Public Class HomeTests
     Public Sub DebugPlanView_SGAdminGetsTheEightLabelledTables()
         m_Site.Sql("insert into fmsProject (Id, Name) values (3, 'Haus A')")
         m_Site.Sql("insert into fmsProjectWebPlan (PROJECT_ID, DWG_NAME, DWF_NAME) values (3, 'I:\p\a.dwg', 'I:\p\a.dwf')")
-        m_Site.Sql("insert into QRR_360CAMS (POS_UID, RKV_ID, GEWERK_ID, DWG_NAME, X, Y) values (@p0, 'R-360', 1, 'I:\p\a.dwg', 1, 2)", Guid.NewGuid())
+        m_Site.Sql("insert into rkv.T_ITEMS_360CAMS (POS_UID, RKV_ID, GEWERK_ID, DWG_NAME, X, Y) values (@p0, 'R-360', 1, 'I:\p\a.dwg', 1, 2)", Guid.NewGuid())
         m_Site.Sql("insert into T_FM_BAUDOKU_POSITION (MANGEL_UID, DWF_PATH, DWF_NAME) values (@p0, 'I:\p', 'a.dwf')", New Guid("c1c1c1c1-0000-0000-0000-000000000001"))
         Dim response = m_Site.Send(HttpMethod.Get, "api/web/Debug_PlanView?project=3", Nothing, m_Site.SignIn("admin"))
         Assert.Equal("text/html", response.Content.Headers.ContentType.MediaType)

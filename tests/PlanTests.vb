@@ -132,9 +132,9 @@ Public Class PlanTests
 
     <Fact>
     Public Sub DefectsAndCameras_AreThoseInsideTheRoomsOutline()
-        m_Site.Sql("insert into qrr_ATV_Baumangel (MANGEL_UID, auftrag_StatusNum, position_DWG_PATH, position_DWG_NAME, position_DWF_PATH, position_DWF_NAME, position_X, position_Y) values
-            (@p0, 1, 'D:\cad', 'eg.dwg', 'P', 'eg.dwf', 2, 2), (@p1, 1, 'D:\cad', 'eg.dwg', 'P', 'eg.dwf', 7, 7), (@p2, 1, 'D:\cad', 'eg.dwg', 'P', 'eg.dwf', 15, 5)", Guid.NewGuid(), Guid.NewGuid(), Guid.NewGuid())
-        m_Site.Sql("insert into QRR_360CAMS (RKV_ID, DWG_NAME, X, Y) values ('C1', 'D:\cad\eg.dwg', 2, 8), ('C2', 'D:\cad\eg.dwg', 7, 7), ('C3', 'D:\cad\og.dwg', 2, 2)")
+        m_Site.Sql("insert into T_FM_BAUDOKU_MANGEL (MANGEL_UID) values (@p0), (@p1), (@p2); insert into T_FM_BAUDOKU_POSITION (MANGEL_UID, DWG_PATH, DWG_NAME, DWF_PATH, DWF_NAME, X, Y) values
+            (@p0, 'D:\cad', 'eg.dwg', 'P', 'eg.dwf', 2, 2), (@p1, 'D:\cad', 'eg.dwg', 'P', 'eg.dwf', 7, 7), (@p2, 'D:\cad', 'eg.dwg', 'P', 'eg.dwf', 15, 5)", Guid.NewGuid(), Guid.NewGuid(), Guid.NewGuid())
+        m_Site.Sql("insert into rkv.T_ITEMS_360CAMS (RKV_ID, DWG_NAME, X, Y) values ('C1', 'D:\cad\eg.dwg', 2, 8), ('C2', 'D:\cad\eg.dwg', 7, 7), ('C3', 'D:\cad\og.dwg', 2, 2)")
         Dim defects = JObject.Parse(Read("api/plan/GetMangelByRkvId?rkvId=" & R1))("table")
         Assert.Equal({2.0}, defects.Select(Function(d) d("position_X").Value(Of Double)))
         Dim cams = JObject.Parse(Read("api/plan/Get360CamsByRkvId?rkvId=" & R1))("table")

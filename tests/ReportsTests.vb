@@ -25,14 +25,15 @@ Public Class ReportsTests
         site.Sql("insert into T_telvz_vwMitarbeiterErw (Id, Email) values ('P7', 'anna@example.org')")
         site.Sql("insert into fmsProject (ID, ParentId, Name, RKV_KEY) values (1, 0, 'Root', ''), (2, 1, 'Lieg A', '100000'), (3, 2, 'EG', '100000-001-EG'), (4, 1, 'Lieg B', '200000')")
         site.Sql("insert into fmsProjectWebPlan (PROJECT_ID, DWF_NAME) values (3, 'C:\plans\eg.dwf')")
-        site.Sql("insert into qrr_ATV_Baumangel (MANGEL_UID, mangel_TEXT, auftrag_Auftragsnummer, auftrag_NummerIntern, auftrag_StatusNum, position_DWF_PATH, position_DWF_NAME, mangel_CRDAT) values
-            (@p0, 'Riss in Wand', 'M-1', '', 10360, 'C:\plans', 'eg.dwf', '2024-01-05 10:00:00'), (@p1, 'Fliese lose', 'M-2', 'SAP-2', 10360, 'C:\plans', 'eg.dwf', '2024-02-05 10:00:00'),
-            (@p2, 'Tür klemmt', 'M-3', 'SAP-3', 10100, 'C:\plans', 'og.dwf', '2024-02-06 10:00:00')", M1, M2, M3)
-        site.Sql("insert into T_FM_BAUDOKU_MANGEL (MANGEL_UID, MANGEL_TEXT, MANGEL_ZUS, RKV_ID) values (@p0, 'Riss in Wand', 'Nordseite', 'R-1'); insert into ATV_Auftrag_Zuw_Typed (AuftragID, ASSIGN_VALUE_UID) values (5, @p0);
-            insert into T_FM_BAUDOKU_POSITION (MANGEL_UID, DWF_PATH, DWF_NAME) values (@p0, 'C:\plans', 'eg.dwf')", M1)
-        site.Sql("insert into ATV_Auftrag (ID, Auftragsnummer, NummerIntern, Endedatum) values (5, 'M-1', 'I-1', '2024-03-31 00:00:00')")
+        ' The defects M1 to M3 with their orders 5 to 7 and positions on eg.dwf (project 3) and og.dwf.
+        site.Sql("insert into T_FM_BAUDOKU_MANGEL (MANGEL_UID, MANGEL_TEXT, MANGEL_ZUS, RKV_ID, CRDAT) values (@p0, 'Riss in Wand', 'Nordseite', 'R-1', '2024-01-05 10:00:00'),
+            (@p1, 'Fliese lose', null, null, '2024-02-05 10:00:00'), (@p2, 'Tür klemmt', null, null, '2024-02-06 10:00:00');
+            insert into ATV_Auftrag_Zuw_Typed (AuftragID, ASSIGN_VALUE_UID) values (5, @p0), (6, @p1), (7, @p2);
+            insert into T_FM_BAUDOKU_POSITION (MANGEL_UID, DWF_PATH, DWF_NAME) values (@p0, 'C:\plans', 'eg.dwf'), (@p1, 'C:\plans', 'eg.dwf'), (@p2, 'C:\plans', 'og.dwf')", M1, M2, M3)
+        site.Sql("insert into ATV_Auftrag (ID, Auftragsnummer, NummerIntern, Kurztitel, StatusNum, Endedatum) values (5, 'M-1', '', 'Riss in Wand', 10360, '2024-03-31 00:00:00'),
+            (6, 'M-2', 'SAP-2', 'Fliese lose', 10360, null), (7, 'M-3', 'SAP-3', 'Tür klemmt', 10100, null)")
         site.Sql("insert into T_OBJEKT (LIEGID, OBJID, Bez) values ('100000', '001', 'Haus 1'); insert into rkv.T_ITEMS_AREA (ID, RKV_ID, RAUMBUCHNUMMER, DWG_NAME) values (1, 'R-1', 'RB-007', 'x.dwg')")
-        site.Sql("insert into T_FM_BAUPROJEKT values (1, 'Neubau Nord'), (2, 'Anbau'); insert into T_FM_DIGITALE_BAUSTELLE values (1, 'DIGIBA-77'); insert into Q_BA_Ausgabe values (5, 'BA-5', 'Heizung')")
+        site.Sql("insert into T_FM_BAUPROJEKT values (1, 'Neubau Nord'), (2, 'Anbau'); insert into T_FM_DIGITALE_BAUSTELLE values (1, 'DIGIBA-77')")
         site.Sql("insert into TORTERIO_DOX.PIDX (UID, HID, NAME) values (@p0, '100000_P1', 'Pumpe 1'), (@p1, '100000_P2', 'Pumpe 2')", Guid.NewGuid(), Guid.NewGuid())
         site.Sql("insert into Q_LFV_UNIVERSUM values ('L-1', 1, '2024-04-02', 'Stk', 'Schrauben', 12.5, 'Kunde A', 'Wien', 'Bau GmbH', 'R-9', 'A-3'),
             ('L-1', 2, '2024-04-02', 'm', 'Kabel', 3, 'Kunde A', 'Wien', 'Bau GmbH', 'R-9', 'A-3'), ('L-2', 1, '2024-04-03', 'Stk', 'Dübel', 100, 'Kunde B', 'Graz', 'X', 'R-10', 'A-4')")
@@ -107,7 +108,7 @@ Public Class ReportsTests
     Public Sub GetMitteilungsberichtExcelListe_GivesThePinListWithFloorObjectRoomAndDueDate()
         Dim sheet = Document(Fetch("baudoku/GetMitteilungsberichtExcelListe?reportParam=" & Param($"{{""mangelUIDs"":[""{M1}""]}}")))
         Assert.StartsWith("GetPinListe.xlsx ", sheet)
-        For Each value In {"M-1", "Riss in Wand", "Nordseite", "I-1", ">EG<", "Haus 1", "RB-007", "31.03.2024"}
+        For Each value In {"M-1", "Riss in Wand", "Nordseite", ">EG<", "Haus 1", "RB-007", "31.03.2024"}
             Assert.Contains(value, sheet)
         Next
     End Sub
@@ -186,8 +187,18 @@ Public Class ReportsTests
     <Fact>
     Public Sub GetBaBericht_IsNamedAfterTheOrderNumber()
         Dim pdf = Document(Post("baudoku/GetBaBericht", "{""atvIds"":[""5""]}"))
-        Assert.StartsWith("BA-5.pdf ", pdf)
-        Assert.Contains("(5   BA-5   Heizung) '", pdf)
+        Assert.StartsWith("M-1.pdf ", pdf)
+        Assert.Contains("(5   M-1   Riss in Wand) '", pdf)
+    End Sub
+
+    <Fact>
+    Public Sub GetBaBericht_PrintsAnOrderThatSavingADefectMade()
+        Dim uid = Guid.NewGuid()
+        Post("baudoku/SynchronizeMaengel", New JObject From {{"maengelJSON", $"{{""Maengel"":{{""{uid}"":{{""UID"":""{uid}"",""Text"":""Delle""}}}}}}"}, {"maengelPOS", "{}"}}.ToString())
+        Dim id = m_Site.Sql("select AuftragID from ATV_Auftrag_Zuw_Typed where ASSIGN_VALUE_UID = @p0", uid).Rows(0)(0)
+        Dim pdf = Document(Post("baudoku/GetBaBericht", $"{{""atvIds"":[""{id}""]}}"))
+        Assert.StartsWith($"{id}.pdf ", pdf)
+        Assert.Contains($"({id}   {id}   Delle) '", pdf)
     End Sub
 
     <Fact>

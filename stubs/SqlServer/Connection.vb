@@ -13,6 +13,7 @@ Namespace SqlServerStandIn
         Private Shared ReadOnly Catalogs As New Dictionary(Of String, HashSet(Of String))(StringComparer.Ordinal)
         Private Shared ReadOnly Ignored As New Regex("^\s*(set|use|print|grant|exec|execute)\b|^\s*alter\s+table\s+\S+\s+(with\s+(no)?check\s+)?(add\s+constraint|check|nocheck)\b", RegexOptions.IgnoreCase)
         Private Shared ReadOnly CreateView As New Regex("^\s*create\s+view\s+(?:(\[?\w+\]?)\s*\.\s*)?(\[?\w+\]?)\s+as\s+(.*)$", RegexOptions.IgnoreCase Or RegexOptions.Singleline)
+        Private Shared ReadOnly CreateTrigger As New Regex("^\s*create\s+trigger\s+(\w+)\s+on\s+(\w+)\s+after\s+insert\s+as\s+(.*)$", RegexOptions.IgnoreCase Or RegexOptions.Singleline)
 
         Private _connectionString As String
         Private _file As String
@@ -180,7 +181,8 @@ Namespace SqlServerStandIn
         End Function
 
         ''' <summary>Runs one DDL statement (from a schema file or a command): CREATE SCHEMA attaches, CREATE VIEW is made
-        ''' in its schema's database, or as a recorded temp view when it reaches into other databases.</summary>
+        ''' in its schema's database, or as a recorded temp view when it reaches into other databases; CREATE TRIGGER (after
+        ''' insert) becomes a SQLite row trigger.</summary>
         Friend Sub RunDdl(statement As String)
             SyncLock Catalogs
                 Catalogs.Remove(_file)
@@ -192,6 +194,16 @@ Namespace SqlServerStandIn
                 Return
             End If
             Dim rw As New SqlRewriter(Me, Nothing)
+            m = CreateTrigger.Match(statement)
+            If m.Success Then
+                ' An AFTER INSERT trigger of dbo runs for each new row, "inserted" being that row.
+                Dim table = m.Groups(2).Value, inserted = $"(SELECT * FROM ""{m.Groups(2).Value}"" WHERE rowid = NEW.rowid)"
+                Exec($"CREATE TRIGGER ""{m.Groups(1).Value}"" AFTER INSERT ON ""{table}"" BEGIN {Regex.Replace(rw.Rewrite(m.Groups(3).Value), "\binserted\b", inserted, RegexOptions.IgnoreCase)}; END")
+                ' SQLite fires the newest trigger first: the identity is made again, so that the row has its ID before.
+                Dim identity = Rows("SELECT sql FROM sqlite_master WHERE type = 'trigger' AND name = @p0", table & "_identity")
+                If identity.Count > 0 Then Exec($"DROP TRIGGER ""{table}_identity""") : Exec(CStr(identity(0)(0)))
+                Return
+            End If
             m = CreateView.Match(statement)
             If Not m.Success Then
                 Dim sql = rw.Rewrite(statement)

@@ -81,7 +81,7 @@ Namespace SqlServerStandIn
                     If c = "("c Then depth += 1
                     If c = ")"c Then depth -= 1
                     cut = depth = 0 AndAlso (c = ";"c OrElse (i > start AndAlso Not IsWordChar(s(i - 1)) AndAlso s(i - 1) <> "["c AndAlso
-                        kw.IsMatch(s, i) AndAlso Not Regex.IsMatch(s.Substring(start, i - start), "\b(union|all|except|intersect)\s*$|^\s*with\b|^\s*insert\b(?!.*\bvalues\b)", RegexOptions.IgnoreCase Or RegexOptions.Singleline)))
+                        kw.IsMatch(s, i) AndAlso Not Regex.IsMatch(s.Substring(start, i - start), "\b(union|all|except|intersect|after)\s*$|^\s*with\b|^\s*insert\b(?!.*\bvalues\b)", RegexOptions.IgnoreCase Or RegexOptions.Singleline)))
                 End If
                 If cut Then
                     Dim part = rw.Unmask(s.Substring(start, i - start)).Trim()

@@ -101,7 +101,8 @@ CREATE TABLE rkv.T_UEBERNAHME_DEFINITION (
     LAYER nvarchar(200) NOT NULL,
     GEOM_TYPE nvarchar(20) NULL
 );
-CREATE TABLE QRR_360CAMS (
+-- 360° camera blocks of the drawings (QRR_360CAMS adds those set on web plans).
+CREATE TABLE rkv.T_ITEMS_360CAMS (
     POS_UID uniqueidentifier NOT NULL DEFAULT newid() PRIMARY KEY,
     RKV_ID nvarchar(50) NULL,
     GEWERK_ID int NULL,
@@ -111,7 +112,6 @@ CREATE TABLE QRR_360CAMS (
     BL_NAME nvarchar(200) NULL,
     ATTRIBUTES nvarchar(max) NULL,
     METADATA nvarchar(max) NULL,
-    EditableWeb bit NOT NULL DEFAULT 0,
     END_DATE datetime NULL
 );
 CREATE TABLE T_FM_BAUDOKU_POSITION (

@@ -1,4 +1,4 @@
--- Project tree, web plans and their geometry, rooms, defects and 360° cameras on plans, IFC models, room lists.
+-- Project tree, web plans and their geometry, rooms, photo offsets, IFC models, room lists.
 -- Projects with their web plans: a plan belongs to the project of its ID or of its DWF name.
 CREATE VIEW Q_fmsProjectWebPlan AS
 SELECT p.ID, p.ParentId, p.Name, p.NameSort, p.RKV_KEY, wp.PLAN_ID, wp.PROJECT_ID, wp.DWF_NAME, wp.DWG_NAME, wp.CRDAT, wp.END_DATE
@@ -6,31 +6,6 @@ FROM fmsProject p INNER JOIN fmsProjectWebPlan wp ON wp.PROJECT_ID = p.ID OR wp.
 -- Rooms (areas) of drawings, their outline as OGC well-known binary; DWG_NAME is the drawing's full path.
 CREATE VIEW rkv.QRR_RAUM AS
 SELECT ID, RKV_ID, RAUMBUCHNUMMER, DWG_NAME FROM rkv.T_ITEMS_AREA WHERE END_DATE IS NULL;
--- Defects with their orders and plan positions, one row per defect.
-CREATE TABLE qrr_ATV_Baumangel (
-    MANGEL_UID uniqueidentifier NOT NULL PRIMARY KEY,
-    mangel_TEXT nvarchar(max) NULL,
-    mangel_ART_UID uniqueidentifier NULL,
-    mangel_DRINGLICHKEIT_UID uniqueidentifier NULL,
-    mangel_GEFAEHRDUNG_UID uniqueidentifier NULL,
-    mangel_GEWERK_UID uniqueidentifier NULL,
-    mangel_VISIBILITY_LEVEL int NULL,
-    mangel_BAUPROJEKT_ID int NULL,
-    mangel_CRUID int NULL,
-    mangel_CRDAT datetime NULL,
-    auftrag_Auftragsnummer nvarchar(50) NULL,
-    auftrag_NummerIntern nvarchar(50) NULL,
-    auftrag_StatusNum int NULL,
-    auftrag_Endedatum datetime NULL,
-    auftrag_FIRMA_ID int NULL,
-    auftrag_FIRMA_NAME nvarchar(200) NULL,
-    position_DWG_PATH nvarchar(400) NULL,
-    position_DWG_NAME nvarchar(400) NULL,
-    position_DWF_PATH nvarchar(400) NULL,
-    position_DWF_NAME nvarchar(400) NULL,
-    position_X float NULL,
-    position_Y float NULL
-);
 CREATE TABLE T_FM_BAUDOKU_OFFSET (
     UID uniqueidentifier NOT NULL PRIMARY KEY DEFAULT newid(),
     DocId int NOT NULL,

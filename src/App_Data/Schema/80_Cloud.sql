@@ -1,6 +1,6 @@
--- Defects of the construction documentation (STATUS 0 open, 1 closed), their orders, the quick actions that set an
--- order's status, the order states, 360° camera positions set on web plans, and the web sync sessions with what the
--- Baudoku clients upload into them.
+-- Defects of the construction documentation (STATUS 0 open, 1 closed) and the view of them with orders and positions,
+-- their orders, the quick actions that set an order's status, the order states, 360° camera positions set on web plans
+-- and the view of all 360° cameras, and the web sync sessions with what the Baudoku clients upload into them.
 CREATE TABLE T_FM_BAUDOKU_MANGEL (
     MANGEL_UID uniqueidentifier NOT NULL PRIMARY KEY,
     RKV_ID nvarchar(50) NULL,
@@ -19,6 +19,17 @@ CREATE TABLE ATV_Auftrag_Zuw_Typed (
     AuftragID int NOT NULL,
     ASSIGN_VALUE_UID uniqueidentifier NULL
 );
+-- Defects with their orders and plan positions, the columns the reports read (NULL where no table here holds one).
+CREATE VIEW qrr_ATV_Baumangel AS
+SELECT m.MANGEL_UID, m.MANGEL_TEXT AS mangel_TEXT, NULL AS mangel_ART_UID, NULL AS mangel_DRINGLICHKEIT_UID, NULL AS mangel_GEFAEHRDUNG_UID,
+    NULL AS mangel_GEWERK_UID, NULL AS mangel_VISIBILITY_LEVEL, NULL AS mangel_BAUPROJEKT_ID, m.CRUID AS mangel_CRUID, m.CRDAT AS mangel_CRDAT,
+    a.Auftragsnummer AS auftrag_Auftragsnummer, a.NummerIntern AS auftrag_NummerIntern, a.StatusNum AS auftrag_StatusNum, a.Endedatum AS auftrag_Endedatum,
+    NULL AS auftrag_FIRMA_ID, NULL AS auftrag_FIRMA_NAME, p.DWG_PATH AS position_DWG_PATH, p.DWG_NAME AS position_DWG_NAME,
+    p.DWF_PATH AS position_DWF_PATH, p.DWF_NAME AS position_DWF_NAME, p.X AS position_X, p.Y AS position_Y
+FROM T_FM_BAUDOKU_MANGEL m
+LEFT JOIN ATV_Auftrag_Zuw_Typed z ON z.ASSIGN_VALUE_UID = m.MANGEL_UID
+LEFT JOIN ATV_Auftrag a ON a.ID = z.AuftragID
+LEFT JOIN T_FM_BAUDOKU_POSITION p ON p.MANGEL_UID = m.MANGEL_UID;
 CREATE TABLE T_FM_BAUDOKU_QUICKACTIONS (
     AutoID int IDENTITY(1,1) NOT NULL PRIMARY KEY,
     Name nvarchar(200) NULL,
@@ -40,6 +51,11 @@ CREATE TABLE T_FM_BAUDOKU_FOTOPOSITION (
     CRUID int NOT NULL,
     CRDAT datetime NOT NULL
 );
+-- 360° cameras on plans: the drawings' camera blocks, and those set on web plans in the room under them.
+CREATE VIEW QRR_360CAMS AS
+SELECT POS_UID, RKV_ID, GEWERK_ID, DWG_NAME, X, Y, BL_NAME, ATTRIBUTES, METADATA, 0 AS EditableWeb, END_DATE FROM rkv.T_ITEMS_360CAMS
+UNION ALL
+SELECT POS_UID, RKV_ID, GEWERK_ID, DWG_NAME, X, Y, '360Kamera', 'ZU_RAUM_ID:' + RKV_ID, NULL, EditableWeb, NULL FROM T_FM_BAUDOKU_FOTOPOSITION;
 -- The rooms as dbo names them.
 CREATE VIEW T_ITEMS_AREA AS SELECT * FROM rkv.T_ITEMS_AREA;
 CREATE TABLE T_WEB_SYNC_SESSION (

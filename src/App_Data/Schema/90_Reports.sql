@@ -13,11 +13,8 @@ CREATE TABLE T_FM_DIGITALE_BAUSTELLE (
     DOC_ID nvarchar(400) NOT NULL
 );
 -- Order output (Bauauftrag): one row per order.
-CREATE TABLE Q_BA_Ausgabe (
-    atvid int NOT NULL PRIMARY KEY,
-    Auftragsnummer nvarchar(50) NOT NULL,
-    Kurztitel nvarchar(200) NULL
-);
+CREATE VIEW Q_BA_Ausgabe AS
+SELECT ID AS atvid, Auftragsnummer, Kurztitel FROM ATV_Auftrag;
 -- Delivery notes (lfv_: head) with their positions (lfp_), one row per position; Anzahl = the billable quantity.
 CREATE TABLE Q_LFV_UNIVERSUM (
     lfp_txt_T_LF_ScheinNR nvarchar(50) NOT NULL,
