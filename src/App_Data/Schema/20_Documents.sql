@@ -138,7 +138,7 @@ CREATE TABLE ATV_Auftrag (
 );
 -- An order made without number is numbered by its ID.
 CREATE TRIGGER ATV_Auftrag_Nummer ON ATV_Auftrag AFTER INSERT AS
-UPDATE ATV_Auftrag SET Auftragsnummer = CONVERT(nvarchar(50), ID) WHERE Auftragsnummer IS NULL AND ID IN (SELECT ID FROM inserted);
+UPDATE ATV_Auftrag SET Auftragsnummer = ID WHERE Auftragsnummer IS NULL AND ID IN (SELECT ID FROM inserted);
 CREATE TABLE T_PM_DOC_AUFTRAG (
     ID int NOT NULL PRIMARY KEY,
     RKV_KEY nvarchar(50) NULL,
