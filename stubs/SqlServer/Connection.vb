@@ -197,7 +197,7 @@ Namespace SqlServerStandIn
             m = CreateTrigger.Match(statement)
             If m.Success Then
                 ' An AFTER INSERT trigger of dbo runs for each new row, "inserted" being that row.
-                Dim table = m.Groups(2).Value, inserted = $"(SELECT * FROM ""{m.Groups(2).Value}"" WHERE rowid = NEW.rowid)"
+                Dim table = m.Groups(2).Value, inserted = $"(SELECT * FROM ""{table}"" WHERE rowid = NEW.rowid)"
                 Exec($"CREATE TRIGGER ""{m.Groups(1).Value}"" AFTER INSERT ON ""{table}"" BEGIN {Regex.Replace(rw.Rewrite(m.Groups(3).Value), "\binserted\b", inserted, RegexOptions.IgnoreCase)}; END")
                 ' SQLite fires the newest trigger first: the identity is made again, so that the row has its ID before.
                 Dim identity = Rows("SELECT sql FROM sqlite_master WHERE type = 'trigger' AND name = @p0", table & "_identity")
