@@ -26,12 +26,12 @@ Public Class ReportsTests
         site.Sql("insert into fmsProject (ID, ParentId, Name, RKV_KEY) values (1, 0, 'Root', ''), (2, 1, 'Lieg A', '100000'), (3, 2, 'EG', '100000-001-EG'), (4, 1, 'Lieg B', '200000')")
         site.Sql("insert into fmsProjectWebPlan (PROJECT_ID, DWF_NAME) values (3, 'C:\plans\eg.dwf')")
         ' The defects M1 to M3 with their orders 5 to 7 and positions on eg.dwf (project 3) and og.dwf.
-        site.Sql("insert into T_FM_BAUDOKU_MANGEL (MANGEL_UID, MANGEL_TEXT, MANGEL_ZUS, RKV_ID, CRDAT) values (@p0, 'Riss in Wand', 'Nordseite', 'R-1', '2024-01-05 10:00:00'),
-            (@p1, 'Fliese lose', null, null, '2024-02-05 10:00:00'), (@p2, 'Tür klemmt', null, null, '2024-02-06 10:00:00');
+        site.Sql("insert into T_FM_BAUDOKU_MANGEL (MANGEL_UID, MANGEL_TEXT, MANGEL_ZUS, RKV_ID, BAUPROJEKT_ID, CRDAT) values (@p0, 'Riss in Wand', 'Nordseite', 'R-1', 1, '2024-01-05 10:00:00'),
+            (@p1, 'Fliese lose', null, null, 2, '2024-02-05 10:00:00'), (@p2, 'Tür klemmt', null, null, null, '2024-02-06 10:00:00');
             insert into ATV_Auftrag_Zuw_Typed (AuftragID, ASSIGN_VALUE_UID) values (5, @p0), (6, @p1), (7, @p2);
             insert into T_FM_BAUDOKU_POSITION (MANGEL_UID, DWF_PATH, DWF_NAME) values (@p0, 'C:\plans', 'eg.dwf'), (@p1, 'C:\plans', 'eg.dwf'), (@p2, 'C:\plans', 'og.dwf')", M1, M2, M3)
-        site.Sql("insert into ATV_Auftrag (ID, Auftragsnummer, NummerIntern, Kurztitel, StatusNum, Endedatum) values (5, 'M-1', '', 'Riss in Wand', 10360, '2024-03-31 00:00:00'),
-            (6, 'M-2', 'SAP-2', 'Fliese lose', 10360, null), (7, 'M-3', 'SAP-3', 'Tür klemmt', 10100, null)")
+        site.Sql("insert into ATV_Auftrag (ID, Auftragsnummer, NummerIntern, Kurztitel, StatusNum, Endedatum, FIRMA_ID, FIRMA_NAME) values (5, 'M-1', '', 'Riss in Wand', 10360, '2024-03-31 00:00:00', 501, 'Maler Huber'),
+            (6, 'M-2', 'SAP-2', 'Fliese lose', 10360, null, 502, 'Elektro Berger'), (7, 'M-3', 'SAP-3', 'Tür klemmt', 10100, null, null, null)")
         site.Sql("insert into T_OBJEKT (LIEGID, OBJID, Bez) values ('100000', '001', 'Haus 1'); insert into rkv.T_ITEMS_AREA (ID, RKV_ID, RAUMBUCHNUMMER, DWG_NAME) values (1, 'R-1', 'RB-007', 'x.dwg')")
         site.Sql("insert into T_FM_BAUPROJEKT values (1, 'Neubau Nord'), (2, 'Anbau'); insert into T_FM_DIGITALE_BAUSTELLE values (1, 'DIGIBA-77')")
         site.Sql("insert into TORTERIO_DOX.PIDX (UID, HID, NAME) values (@p0, '100000_P1', 'Pumpe 1'), (@p1, '100000_P2', 'Pumpe 2')", Guid.NewGuid(), Guid.NewGuid())
@@ -101,6 +101,9 @@ Public Class ReportsTests
         Assert.Equal({"M-2"}, numbers("{""projectId"":[3],""vonDatum"":""2024-02-01""}"))
         Assert.Equal({"M-2", "M-3"}, numbers("{""searchString"":""SAP-""}"))
         Assert.Equal({"M-3"}, numbers("{""nummerIntern"":""3"",""atvStatus"":[10100]}"))
+        Assert.Equal({"M-2"}, numbers("{""bauprojektFilterIDs"":[2]}"))
+        Assert.Equal({"M-1"}, numbers("{""firmaText"":""Huber""}"))
+        Assert.Empty(numbers("{""firmaText"":""Huber"",""exactText"":true}"))
         Assert.Equal(HttpStatusCode.Unauthorized, Fetch("baudoku/GetMitteilungsberichtPINListe?reportParam={}", "bert").StatusCode)
     End Sub
 
@@ -122,6 +125,14 @@ Public Class ReportsTests
         Assert.Contains("(Beschreibung: Stand Mai) '", pdf)
         Assert.Contains("(M-2   Fliese lose   SAP-2", pdf)
         Assert.DoesNotContain("M-1", pdf)
+        m_Site.SetConfig("RKVView_CustomerName", "torlatia")
+        Dim response = Fetch("baudoku/GetMitteilungsbericht?reportParams=" & Param("{""projectId"":[3],""reportName"":""Reports/baudoku_Mitteilungsbericht"",""bauprojektFilterIDs"":[1]}"))
+        m_Site.SetConfig("RKVView_CustomerName", "")
+        pdf = Document(response)
+        Assert.StartsWith("BAUDOKU_Mitteilungsbericht.pdf %PDF-1.4", pdf)
+        Assert.Contains("(M-1   Riss in Wand", pdf)
+        Assert.Contains("Maler Huber", pdf)
+        Assert.DoesNotContain("M-2", pdf)
     End Sub
 
     <Fact>

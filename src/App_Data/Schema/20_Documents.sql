@@ -133,6 +133,8 @@ CREATE TABLE ATV_Auftrag (
     StatusNum int NULL,
     Bearbeiter int NULL,
     Erledigungsdatum datetime NULL,
+    FIRMA_ID int NULL,
+    FIRMA_NAME nvarchar(200) NULL,
     CHUID int NULL,
     CHDAT datetime NULL
 );

@@ -8,6 +8,12 @@ CREATE TABLE T_FM_BAUDOKU_MANGEL (
     MANGEL_ZUS nvarchar(max) NULL,
     STATUS int NOT NULL DEFAULT 0,
     MASSNAHME_ERLEDIGTDT datetime NULL,
+    ART_UID uniqueidentifier NULL,
+    DRINGLICHKEIT_UID uniqueidentifier NULL,
+    GEFAEHRDUNG_UID uniqueidentifier NULL,
+    GEWERK_UID uniqueidentifier NULL,
+    VISIBILITY_LEVEL int NULL,
+    BAUPROJEKT_ID int NULL,
     CRUID int NULL,
     CRDAT datetime NULL,
     CHUID int NULL,
@@ -19,12 +25,13 @@ CREATE TABLE ATV_Auftrag_Zuw_Typed (
     AuftragID int NOT NULL,
     ASSIGN_VALUE_UID uniqueidentifier NULL
 );
--- Defects with their orders and plan positions, the columns the reports read (NULL where no table here holds one).
+-- Defects with their orders and plan positions, the columns the reports read.
 CREATE VIEW qrr_ATV_Baumangel AS
-SELECT m.MANGEL_UID, m.MANGEL_TEXT AS mangel_TEXT, NULL AS mangel_ART_UID, NULL AS mangel_DRINGLICHKEIT_UID, NULL AS mangel_GEFAEHRDUNG_UID,
-    NULL AS mangel_GEWERK_UID, NULL AS mangel_VISIBILITY_LEVEL, NULL AS mangel_BAUPROJEKT_ID, m.CRUID AS mangel_CRUID, m.CRDAT AS mangel_CRDAT,
+SELECT m.MANGEL_UID, m.MANGEL_TEXT AS mangel_TEXT, m.ART_UID AS mangel_ART_UID, m.DRINGLICHKEIT_UID AS mangel_DRINGLICHKEIT_UID,
+    m.GEFAEHRDUNG_UID AS mangel_GEFAEHRDUNG_UID, m.GEWERK_UID AS mangel_GEWERK_UID, m.VISIBILITY_LEVEL AS mangel_VISIBILITY_LEVEL, m.BAUPROJEKT_ID AS mangel_BAUPROJEKT_ID,
+    m.CRUID AS mangel_CRUID, m.CRDAT AS mangel_CRDAT,
     a.Auftragsnummer AS auftrag_Auftragsnummer, a.NummerIntern AS auftrag_NummerIntern, a.StatusNum AS auftrag_StatusNum, a.Endedatum AS auftrag_Endedatum,
-    NULL AS auftrag_FIRMA_ID, NULL AS auftrag_FIRMA_NAME, p.DWG_PATH AS position_DWG_PATH, p.DWG_NAME AS position_DWG_NAME,
+    a.FIRMA_ID AS auftrag_FIRMA_ID, a.FIRMA_NAME AS auftrag_FIRMA_NAME, p.DWG_PATH AS position_DWG_PATH, p.DWG_NAME AS position_DWG_NAME,
     p.DWF_PATH AS position_DWF_PATH, p.DWF_NAME AS position_DWF_NAME, p.X AS position_X, p.Y AS position_Y
 FROM T_FM_BAUDOKU_MANGEL m
 LEFT JOIN ATV_Auftrag_Zuw_Typed z ON z.ASSIGN_VALUE_UID = m.MANGEL_UID

@@ -11,6 +11,9 @@ Namespace Global.TORTERIO.BLL.Report
         ''' </summary>
         Public Shared Sub RunReport(ds As TORTERIODataSource, param As BaseReportParam, data As DataSet)
             Dim template = Path.Combine(param.TemplatePath, param.TemplateName)
+            If Not File.Exists(template) Then ' the template's name in any case
+                template = If(Directory.GetFiles(Path.GetDirectoryName(template)).FirstOrDefault(Function(f) String.Equals(Path.GetFileName(f), Path.GetFileName(template), StringComparison.OrdinalIgnoreCase)), template)
+            End If
             If param.ReportType = UpdateReportDataSetEventArgs.ReportTypes.Rdlc OrElse param.ReportType = UpdateReportDataSetEventArgs.ReportTypes.Rdlx Then
                 For Each dataSetDef In XDocument.Load(template).Descendants().Where(Function(e) e.Name.LocalName = "DataSet")
                     Dim name = dataSetDef.Attribute("Name").Value
