@@ -17,6 +17,7 @@ Public Class CloudTests
         m_Site = site
         If site.Sql("select Id from ixUser where Id = 7").Rows.Count > 0 Then Return
         site.AddUser(7, "anna")
+        site.AddUser(8, "bert")
         site.Sql("insert into T_DOC_CAT (CategoryId, Category) values (99, 'Fotos'); insert into T_DOC_WORDTOCAT (CategoryId, WID, Word) values (99, 1, 'Innen'), (99, 2, 'Aussen')")
         ' the cloud app space: G1 shows C1-, G2 adds to C1-A; another one: G3 C9-
         site.Sql("insert into TORTERIO_DOX.APPSPACES values (@p0, 'Cloud', 'Die Cloud'), (@p1, 'Andere', null); insert into TORTERIO_DOX.COMMAND values (1, 'Documents_Show'), (2, 'Documents_Add');
@@ -39,8 +40,8 @@ insert into TORTERIO_DOX.SEC_ASSIGN values (3, @p0, 'G1'), (3, @p0, 'G2'), (3, @
         Return result
     End Function
 
-    Private Function Api(url As String, Optional content As HttpContent = Nothing) As HttpResponseMessage
-        Return m_Site.Send(If(content Is Nothing, HttpMethod.Get, HttpMethod.Post), "api/" & url, content, m_Site.SignIn("anna"))
+    Private Function Api(url As String, Optional content As HttpContent = Nothing, Optional user As String = "anna") As HttpResponseMessage
+        Return m_Site.Send(If(content Is Nothing, HttpMethod.Get, HttpMethod.Post), "api/" & url, content, m_Site.SignIn(user))
     End Function
 
     Private Shared Function Text(r As HttpResponseMessage) As String
@@ -64,6 +65,7 @@ insert into TORTERIO_DOX.SEC_ASSIGN values (3, @p0, 'G1'), (3, @p0, 'G2'), (3, @
         Dim doc = Xml.Linq.XElement.Parse(JToken.Parse(Text(Api("cloud/DocumentNoData?docId=" & id))).ToString())
         Assert.Equal({"C1-A-1", "HID", "bild", ""}, {"Key", "KeyType", "Name", "Data"}.Select(Function(n) If(doc.Element(n)?.Value, "")))
         Assert.Equal(Png, Api("cloud/Download?docId=" & id).Content.ReadAsByteArrayAsync().Result)
+        Assert.Equal({HttpStatusCode.Forbidden, HttpStatusCode.NotFound}, {Api("cloud/DocumentNoData?docId=" & Upload("X1-A", 99, 1, "fremd", Png)).StatusCode, Api("cloud/DocumentNoData?docId=999999").StatusCode})
         Assert.Equal("-1", Text(Api("cloud/Upload", Form({"doc", "kein xml"}, Png))))
     End Sub
 
@@ -84,11 +86,13 @@ join T_PM_EVENT ev on ev.SubBereich = 'CloudExport' and ev.EventKey = @p1 and ev
         Dim hids = JArray.Parse(Text(Api("cloud/GetHIDs"))).Select(Function(r) $"{r("HID")}:{r("Name")}:{r("DocShow")}:{r("DocAdd")}")
         Assert.Equal({"C1-A:Haus A:1:1", "C1-B:Haus B:1:0"}, hids.OrderBy(Function(s) s))
 
-        Dim first = Upload("C1-D", 99, 1, "eins", Png), second = Upload("C1-D", 99, 2, "zwei", Png)
-        Upload("C1-D-1", 99, 1, "drei", Png)
-        Dim docs = Function(query As String) JArray.Parse(Text(Api("cloud/GetCloudDokumente?hid=C1-D" & query))).Select(Function(r) CInt(r("ID"))).OrderBy(Function(i) i)
+        Dim first = Upload("C1-A", 99, 1, "eins", Png), second = Upload("C1-A", 99, 2, "zwei", Png)
+        Upload("C1-A-1", 99, 1, "drei", Png)
+        Dim docs = Function(query As String) JArray.Parse(Text(Api("cloud/GetCloudDokumente?hid=C1-A" & query))).Select(Function(r) CInt(r("ID"))).OrderBy(Function(i) i)
         Assert.Equal({first, second}, docs(""))
         Assert.Equal({second}, docs("&cat=99&wid=2"))
+        Upload("C9-A", 99, 1, "fremd", Png)
+        Assert.Equal(HttpStatusCode.NoContent, Api("cloud/GetCloudDokumente?hid=C9-A").StatusCode)
     End Sub
 
     Private Function AddMangel(rkvId As String, Optional auftragId As Integer = 0) As Guid
@@ -119,10 +123,10 @@ join T_PM_EVENT ev on ev.SubBereich = 'CloudExport' and ev.EventKey = @p1 and ev
         Return $"{{""Positions"":{{""{posUid}"":{{""MangelUID"":""{mangelUid}"",""DwgPath"":""D:\\cad"",""DwgName"":""eg.dwg"",""DwfPath"":""D:\\p"",""DwfName"":""a.dwf"",""X"":10,""Y"":20}}}}}}"
     End Function
 
-    Private Function Synchronize(defects As String, positions As String, Optional dokuid As Guid? = Nothing, Optional name As String = "SynchronizeMaengel") As HttpResponseMessage
+    Private Function Synchronize(defects As String, positions As String, Optional dokuid As Guid? = Nothing, Optional name As String = "SynchronizeMaengel", Optional user As String = "anna") As HttpResponseMessage
         Dim body As New JObject From {{"maengelJSON", defects}, {"maengelPOS", positions}, {"viewInfo", View}}
         If dokuid.HasValue Then body("dokuid") = dokuid
-        Return Api("baudoku/" & name, TestSite.Json(body.ToString()))
+        Return Api("baudoku/" & name, TestSite.Json(body.ToString()), user)
     End Function
 
     <Fact>
@@ -137,6 +141,9 @@ join T_PM_EVENT ev on ev.SubBereich = 'CloudExport' and ev.EventKey = @p1 and ev
 
         Synchronize(Maengel(D(known, "Riss zu", "State", 1, "ATVStatus", 30, "ATVBearbeiter", 8)), "{}")
         Assert.Equal({"Fleck:0:Fleck:10000:0:", "Riss zu:1:Riss:10000:30:8"}, Rows(Orders, known, created))
+        Dim refused = Guid.NewGuid()
+        Assert.Equal(HttpStatusCode.BadRequest, Synchronize(Maengel(D(refused, "Ohne Recht")), "{}", user:="bert").StatusCode)
+        Assert.Empty(Rows("select 1 from T_FM_BAUDOKU_MANGEL where MANGEL_UID = @p0", refused))
     End Sub
 
     <Fact>
@@ -197,7 +204,10 @@ join T_PM_EVENT ev on ev.SubBereich = 'CloudExport' and ev.EventKey = @p1 and ev
         Api("baudoku/UpdateFotoPosition", Form(place.Concat({"X", "15", "Y", "20"}).ToArray()))
         Assert.Equal({"R-ROOM:1:930:490:True:EG", "15"}, Rows(Positions).Append(webCam()("X").ToString()))
         AddDoc("R-ROOM")
-        Api("baudoku/RemoveFotoPosition", Form(place.Concat({"POS_UID", webCam()("POS_UID").ToString()}).ToArray()))
+        Dim remove = Function(user As String) Api("baudoku/RemoveFotoPosition", Form(place.Concat({"POS_UID", webCam()("POS_UID").ToString()}).ToArray()), user).StatusCode
+        Assert.Equal(HttpStatusCode.Forbidden, remove("bert"))
+        Assert.Single(Rows(Positions))
+        remove("anna")
         Assert.Empty(Rows(Positions & " union all select RKVID, 1, 1, 1, 1, 1 from ixDoc where RKVID = 'R-ROOM'"))
     End Sub
 
@@ -234,14 +244,14 @@ join T_PM_EVENT ev on ev.SubBereich = 'CloudExport' and ev.EventKey = @p1 and ev
         Return JToken.Parse(Text(Sync(session, "SessionGetState"))).ToString()
     End Function
 
-    Private Function ProcessSession(defects As String, comments As String, Optional file As Guid? = Nothing) As Guid
+    Private Function ProcessSession(defects As String, comments As String, Optional file As Guid? = Nothing, Optional result As String = "PROCESS_COMPLETED") As Guid
         Dim session = Guid.NewGuid()
         Assert.Equal("SESSION_NOT_AVAILABLE", State(session))
         Sync(session, "SessionBegin", "sessionType", "BAUDOKU_SYNC")
         Sync(session, "UploadBaudokuMangel", "maengelJSON", defects, "maengelPOS", "{}", "comments", comments, "viewInfo", "")
         If file.HasValue Then Api("websync/UploadBaudokuDocument", Form({"sessionUid", session, "maengelUid", file}, Png, "spalt.png"))
-        Sync(session, "SessionProcess")
-        Assert.Equal("PROCESS_COMPLETED", State(session))
+        Assert.Equal(If(result = "PROCESS_COMPLETED", HttpStatusCode.OK, HttpStatusCode.InternalServerError), Sync(session, "SessionProcess").StatusCode)
+        Assert.Equal(result, State(session))
         Return session
     End Function
 
@@ -257,6 +267,6 @@ join T_PM_EVENT ev on ev.SubBereich = 'CloudExport' and ev.EventKey = @p1 and ev
         Assert.Equal("SESSION_DISPOSED", State(session))
 
         Assert.Equal(HttpStatusCode.NoContent, Sync(ProcessSession("{}", "{}"), "SessionGetResult").StatusCode)
-        Assert.Contains("JsonReaderException", Rows("select SESSION_ERROR from T_WEB_SYNC_SESSION where SESSION_UID = @p0", ProcessSession("{}", "kaputt")).Single())
+        Assert.Contains("JsonReaderException", Rows("select SESSION_ERROR from T_WEB_SYNC_SESSION where SESSION_UID = @p0", ProcessSession("{}", "kaputt", result:="SESSION_ERROR")).Single())
     End Sub
 End Class

@@ -84,6 +84,7 @@ Public Class DocumentsTests
         Assert.Equal({&HFF, &HD8}, jpeg.Take(2).Select(Function(b) CInt(b)))
         Assert.Equal(jpeg, Bytes("liegenschaftsuebersicht/GetAllgemeinThumbnail?docId=" & id))
         Assert.Equal("-1", Upload("UploadDocument", "{""Cat"":100,""Wid"":2,""Firma"":3}", Photo, "photo.jpg", "image/jpeg"))
+        Assert.True(CInt(Upload("UploadDocument", "{""rkvId"":""100000-UP"",""Cat"":100,""Wid"":2}", Photo, "ohne.jpg", "image/jpeg")) > id)
     End Sub
 
     <Fact>
@@ -103,6 +104,7 @@ Public Class DocumentsTests
         Assert.Equal({"100000-MD", "100", "2", "Liegenschaften", "Grundriss", "application/pdf"}, {"Key", "Category", "Word", "ProvidedName", "Bezeichnung", "MimeType"}.Select(Function(p) doc(p).ToString()))
         Assert.Equal(HttpStatusCode.NotFound, Fetch("dokumente/GetDokumentMetadata?docId=999999").StatusCode)
         Assert.Equal(HttpStatusCode.NotFound, Fetch("dokumente/GetThumbnail?docId=" & id).StatusCode)
+        Assert.Equal({HttpStatusCode.Forbidden, HttpStatusCode.Forbidden}, {Fetch("dokumente/GetDokumentMetadata?docId=" & id, "bert").StatusCode, Fetch("dokumente/GetThumbnail?docId=" & id, "bert").StatusCode})
     End Sub
 
     <Fact>
@@ -178,6 +180,8 @@ Public Class DocumentsTests
         Dim row = Table("dokumente/GetAllTicketDocuments?ticketUID=" & own.ToString()).Single()
         Assert.Equal($"{docId}:photo:jpg:image/jpeg", $"{row("docid")}:{row("label")}:{row("ext")}:{row("MimeType")}")
         Assert.Equal(Photo, Bytes($"dokumente/GetTicketDokument?docId={docId}&ticketUID={own}"))
+        Dim otherFile = m_Site.Sql("insert into TORTERIO_DOX.OT_FILE_UPLOAD (TicketID, Filename, Datei, CRUID, CRDAT) select ID, 'b.jpg', @p1, 8, getdate() from TORTERIO_DOX.OT_TICKETS where GUID = @p0; select @@identity", other, Photo).Rows(0)(0)
+        Assert.Equal(HttpStatusCode.NotFound, Fetch($"dokumente/GetTicketDokument?docId={otherFile}&ticketUID={own}").StatusCode)
 
         Dim refused = upload(other)
         Dim log = m_Site.Sql("select WebFunction, ResponseStatusCode, ResponseReason from T_FM_LOG_WEB_Request where RequestId = @p0", CInt(JObject.Parse(refused.Content.ReadAsStringAsync().Result)("responseId"))).Rows(0)
@@ -195,7 +199,7 @@ Public Class DocumentsTests
         Assert.Equal({HttpStatusCode.OK, HttpStatusCode.OK, HttpStatusCode.OK}, {save("Hallo", Nothing), save("Mit Bild", FilePart(Photo, "image/jpeg")), Post("comments/SaveCommentsBulk", TestSite.Json(bulk)).StatusCode})
 
         Dim rows = Table("comments/GetCommentsForUID?assignType=1&key=M-7")
-        Assert.Equal({"offline:8:User bert", "Hallo:7:User anna", "Mit Bild:7:User anna"}, rows.Select(Function(r) $"{r("msg")}:{r("cruid")}:{r("username")}"))
+        Assert.Equal({"offline:7:User anna", "Hallo:7:User anna", "Mit Bild:7:User anna"}, rows.Select(Function(r) $"{r("msg")}:{r("cruid")}:{r("username")}"))
         Assert.Equal("M-7:bild:jpg", String.Join(":", m_Site.Sql("select RKVID, Name, Ext from ixDoc where ID = @p0", CInt(rows(2)("docId"))).Rows(0).ItemArray))
         Assert.Equal(2, Table("comments/GetCommentsForUID?assignType=1&key=M-7&fromDate=2024-01-01").Count())
 

@@ -55,8 +55,10 @@ Namespace WebFunctions
         End Function
 
         <WebFunction("cloud", exportType:=WebFunction.JSExportType.None)>
-        Public Shared Function DocumentNoData(ds As TORTERIODataSource, docId As Integer) As String
+        Public Shared Function DocumentNoData(ds As TORTERIODataSource, security As SecurityProviderBase, doxInv As InfrastructureContainer, docId As Integer) As Object
             Dim ret = DocumentHelper.LoadDocumentWithoutData(docId, ds)
+            If ret Is Nothing Then Return New TORTERIOWebResponse(Net.HttpStatusCode.NotFound)
+            If Not Dokumente.IsDocumentAllowed(ds, security, doxInv, ret) Then Return New TORTERIOWebResponse(Net.HttpStatusCode.Forbidden)
             Return ret.ToXmlString
         End Function
         <WebFunction("cloud", exportType:=WebFunction.JSExportType.None)>
@@ -141,7 +143,10 @@ WHERE INTEND = 2"
         End Function
 
         <WebFunction("cloud", exportType:=WebFunction.JSExportType.None)>
-        Public Shared Function GetCloudDokumente(ds As TORTERIODataSource, hid As String, Optional cat As Integer = -1, Optional wid As Integer = -1) As WebFunction.JsonString
+        Public Shared Function GetCloudDokumente(ds As TORTERIODataSource, security As SecurityProviderBase, hid As String, Optional cat As Integer = -1, Optional wid As Integer = -1) As WebFunction.JsonString
+            Dim cloudAppTable = GetCloudAppspace(ds, security)
+            Dim hids = If(cloudAppTable.Rows.Count > 0, GetHIDsForAppspace(ds, security, cloudAppTable.Rows(0).Item("APPSPACE_UID")), Nothing)
+            If hids Is Nothing OrElse Not hids.Rows.Cast(Of DataRow).Any(Function(r) r("HID").ToString() = hid AndAlso CBool(r("DocShow"))) Then Return Nothing
             Return CloudDataTableResult(SelectCloudDokumente(ds, DocumentHelper.DocumentKeyType.HID, hid, cat, wid, Nothing, String.Empty, False))
         End Function
         Private Shared Function SelectCloudDokumente(ds As TORTERIODataSource,
@@ -222,7 +227,7 @@ WHERE INTEND = 2"
         <WebFunction("baudoku", exportType:=WebFunction.JSExportType.None, requestType:=WebFunction.RequestTypes.Post)>
         Public Shared Function SynchronizeMaengel(ds As TORTERIODataSource, security As SecurityProviderBase, dokuid As Guid?, maengelJSON As String, maengelPOS As String, Optional viewInfo As String = Nothing) As Object
             Dim mapping As Dictionary(Of Guid, Guid) = Nothing
-            If (security.GetInheritedSecPolicy("Baudokumentation").AllowWrite AndAlso FMWebLayer.GetWebConfigBoolean(ds, "Baudoku_OwnCloudMode", False)) OrElse Not dokuid.HasValue Then
+            If security.GetInheritedSecPolicy("Baudokumentation").AllowWrite AndAlso (FMWebLayer.GetWebConfigBoolean(ds, "Baudoku_OwnCloudMode", False) OrElse Not dokuid.HasValue) Then
                 Dim createdBy As Integer = security.CurrentUser.ID
                 Dim Maengel As JsonMaengel = JsonConvert.DeserializeObject(Of JsonMaengel)(maengelJSON)
                 Dim mangelPositions As JsonMaengelPosition = JsonConvert.DeserializeObject(Of JsonMaengelPosition)(maengelPOS)
@@ -437,6 +442,7 @@ WHERE INTEND = 2"
 
         <WebFunction("baudoku", exportType:=WebFunction.JSExportType.None, requestType:=WebFunction.RequestTypes.Post)>
         Public Shared Function RemoveFotoPosition(ds As TORTERIODataSource, security As SecurityProviderBase, RKV_ID As String, POS_UID As Guid, project As Integer, DWG_FULL_PATH As String, DWF_FULL_PATH As String) As WebApiBase.TORTERIOWebResponse
+            If Not security.GetInheritedSecPolicy("Baudokumentation").AllowWrite Then Return New WebApiBase.TORTERIOWebResponse(Net.HttpStatusCode.Forbidden)
             Dim dt = FMDocuments.SelectDocuments(ds, DocumentHelper.DocumentKeyType.RKVID, RKV_ID)
             If dt?.Rows.Count > 0 Then
                 'delete all my former docs (documentassign will be deleted too)

@@ -45,9 +45,9 @@ Public Class Dokumentationen
 
         If File.Exists(sFile) Then
             File.Copy(sFile, sCopy, True)
-            Dim Stream As StreamWriter = New StreamWriter(sFile)
-            Stream.Write(filecontent)
-            Stream.Close()
+            Using Stream As StreamWriter = New StreamWriter(sFile)
+                Stream.Write(filecontent)
+            End Using
 
             Return New TORTERIOWebResponse(Net.HttpStatusCode.OK)
         Else

@@ -123,7 +123,7 @@ Namespace WebFunctions
                 dc.DatumVertrag = doc.DatumDokument
                 dc.Schlagwoerter = doc.Schlagworte
                 dc.Schlagwoerter2 = doc.Schlagworte2
-                dc.Firma = doc.Firma.Value
+                dc.Firma = doc.Firma
                 dc.Person1 = doc.Person1
                 dc.Kurzinfo = doc.Kurzinfo
 
@@ -151,10 +151,14 @@ Namespace WebFunctions
         <WebFunction("dokumente", requestType:=WebFunction.RequestTypes.GET, exportType:=WebFunction.JSExportType.DONT_GENERATE_CLIENT_EXPORT)>
         Public Shared Function GetThumbnail(
             ds As TORTERIODataSource,
+            secure As Secure.Interface.SecurityProviderBase,
+            doxInv As Global.DOX.Framework.Core.InfrastructureContainer,
             docId As Integer) As TORTERIOWebResponse
 
             Dim doc = TORTERIO.BLL.Documents.DocumentHelper.LoadDocumentWithoutData(docId, ds)
-            If doc IsNot Nothing AndAlso doc.Thumbnail IsNot Nothing Then
+            If doc IsNot Nothing AndAlso Not IsDocumentAllowed(ds, secure, doxInv, doc) Then
+                Return New TORTERIOWebResponse(HttpStatusCode.Forbidden)
+            ElseIf doc IsNot Nothing AndAlso doc.Thumbnail IsNot Nothing Then
                 Return New TORTERIOWebResponse(doc.MimeType, doc.Thumbnail, $"{doc.Label}.{doc.Ext}", True, HttpStatusCode.OK)
             Else
                 Return New TORTERIOWebResponse(System.Net.HttpStatusCode.NotFound)
@@ -164,14 +168,18 @@ Namespace WebFunctions
         <WebFunction("liegenschaftsuebersicht", requestType:=WebFunction.RequestTypes.GET, exportType:=WebFunction.JSExportType.DONT_GENERATE_CLIENT_EXPORT)>
         Public Shared Function GetAllgemeinThumbnail(
             ds As TORTERIODataSource,
+            secure As Secure.Interface.SecurityProviderBase,
+            doxInv As Global.DOX.Framework.Core.InfrastructureContainer,
             docId As Integer) As TORTERIOWebResponse
-            Return GetThumbnail(ds, docId)
+            Return GetThumbnail(ds, secure, doxInv, docId)
         End Function
 
         <WebFunction("dokumente", requestType:=WebFunction.RequestTypes.GET)>
-        Public Shared Function GetDokumentMetadata(ds As TORTERIODataSource, docId As Integer) As TORTERIOWebResponse
+        Public Shared Function GetDokumentMetadata(ds As TORTERIODataSource, secure As Secure.Interface.SecurityProviderBase, doxInv As Global.DOX.Framework.Core.InfrastructureContainer, docId As Integer) As TORTERIOWebResponse
             Dim doc = TORTERIO.BLL.Documents.DocumentHelper.LoadDocumentWithoutData(docId, ds)
-            If doc IsNot Nothing Then
+            If doc IsNot Nothing AndAlso Not IsDocumentAllowed(ds, secure, doxInv, doc) Then
+                Return New TORTERIOWebResponse(HttpStatusCode.Forbidden)
+            ElseIf doc IsNot Nothing Then
                 Return New TORTERIOWebResponse(doc, HttpStatusCode.OK)
             Else
                 Return New TORTERIOWebResponse(System.Net.HttpStatusCode.NotFound)
@@ -328,9 +336,9 @@ Namespace WebFunctions
                                         <SecurableTicketUID> ticketUID As Guid) As TORTERIOWebResponse
 
             Dim query = "SELECT Datei, REVERSE(SUBSTRING(REVERSE(Filename),0,CHARINDEX('.',REVERSE(Filename)))) as ext, Filename from ISH_DOX.OT_FILE_UPLOAD" & vbNewLine
-            query &= "where ID = @docId" & vbNewLine
+            query &= "where ID = @docId and TicketID in (select ID from ISH_DOX.OT_TICKETS where GUID = @ticketUID)" & vbNewLine
 
-            Dim dt = ds.RunQuery(query, {ds.GetNewParameter("@docId", docId)})
+            Dim dt = ds.RunQuery(query, {ds.GetNewParameter("@docId", docId), ds.GetNewParameter("@ticketUID", ticketUID)})
 
             If dt?.Rows?.Count > 0 AndAlso Not IsDBNull(dt.Rows(0)("Datei")) Then
                 Dim mimeType = ""

@@ -61,7 +61,7 @@ Public Class WebSync
     Public Shared Function SessionGetResult(ds As TORTERIODataSource, security As SecVB.SecurityProviderBase, sessionUid As Guid) As TORTERIOWebResponse
         Dim resultJSON = ds.GetValue($"select SESSION_RESULT from T_WEB_SYNC_SESSION where SESSION_UID = @suid", {ds.GetNewParameter("@suid", sessionUid)})
 
-        If resultJSON.ToString.Trim = "{}" Then
+        If resultJSON Is Nothing OrElse resultJSON.ToString.Trim = "{}" Then
             Return New TORTERIOWebResponse(Nothing, Net.HttpStatusCode.NoContent)
         End If
 
@@ -200,6 +200,8 @@ Public Class WebSync
             Catch ex2 As Exception
                 ds.ExcecuteNonQuery("update T_WEB_SYNC_SESSION set SESSION_ERROR=@result where SESSION_UID=@sessionuid", {ds.GetNewParameter("@result", ex.Message), ds.GetNewParameter("@sessionuid", sessionUid)})
             End Try
+            SetSessionState(ds, sessionUid, SessionState.SESSION_ERROR, security.CurrentUser.ID)
+            Return False
         End Try
 
         SetSessionState(ds, sessionUid, SessionState.PROCESS_COMPLETED, security.CurrentUser.ID)
