@@ -33,6 +33,7 @@ Public Class PlanTests
         site.Sql(geom, New Guid("A1D1A1D1-0000-0000-0000-000000000002"), DBNull.Value, 1, "P", BigEndianPoint(5, 5), DBNull.Value)
         site.Sql(geom, Guid.NewGuid(), R2, 2, "P", Wkb(1, 1, 1), DBNull.Value)
         site.Sql(geom, Guid.NewGuid(), R2, 1, "P", Wkb(1, 1, 1), New Date(2024, 1, 1))
+        site.Sql(geom, Guid.NewGuid(), DBNull.Value, 1, "L", Wkb(2, 0, 0, 1, 1), DBNull.Value)
     End Sub
 
     Private Shared Function Wkb(type As Integer, ParamArray xy As Double()) As Byte()

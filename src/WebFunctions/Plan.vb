@@ -115,6 +115,8 @@ Public Class Plan
                sb.Append("{""type"": ""Feature"", ""geometry"": { ""type"": ""Point"", ""coordinates"": ")
                sb.Append(String.Format("[{0}, {1}]", point.X.ToString(nfi), point.Y.ToString(nfi)))
                sb.Append("}, ""properties"": { ")
+            Case Else ' other geometry types are not drawn
+               Continue For
          End Select
 
          sb.Append(String.Format(" ""{0}"" : ""{1}"" ", JsonHelper.SerializeObject("Key"), JsonHelper.SerializeObject(row("RKV_KEY"))))
@@ -127,6 +129,8 @@ Public Class Plan
          End If
       Next
 
+      ' A row left out last leaves the comma written before it.
+      If sb(sb.Length - 1) = ","c Then sb.Remove(sb.Length - 1, 1)
       sb.Append("]}")
 
       Return sb.ToString()
