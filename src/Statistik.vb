@@ -196,7 +196,7 @@ Public Class Statistik
     Public Shared Function GetDatabasePerformanceWeekandHoursStatistik(ds As TORTERIODataSource, security As Secure.Interface.SecurityProviderBase, datefrom As String, dateTo As String) As Dictionary(Of String, Object)
         Dim result As New Dictionary(Of String, Object)
         Dim query As String =
-            "select * from t_fm_log where APP_NAME = 'Prozessmanagement' and subapp_name = 'Statistik' and context = 'DataBasePerformance' and convert(DATE,date) between convert(date,@dateto,104) and convert(date,@datefrom,104)"
+            "select * from t_fm_log where APP_NAME = 'Prozessmanagement' and subapp_name = 'Statistik' and context = 'DataBasePerformance' and convert(DATE,date) between convert(date,@datefrom,104) and convert(date,@dateto,104)"
 
         Dim dbStats = From stat In ds.RunQuery(query, ds.GetNewParameter("@datefrom", datefrom), ds.GetNewParameter("@dateto", dateTo)).AsEnumerable
                       Select parsedStat = ParseStatsXML(Of DatabasePerformanceStatisticsProvider.DatabasePerformanceStatistics)(stat) Order By parsedStat.TimeStamp

@@ -81,17 +81,17 @@ Public Class StatisticsTests
     End Sub
 
     <Fact>
-    Public Sub PerformanceWeekAndHours_GiveTheRowsFromDateToUpToDateFrom_AndThoseOfDateTo()
+    Public Sub PerformanceWeekAndHours_GiveTheRowsFromDateFromUpToDateTo_AndThoseOfDateTo()
         m_Site.Sql("delete from t_fm_log")
         LogPerformance(#3/4/2024 10:00:00 AM#, 1)
         LogPerformance(#3/6/2024 11:00:00 AM#, 3)
         LogPerformance(#3/5/2024 9:00:00 AM#, 2)
         LogPerformance(#3/5/2024 10:00:00 PM#, 4)
         LogPerformance(#3/7/2024 10:00:00 AM#, 5)
-        Dim result = GetJson("GetDatabasePerformanceWeekandHoursStatistik?datefrom=06.03.2024&dateTo=05.03.2024")
+        Dim result = GetJson("GetDatabasePerformanceWeekandHoursStatistik?datefrom=05.03.2024&dateTo=06.03.2024")
         Dim uploads = Function(name As String) result(name).Select(Function(s) s("ElapsedTimeFileUpload").ToString())
         Assert.Equal({"00:00:02", "00:00:04", "00:00:03"}, uploads("Tage"))
-        Assert.Equal({"00:00:02", "00:00:04"}, uploads("Stunden"))
+        Assert.Equal({"00:00:03"}, uploads("Stunden"))
     End Sub
 
     <Fact>
