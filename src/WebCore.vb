@@ -456,10 +456,11 @@ Public Class WebCore
                     ' VB has no assignment expression, so the helper lets the read and the
                     ' end-of-file test sit in the loop condition.
                     Do Until (InlineAssignHelper(aLine, sr.ReadLine())) Is Nothing
-                        ' A line opens a new entry only if it starts with that date and
-                        ' contains "ERROR". Every other line is appended to the open entry as
-                        ' a continuation.
-                        If aLine.StartsWith(dtFromString) AndAlso aLine.Contains("ERROR") Then
+                        ' A line starting with the time stamp is a new entry: an error of that
+                        ' date opens an item, any other entry closes the open one. Every other
+                        ' line is appended to the open entry as a continuation.
+                        Dim isEntry = Date.TryParseExact(Left(aLine, 23), "yyyy-MM-dd HH:mm:ss,fff", Globalization.CultureInfo.InvariantCulture, Globalization.DateTimeStyles.None, Nothing)
+                        If isEntry AndAlso aLine.StartsWith(dtFromString) AndAlso aLine.Contains("ERROR") Then
                             ' wir suchen nur die Errors raus
                             If lastItem IsNot Nothing Then
                                 ' An entry is stored only when the next one starts, because
@@ -476,6 +477,9 @@ Public Class WebCore
                             lastItem.LogLevel = aLine.Split(",")(2).Trim
                             lastItem.ErrorMessage = aLine.Split(",")(3).Trim
 
+                        ElseIf isEntry AndAlso lastItem IsNot Nothing Then
+                            ret.Add(lastItem)
+                            lastItem = Nothing
                         ElseIf lastItem IsNot Nothing Then
                             lastItem.ErrorMessage &= Environment.NewLine & aLine.Trim
                         End If
