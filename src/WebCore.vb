@@ -441,9 +441,9 @@ Public Class WebCore
         Dim path = IO.Path.Combine(WebServerInteractions.WebServerPath, DefaultLog)
 
         Dim dtFromString As String
-        dtFromString = DateTime.Now.ToString("yyyy-MM-dd")
-        ' Only entries stamped with yesterday's date (yyyy-MM-dd prefix) are collected.
-        dtFromString = DateTime.Now.AddDays(-1).ToString("yyyy-MM-dd")
+        dtFromString = dateFrom.ToString("yyyy-MM-dd")
+        ' Only entries stamped from dateFrom to dateTo, both days included (yyyy-MM-dd prefix), are collected.
+        Dim dtToString As String = dateTo.ToString("yyyy-MM-dd")
 
         If IO.File.Exists(path) Then
             ' FileShare.ReadWrite lets the log be read while the logger still holds it open
@@ -456,11 +456,11 @@ Public Class WebCore
                     ' VB has no assignment expression, so the helper lets the read and the
                     ' end-of-file test sit in the loop condition.
                     Do Until (InlineAssignHelper(aLine, sr.ReadLine())) Is Nothing
-                        ' A line starting with the time stamp is a new entry: an error of that
-                        ' date opens an item, any other entry closes the open one. Every other
+                        ' A line starting with the time stamp is a new entry: an error of the
+                        ' range opens an item, any other entry closes the open one. Every other
                         ' line is appended to the open entry as a continuation.
                         Dim isEntry = Date.TryParseExact(Left(aLine, 23), "yyyy-MM-dd HH:mm:ss,fff", Globalization.CultureInfo.InvariantCulture, Globalization.DateTimeStyles.None, Nothing)
-                        If isEntry AndAlso aLine.StartsWith(dtFromString) AndAlso aLine.Contains("ERROR") Then
+                        If isEntry AndAlso String.CompareOrdinal(Left(aLine, 10), dtFromString) >= 0 AndAlso String.CompareOrdinal(Left(aLine, 10), dtToString) <= 0 AndAlso aLine.Contains("ERROR") Then
                             ' wir suchen nur die Errors raus
                             If lastItem IsNot Nothing Then
                                 ' An entry is stored only when the next one starts, because

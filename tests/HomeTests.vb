@@ -124,17 +124,18 @@ Public Class HomeTests
     End Sub
 
     <Fact>
-    Public Sub DefaultLogJavaScript_GivesYesterdaysErrorsWithTheirFollowingLines()
+    Public Sub DefaultLogJavaScript_GivesTheErrorsOfTheDaysAskedForWithTheirFollowingLines()
         Dim yesterday = Date.Now.AddDays(-1).ToString("yyyy-MM-dd")
         File.WriteAllLines(Path.Combine(m_Site.Root, "DefaultLog.txt"), {
+            Date.Now.AddDays(-2).ToString("yyyy-MM-dd") & " 08:00:00,000, ERROR, vorgestern (X)",
             Date.Now.ToString("yyyy-MM-dd") & " 08:00:00,000, ERROR, heute (X)",
             yesterday & " 09:00:00,000, INFO, Start (X)",
             yesterday & " 10:15:30,123, ERROR, Fehler eins (X)",
             "   at Stack.Line()",
             yesterday & " 11:00:00,000, ERROR, Fehler zwei, Rest (X)",
             yesterday & " 12:00:00,000, INFO, Ende (X)"})
-        Dim entries = JArray.Parse(m_Site.GetText("api/web/DefaultLogJavaScript?dateFrom=2020-01-01&dateTo=2020-01-02&isWeb=true", m_Site.SignIn("hanna")))
-        Assert.Equal({yesterday & " 10:15:30|ERROR|Fehler eins (X)" & Environment.NewLine & "at Stack.Line()", yesterday & " 11:00:00|ERROR|Fehler zwei"},
+        Dim entries = JArray.Parse(m_Site.GetText($"api/web/DefaultLogJavaScript?dateFrom={yesterday}&dateTo={Date.Now:yyyy-MM-dd}&isWeb=true", m_Site.SignIn("hanna")))
+        Assert.Equal({$"{Date.Now:yyyy-MM-dd} 08:00:00|ERROR|heute (X)", yesterday & " 10:15:30|ERROR|Fehler eins (X)" & Environment.NewLine & "at Stack.Line()", yesterday & " 11:00:00|ERROR|Fehler zwei"},
                      entries.Select(Function(e) e("Date").ToString() & "|" & e("LogLevel").ToString() & "|" & e("ErrorMessage").ToString()))
     End Sub
 
