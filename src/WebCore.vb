@@ -471,11 +471,11 @@ Public Class WebCore
 
                             lastItem = New DefaultLogEntry
                             ' The layout is fixed: "yyyy-MM-dd HH:mm:ss,fff, ERROR, text"
-                            ' splits on "," into timestamp, fff, level and message. Text after
-                            ' a further comma is cut off. A shorter line throws.
+                            ' splits on "," into timestamp, fff, level and message. The message
+                            ' keeps its own commas. A shorter line throws.
                             lastItem.Date = aLine.Substring(0, 19) ' == yyyy-MM-dd HH:mm:ss
                             lastItem.LogLevel = aLine.Split(",")(2).Trim
-                            lastItem.ErrorMessage = aLine.Split(",")(3).Trim
+                            lastItem.ErrorMessage = aLine.Split({","c}, 4)(3).Trim
 
                         ElseIf isEntry AndAlso lastItem IsNot Nothing Then
                             ret.Add(lastItem)

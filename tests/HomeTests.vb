@@ -135,7 +135,7 @@ Public Class HomeTests
             yesterday & " 11:00:00,000, ERROR, Fehler zwei, Rest (X)",
             yesterday & " 12:00:00,000, INFO, Ende (X)"})
         Dim entries = JArray.Parse(m_Site.GetText($"api/web/DefaultLogJavaScript?dateFrom={yesterday}&dateTo={Date.Now:yyyy-MM-dd}&isWeb=true", m_Site.SignIn("hanna")))
-        Assert.Equal({$"{Date.Now:yyyy-MM-dd} 08:00:00|ERROR|heute (X)", yesterday & " 10:15:30|ERROR|Fehler eins (X)" & Environment.NewLine & "at Stack.Line()", yesterday & " 11:00:00|ERROR|Fehler zwei"},
+        Assert.Equal({$"{Date.Now:yyyy-MM-dd} 08:00:00|ERROR|heute (X)", yesterday & " 10:15:30|ERROR|Fehler eins (X)" & Environment.NewLine & "at Stack.Line()", yesterday & " 11:00:00|ERROR|Fehler zwei, Rest (X)"},
                      entries.Select(Function(e) e("Date").ToString() & "|" & e("LogLevel").ToString() & "|" & e("ErrorMessage").ToString()))
     End Sub
 
