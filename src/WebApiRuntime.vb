@@ -297,9 +297,9 @@ Public Class WebApiRuntime
 
     Public Shared Async Function GetPostBodyAsync(request As TORTERIOWebRequest, content As HttpContent) As Task(Of Dictionary(Of String, Object))
         Dim result As New Dictionary(Of String, Object)
-        ' Media types are compared case-insensitively. A body that is neither JSON nor multipart
-        ' yields an empty dictionary.
-        If content.Headers.ContentType.MediaType.ToLower() = JsonContentType.MediaType.ToLower() Then
+        ' Media types are compared case-insensitively. A body without content type or neither
+        ' JSON nor multipart yields an empty dictionary.
+        If content.Headers.ContentType?.MediaType.ToLower() = JsonContentType.MediaType.ToLower() Then
             Dim contents = Await content.ReadAsStringAsync()
             ' An empty or whitespace-only JSON body yields an empty dictionary rather than
             ' Nothing.

@@ -59,4 +59,9 @@ Public Class RuntimeTests
                       "Der Parameter id mit dem Wert not-a-guid konnte nicht in den Typ System.Guid umgewandelt werden",
                       "Der Parameter content wurde nicht angegeben."}, messages)
     End Sub
+
+    <Fact>
+    Public Sub PostBody_WithoutContentType_IsEmpty()
+        Assert.Empty(WebApiRuntime.GetPostBody(Nothing, New ByteArrayContent({})))
+    End Sub
 End Class
