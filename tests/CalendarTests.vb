@@ -67,7 +67,7 @@ Public Class CalendarTests
                       $"BS: Brandschutz (10-12)(1 Teilnehmer) {Y}0707T060000Z {Y}0707T140000Z Zu wenig Teilnehmer",
                       $"BS: Brandschutz (10-12)(1 Teilnehmer) {Y}0708T060000Z {Y}0708T140000Z Zu wenig Teilnehmer"},
                      evs.Select(Function(e) $"{e("SUMMARY")} {e("DTSTART")} {e("DTEND")} {e("CATEGORIES")}"))
-        Assert.EndsWith("\n\n\nAnmerkung: Teilnehmer angemeldet: 1\nTeilnehmer storniert: 1\nTeilnehmer bestätigt: 1\n", evs(0)("DESCRIPTION"))
+        Assert.EndsWith("\n\n\nAnmerkung: \nTeilnehmer angemeldet: 1\nTeilnehmer storniert: 1\nTeilnehmer bestätigt: 1\n", evs(0)("DESCRIPTION"))
         Assert.Equal("Wien", evs(0)("LOCATION"))
     End Sub
 

@@ -146,7 +146,7 @@ Namespace WebFunctions
             bezeichnung &= "TeilnehmerMin: " & teilnehmerMin & vbNewLine
             bezeichnung &= "TeilnehmerMax: " & teilnehmerMax & vbNewLine
             bezeichnung &= "Trainer: " & trainer & vbNewLine
-            bezeichnung &= vbNewLine & vbNewLine & "Anmerkung: " & anmerkung
+            bezeichnung &= vbNewLine & vbNewLine & "Anmerkung: " & anmerkung & vbNewLine
 
 
             ' Status lines follow the order of the status table and appear only for statuses that
