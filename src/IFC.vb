@@ -24,7 +24,7 @@ Public Class IFC
         Dim strNum As String = tileId.Substring(lastIndexOf + 1)
         Dim tileNumber As Integer = 0
 
-        If Integer.TryParse(strNum, tileNumber) Then
+        If Integer.TryParse(strNum, tileNumber) AndAlso tileId.Contains(".ifcbin") Then
             fileName = tileId.Substring(0, tileId.IndexOf(".ifcbin", StringComparison.Ordinal)) & "-" & tileNumber & ".json"
         ElseIf (tileId.Contains(".ifcbin")) OrElse (tileId.Contains(".json")) Then
             fileName = tileId
