@@ -122,7 +122,7 @@ left join fmsProjectWebPlan fmsPlanDwf on isnull(fmsProj.DWF,'xx') = fmsPlanDwf.
                 Dim showEmptyEntires = TORTERIO.BLL.FMWebLayer.GetWebConfigBoolean(ds, "FMS_Show_EmptyEntries", False)
                 ' The found node is wrapped as the only child of an unnamed node so clients read
                 ' it like a tree.
-                Return New WebFunction.JsonString("{ ""fmsBaum"": { ""childnodes"": [" & sb.ToString & "]}}")
+                Return New WebFunction.JsonString("{ ""showEmpty"": " & showEmptyEntires.ToString.ToLower & " ,""fmsBaum"": { ""childnodes"": [" & sb.ToString & "]}}")
             Else
                 Return Nothing
             End If
