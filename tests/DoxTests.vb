@@ -262,7 +262,8 @@ Public Class DoxTests
     <Fact>
     Public Sub DeviceConfirmation_History_Lists_PersonInfo()
         Dim confirm = $"doxInv/ConfirmGeraetWeb?batchId={Batch}&device_status=2&hid={Laptop}"
-        Assert.Equal({"200 false", "200 true"}, {Ask(confirm, Nothing), Ask(confirm)})
+        ' fremd (P71) can't alter Anna's confirmation
+        Assert.Equal({"200 false", "200 true", "200 true"}, {Ask(confirm, Nothing), Ask(confirm), Ask(confirm.Replace("=2", "=3"), "fremd")})
         Assert.Equal({"2:Anna Alt:Laptop", "1:Anna Alt:Laptop"}, Table("doxInv/GetDeviceHistory?hid=" & Laptop, Nothing).Select(Function(h) String.Join(":", Vals(h, "bestaetigt_status", "IDENT", "NAME"))))
         Assert.Equal({"Laptop", "Anna Alt", "2"}, Vals(Table("doxInv/GetIndividualDevices").Single(), "NAME", "IDENT", "bestaetigt_status"))
         Assert.StartsWith("403", Ask("doxInv/GetIndividualDevices", "fremd"))

@@ -156,6 +156,7 @@ Namespace WebFunctions
                 updateManagerLog.AddDataParameter("Bestaetigt_am", DateTime.Now)
                 updateManagerLog.AddWhereParameter("pidx_hid", hid)
                 updateManagerLog.AddWhereParameter("batchid", batchId)
+                updateManagerLog.AddWhereParameter("REPLACE(bestaetigt_von_pnr, ';', '')", pnr)
                 updateManagerLog.PerformUpdate()
 
                 Return True
