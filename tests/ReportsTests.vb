@@ -184,6 +184,7 @@ Public Class ReportsTests
         Assert.Equal("Folgende Pins können nicht freigegeben werden: " & vbCrLf & "M-3", release(M2 & "," & M3))
         Assert.Equal("Es wurden keine Pins gefunden.", release(Guid.NewGuid().ToString()))
         Assert.Equal("Es wurden keine Pins angegeben.", release("[]"))
+        Assert.Equal(HttpStatusCode.Unauthorized, Post("baudoku/PostFreigebenMangel", $"{{""mangelUIDs"":[""{M1}""]}}", "carl").StatusCode)
         Assert.Equal(2, PMEvents().Length)
     End Sub
 

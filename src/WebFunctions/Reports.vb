@@ -505,8 +505,11 @@ Namespace WebFunctions
 		End Function
 
 #Region "PIN Freigabe SAP"
-		<WebFunction("baudoku", requestType:=WebFunction.RequestTypes.GET)>
+		<WebFunction("baudoku", requestType:=WebFunction.RequestTypes.POST)>
 		Public Shared Function PostFreigebenMangel(ds As TORTERIODataSource, security As SecurityProviderBase, mangelUIDs As List(Of Guid)) As TORTERIOWebResponse
+			If Not security.GetInheritedSecPolicy("Baudokumentation").AllowWrite Then
+				Return New TORTERIOWebResponse(HttpStatusCode.Unauthorized)
+			End If
 			Dim done As Boolean = False
 			Dim msg As String = String.Empty
 			Dim mdrt As SapMeldungsArten = SapMeldungsArten.UG
