@@ -211,9 +211,10 @@ Public Class DoxTests
 
     <Fact>
     Public Sub ShortInventory_Cancel_Defaults_Choices()
-        Dim kurz = NewId()
-        Assert.Equal("200 ""Erfolg!""", Ask("dox/UploadKurzInventur", body:=$"{{""header"":{{""inventory_uid"":""{kurz}"",""date_beginn"":""2024-03-01T00:00:00""}},""elements"":[],""data"":[]}}"))
-        Assert.Equal("20", State(kurz))
+        Dim kurz = NewId(), el = NewId()
+        Dim change = $"{{""inventory_element_uid"":""{el}"",""key"":""pidx:name"",""row_id"":""{NewId()}"",""value"":""Tisch"",""isChange"":true}}"
+        Assert.Equal("200 ""Erfolg!""", Ask("dox/UploadKurzInventur", body:=$"{{""header"":{{""inventory_uid"":""{kurz}"",""date_beginn"":""2024-03-01T00:00:00""}},""elements"":[{{""inventory_element_uid"":""{el}"",""inventory_uid"":""{kurz}""}}],""data"":[{change}]}}"))
+        Assert.Equal({"20", "Tisch"}, {State(kurz), Row("select VALUE from ish_dox.PIDX_INVENTORY_ELEMENTS_DATA where INVENTORY_ELEMENT_UID = @p0", el)(0)})
         Dim cancelled = AddInventory("Abbruch", 70)
         Assert.Equal("200 true", Ask("dox/CancelInventur?invUID=" & cancelled))
         Assert.Equal("30", State(cancelled))

@@ -911,7 +911,7 @@ where elem.INVENTORY_UID =   @invUID", ds.GetNewParameter("@invUID", invUID))
                 If changes IsNot Nothing AndAlso changes.Count <> 0 Then
                     Dim invUID? As Guid = GetInventoryUidFromCheckout(ds, checkoutId)
 
-                    Dim lInvElementen As EnumerableRowCollection(Of DataRow) = DBLayerInventar.LoadInventurElements(ds, invUID.Value).AsEnumerable()
+                    Dim lInvElementen As EnumerableRowCollection(Of DataRow) = DBLayerInventar.LoadInventurElements(ds, invUID.GetValueOrDefault()).AsEnumerable()
                     Dim dicInvElements As Dictionary(Of Guid, DataRow) = lInvElementen.ToDictionary(Of Guid, DataRow)(Function(row As DataRow)
                                                                                                                           Return row("INVENTORY_ELEMENT_UID")
                                                                                                                       End Function, Function(row As DataRow) As DataRow
