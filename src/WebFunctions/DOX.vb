@@ -1060,7 +1060,7 @@ where elem.INVENTORY_UID =   @invUID", ds.GetNewParameter("@invUID", invUID))
                     If DBLayerInventar.ApplyInventoryScanDataChanges(ds, invUID, doxInfra) Then
                         DBLayerInventar.CloseInventur(ds, invUID, security.CurrentUser.ID)
                     Else
-                        TORTERIO.LogHandler.LogError(GetType(DOX), "Fehler beim Anwenden der Inventur-Änderungsdaten.", Nothing)
+                        Throw New Exception("Fehler beim Anwenden der Inventur-Änderungsdaten.")
                     End If
 
                     ds.CommitTransaction()
