@@ -145,6 +145,8 @@ Public Class ReportsTests
                           Dim data = JObject.Parse(ev(3))
                           Assert.Equal({"DIGIBA-77", "900", "anna@example.org", "Anbau, Neubau Nord", "100000-001-EG", M2},
                                        {data("DocKey"), data("DocCat"), data("Email"), data("ReportParameters")("BauProjNames"), data("RkvID"), data("SqlParameters")("@MangelUids")}.Select(Function(t) t.ToString()))
+                          ' without a list of defects
+                          Assert.Equal("{""success"":true}", Text(Fetch("baudoku/GetMitteilungsberichtFromList?reportParams=" & Param("{""reportName"":""Reports/baudoku_Mitteilungsbericht""}"))))
                       End Sub)
     End Sub
 

@@ -199,7 +199,7 @@ Namespace WebFunctions
 		<WebFunction("baudoku", requestType:=WebFunction.RequestTypes.GET, returnsBlob:=True)>
 		Public Shared Function GetMitteilungsberichtFromList(ds As TORTERIODataSource, security As SecurityProviderBase, reportParams As ClientBaudokuReportParams) As TORTERIOWebResponse
 			' Remove duplicates
-			Dim hashSet As New HashSet(Of Guid)(reportParams.mangelUIDs)
+			Dim hashSet As New HashSet(Of Guid)(If(reportParams.mangelUIDs, New List(Of Guid)))
 			reportParams.mangelUIDs = hashSet.ToList()
 			Dim param = New Baudoku.BaudokuReportParam(security) With {.ReportName = GetFileName(reportParams.reportName)}
 			param.TemplateName = param.ReportName & ".rdlc"
