@@ -1009,12 +1009,13 @@ where elem.INVENTORY_UID =   @invUID", ds.GetNewParameter("@invUID", invUID))
                                 imEl.AddDataParameter("PIDX_REF_TEMPLATE_UID", el.pidx_ref_template_uid)
                                 imEl.PerformInsert()
                             Catch ex As Exception
+                                Throw
                             End Try
                         Next
                     End If
 
                     UploadInventarChanges(ds, security, doxInfra, -1, data)
-                    CloseInventur(ds, security, doxInfra, header.inventory_uid)
+                    If Not CloseInventur(ds, security, doxInfra, header.inventory_uid) Then Throw New Exception("Fehler beim Abschließen der Inventur!")
 
                     ds.CommitTransaction()
                     Return "Erfolg!"
