@@ -828,9 +828,11 @@ where elem.INVENTORY_UID =   @invUID", ds.GetNewParameter("@invUID", invUID))
                 im.AddDataParameter("INVENTORY_UID", invUID)
                 im.AddDataParameter("UID", security.CurrentUser.ID)
                 im.AddDataParameter("DATE_CHECKOUT", DateTime.Now)
+                ds.BeginTransaction()
                 im.PerformInsert()
 
-                checkoutId = im.SelectMaxId("AutoID")
+                checkoutId = CInt(ds.GetValue("select @@identity"))
+                ds.CommitTransaction()
             End If
 
             Return New Dictionary(Of String, Object) From {{"checkoutId", checkoutId}, {"data", itbReturn}}
