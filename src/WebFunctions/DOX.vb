@@ -58,6 +58,7 @@ Namespace WebFunctions
 
             If layerGuids?.Count > 0 Then
                 Dim webPlan As DataRow = FMWebPlan.SelectWebPlanByProjectId(ds, projectId)
+                If webPlan Is Nothing Then Return dtLayers
                 Dim viewInfo As ViewInfo = FMWebPlan.GetViewInfo(ds, webPlan("PLAN_ID"))
                 If viewInfo IsNot Nothing Then
                     doku360Info.SetDatasource(ds)
