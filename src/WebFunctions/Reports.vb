@@ -587,7 +587,7 @@ Namespace WebFunctions
 			Dim dt As DataTable = ds.RunQuery("select * from Q_BA_Ausgabe where atvid = @atvid",
 			{ds.GetNewParameter("@atvid", atvIds(0))})
 
-			Dim param As New BaseReportParam() With {.ReportName = dt.Rows(0)("Auftragsnummer").ToString(), .TemplateName = "ATV_BA_Ausgabe.rdlc", .ReportFormat = ReportFormats.Pdf, .ProvidedName = "Auftragsverwaltung", .DataSetName = "BA_Ausgabe"}
+			Dim param As New BaseReportParam() With {.ReportName = If(dt.Rows.Count > 0, dt.Rows(0)("Auftragsnummer").ToString(), "ATV_BA_Ausgabe"), .TemplateName = "ATV_BA_Ausgabe.rdlc", .ReportFormat = ReportFormats.Pdf, .ProvidedName = "Auftragsverwaltung", .DataSetName = "BA_Ausgabe"}
 			dt.TableName = "Auftrag"
 
 			If dt?.Rows.Count = 1 Then
