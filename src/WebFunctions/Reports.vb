@@ -392,12 +392,12 @@ Namespace WebFunctions
 			Select Case param.ReportType
 				Case UpdateReportDataSetEventArgs.ReportTypes.Word
 					' Mail Text
-					data = FMLieferscheine.GetLfvUniverse(ds, scheinnr, True, Nothing, Nothing)
+					data = FMLieferscheine.GetLfvUniverse(ds, scheinnr, True, If(String.IsNullOrEmpty(fromDatum), New Date?(), CDate(fromDatum)), If(String.IsNullOrEmpty(toDatum), New Date?(), CDate(toDatum)))
 					param.DataSetName = data.DataSetName
 					param.ReportFormat = Report.ReportFormats.Word
 				Case UpdateReportDataSetEventArgs.ReportTypes.UniverseReport
 					' Excel Daten
-					data = FMLieferscheine.GetLfvUniverse(ds, scheinnr, False, Nothing, Nothing)
+					data = FMLieferscheine.GetLfvUniverse(ds, scheinnr, False, If(String.IsNullOrEmpty(fromDatum), New Date?(), CDate(fromDatum)), If(String.IsNullOrEmpty(toDatum), New Date?(), CDate(toDatum)))
 					param.DataSetName = data.DataSetName
 					param.ReportFormat = Report.ReportFormats.Excel
 			End Select
@@ -435,12 +435,12 @@ Namespace WebFunctions
 			Select Case param.ReportType
 				Case UpdateReportDataSetEventArgs.ReportTypes.Word
 					' Mail Text
-					data = FMLieferscheine.GetLfvUniverseKunde(ds, scheinnr, True, Nothing, Nothing)
+					data = FMLieferscheine.GetLfvUniverseKunde(ds, scheinnr, True, If(fromDatum = Nothing, New Date?(), fromDatum), If(toDatum = Nothing, New Date?(), toDatum))
 					param.DataSetName = data.DataSetName
 					param.ReportFormat = Report.ReportFormats.Word
 				Case UpdateReportDataSetEventArgs.ReportTypes.UniverseReport
 					' Excel Daten
-					data = FMLieferscheine.GetLfvUniverseKunde(ds, scheinnr, False, Nothing, Nothing)
+					data = FMLieferscheine.GetLfvUniverseKunde(ds, scheinnr, False, If(fromDatum = Nothing, New Date?(), fromDatum), If(toDatum = Nothing, New Date?(), toDatum))
 					param.DataSetName = data.DataSetName
 					param.ReportFormat = Report.ReportFormats.Excel
 			End Select
