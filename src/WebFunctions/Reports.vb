@@ -388,16 +388,18 @@ Namespace WebFunctions
 			}
 			param.UniverseReportConfig = New Report.ExcelReportConfig(param.ReportName, param.TemplateName)
 			param.UniverseReportConfig.DataStartCell = "A1"
+			Dim von As Date? = If(String.IsNullOrEmpty(fromDatum), New Date?(), CDate(fromDatum))
+			Dim bis As Date? = If(String.IsNullOrEmpty(toDatum), New Date?(), CDate(toDatum))
 
 			Select Case param.ReportType
 				Case UpdateReportDataSetEventArgs.ReportTypes.Word
 					' Mail Text
-					data = FMLieferscheine.GetLfvUniverse(ds, scheinnr, True, If(String.IsNullOrEmpty(fromDatum), New Date?(), CDate(fromDatum)), If(String.IsNullOrEmpty(toDatum), New Date?(), CDate(toDatum)))
+					data = FMLieferscheine.GetLfvUniverse(ds, scheinnr, True, von, bis)
 					param.DataSetName = data.DataSetName
 					param.ReportFormat = Report.ReportFormats.Word
 				Case UpdateReportDataSetEventArgs.ReportTypes.UniverseReport
 					' Excel Daten
-					data = FMLieferscheine.GetLfvUniverse(ds, scheinnr, False, If(String.IsNullOrEmpty(fromDatum), New Date?(), CDate(fromDatum)), If(String.IsNullOrEmpty(toDatum), New Date?(), CDate(toDatum)))
+					data = FMLieferscheine.GetLfvUniverse(ds, scheinnr, False, von, bis)
 					param.DataSetName = data.DataSetName
 					param.ReportFormat = Report.ReportFormats.Excel
 			End Select
@@ -431,16 +433,18 @@ Namespace WebFunctions
 			}
 			param.UniverseReportConfig = New Report.ExcelReportConfig(param.ReportName, param.TemplateName)
 			param.UniverseReportConfig.DataStartCell = "A1"
+			Dim von As Date? = If(fromDatum = Nothing, New Date?(), fromDatum)
+			Dim bis As Date? = If(toDatum = Nothing, New Date?(), toDatum)
 
 			Select Case param.ReportType
 				Case UpdateReportDataSetEventArgs.ReportTypes.Word
 					' Mail Text
-					data = FMLieferscheine.GetLfvUniverseKunde(ds, scheinnr, True, If(fromDatum = Nothing, New Date?(), fromDatum), If(toDatum = Nothing, New Date?(), toDatum))
+					data = FMLieferscheine.GetLfvUniverseKunde(ds, scheinnr, True, von, bis)
 					param.DataSetName = data.DataSetName
 					param.ReportFormat = Report.ReportFormats.Word
 				Case UpdateReportDataSetEventArgs.ReportTypes.UniverseReport
 					' Excel Daten
-					data = FMLieferscheine.GetLfvUniverseKunde(ds, scheinnr, False, If(fromDatum = Nothing, New Date?(), fromDatum), If(toDatum = Nothing, New Date?(), toDatum))
+					data = FMLieferscheine.GetLfvUniverseKunde(ds, scheinnr, False, von, bis)
 					param.DataSetName = data.DataSetName
 					param.ReportFormat = Report.ReportFormats.Excel
 			End Select
