@@ -460,7 +460,8 @@ Public Class WebCore
                         ' range opens an item, any other entry closes the open one. Every other
                         ' line is appended to the open entry as a continuation.
                         Dim isEntry = Date.TryParseExact(Left(aLine, 23), "yyyy-MM-dd HH:mm:ss,fff", Globalization.CultureInfo.InvariantCulture, Globalization.DateTimeStyles.None, Nothing)
-                        If isEntry AndAlso String.CompareOrdinal(Left(aLine, 10), dtFromString) >= 0 AndAlso String.CompareOrdinal(Left(aLine, 10), dtToString) <= 0 AndAlso aLine.Contains("ERROR") Then
+                        Dim day = Left(aLine, 10)
+                        If isEntry AndAlso String.CompareOrdinal(day, dtFromString) >= 0 AndAlso String.CompareOrdinal(day, dtToString) <= 0 AndAlso aLine.Contains("ERROR") Then
                             ' wir suchen nur die Errors raus
                             If lastItem IsNot Nothing Then
                                 ' An entry is stored only when the next one starts, because
