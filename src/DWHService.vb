@@ -34,7 +34,7 @@ Public Class DWHService
             sqlRaumQuery += " WHERE " & String.Join(" AND ", whereList) + vbNewLine
         End If
 
-        Dim query3dataTable = ds.RunQuery(sqlRaumQuery, paramList.ToArray())
+        Dim raumDataTable = ds.RunQuery(sqlRaumQuery, paramList.ToArray())
 
 
         Dim it_komp_query = "select pasg.id2 as RKV_ID, replace(torterio_dox.gethidpart(kom.HID,1,1),'Kriesenraeume','Krisenraeume') as Typ, " +
@@ -86,8 +86,8 @@ Public Class DWHService
             Next
         End If
 
-        If query3dataTable?.Rows.Count > 0 Then
-            For Each drRawFilered In query3dataTable.Rows
+        If raumDataTable?.Rows.Count > 0 Then
+            For Each drRawFilered In raumDataTable.Rows
                 Dim rkvID As String = drRawFilered("raumID").ToString()
 
                 Dim readAllowed = security.GetInheritedSecPolicyProjectDependend("FMSBaum", rkvID.Substring(0, 14))

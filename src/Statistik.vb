@@ -201,10 +201,10 @@ Public Class Statistik
         Dim dbStats = From stat In ds.RunQuery(query, ds.GetNewParameter("@datefrom", datefrom), ds.GetNewParameter("@dateto", dateTo)).AsEnumerable
                       Select parsedStat = ParseStatsXML(Of DatabasePerformanceStatisticsProvider.DatabasePerformanceStatistics)(stat) Order By parsedStat.TimeStamp
         ' This selects only the rows logged on the day given by dateTo.
-        Dim query1 As String =
+        Dim stundenQuery As String =
             "select * from t_fm_log where APP_NAME = 'Prozessmanagement' and subapp_name = 'Statistik' and context = 'DataBasePerformance' and convert(DATE,date) = convert(date,@dateto,104)"
 
-        Dim stundenDBStats = From stat In ds.RunQuery(query1, ds.GetNewParameter("@dateto", dateTo)).AsEnumerable
+        Dim stundenDBStats = From stat In ds.RunQuery(stundenQuery, ds.GetNewParameter("@dateto", dateTo)).AsEnumerable
                              Select parsedStat = ParseStatsXML(Of DatabasePerformanceStatisticsProvider.DatabasePerformanceStatistics)(stat) Order By parsedStat.TimeStamp
         ' Both values are unevaluated queries. The rows are already fetched, but the XML is parsed
         ' only when the result is serialized, so parse errors surface at that point.
@@ -221,12 +221,12 @@ Public Class Statistik
         'wie hoch ist die wahrscheinlichkeit dass das uh die größte Fehlerquelle ist.
         Dim GroupedUserErrors = parser.GetGroupedErrors(Now - New TimeSpan(30, 0, 0, 0), Now, FMErrorLogParser.ErrorGrouping.BenutzerId, 5)
         ' Ascending order puts the user with the most errors last.
-        Dim temp = From userError In GroupedUserErrors Order By userError.Count Ascending
-        For Each errorObject In temp
+        Dim topuser = From userError In GroupedUserErrors Order By userError.Count Ascending
+        For Each errorObject In topuser
             ' Key starts as a user ID and is overwritten with the user name before returning.
             errorObject.Key = FMPerson.GetUserNameFromID(ds, errorObject.Key)
         Next
-        Return temp
+        Return topuser
     End Function
     <WebFunction("statistik")>
     Public Shared Function GetbadDwfsStatistik(ds As TORTERIODataSource, security As Secure.Interface.SecurityProviderBase) As IEnumerable(Of Object)

@@ -164,7 +164,7 @@ Public Class TORTERIOModul
                 {"liste", "{i18n>WEB.firmen.Navigation$FirmenListe}"},
                 {"telefon", "{i18n>WEB.firmen.Navigation$TelefonListe}"}
                 }
-        Dim fmtj As New TORTERIOModul(ds, "Firmenverwaltung",
+        Dim firmenverwaltung As New TORTERIOModul(ds, "Firmenverwaltung",
             "",
             "{i18n>WEB.firmen.Text$WebTitle}",
             "sap-icon://torterio/Modulicons_Firmenverwaltung_Wei",
@@ -175,7 +175,7 @@ Public Class TORTERIOModul
             hcRoutesFirmenListe
             )
         m_AlleModule.TryAdd("Firmenverwaltung",
-            fmtj)
+            firmenverwaltung)
         '-----------------------------------------------------------------------------------
         Dim hcRoutes =
             New Dictionary(Of String, String) From {

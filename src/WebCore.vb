@@ -116,7 +116,7 @@ Public Class WebCore
             End If
             ' request is passed so that "~" icons resolve. Sub-items below are built without
             ' it and use the parent's German name only as sort title.
-            Dim norti As Dictionary(Of String, Object) = GetSideNavItem(ds, app.Item1.DisplayName, icon, app.Item2, app.Item1.GermanDisplayName, request)
+            Dim navItem As Dictionary(Of String, Object) = GetSideNavItem(ds, app.Item1.DisplayName, icon, app.Item2, app.Item1.GermanDisplayName, request)
 
             If app.Item1?.SubRoutes?.Count > 0 Then
                 Dim items As New List(Of Dictionary(Of String, Object))
@@ -126,13 +126,13 @@ Public Class WebCore
                     End If
                 Next
 
-                norti.Add("items", items)
+                navItem.Add("items", items)
             End If
 
             ' Matching is case-insensitive against the ";"-separated RKVView_AppsDisabled
             ' setting. A disabled module is dropped even though access was granted.
             If FMWebLayer.GetWebConfigProperty(ds, "RKVView_AppsDisabled", "").ToLower.Split(";").ToList.Contains(app.Item1.ModuleName.ToLower) = False Then
-                ln.Add(norti)
+                ln.Add(navItem)
             End If
         Next
 
@@ -167,8 +167,8 @@ Public Class WebCore
 
         If user IsNot Nothing Then
             ' Alle Berechtigten Module sammeln und zurückgeben
-            For Each module1 In allModules
-                Dim currentModule As TORTERIOModul = module1.Value
+            For Each moduleEntry In allModules
+                Dim currentModule As TORTERIOModul = moduleEntry.Value
                 Dim canRead As Boolean = publicModuleNames.Contains(currentModule.ModuleName.ToLower)
 
                 ' --> module is public
@@ -283,13 +283,13 @@ Public Class WebCore
             If Guid.TryParse(elementGuid, tmpguid) Then
                 ' Der Teil right of "/" und left of ".html" ist eine ELEMENT_GUID. 
                 ' Bin mir eigentlich schon recht sicher. 
-                Dim tmp1 = FMRKVLayer.SelectRkvIdFromElementGuid(ds, elementGuid)
+                Dim rkvIdAndGewerk = FMRKVLayer.SelectRkvIdFromElementGuid(ds, elementGuid)
 
                 ' If the GUID is found, link becomes its RKV id and the gewerk id is kept for
                 ' the route. Otherwise link stays the full URL and is handled below.
-                If tmp1 IsNot Nothing Then
-                    link = tmp1.Item1
-                    gewerkid = tmp1.Item2.ToString
+                If rkvIdAndGewerk IsNot Nothing Then
+                    link = rkvIdAndGewerk.Item1
+                    gewerkid = rkvIdAndGewerk.Item2.ToString
                 End If
             End If
         End If
@@ -322,13 +322,13 @@ Public Class WebCore
         ' With an empty restOfUrl, Split still returns one empty element. The loop then runs
         ' once, and plain links classified above (or left for the "tga" fallback) are resolved
         ' in that single pass.
-        Dim perts As String() = restOfUrl.Split("&".ToCharArray)
+        Dim parts As String() = restOfUrl.Split("&".ToCharArray)
         Dim dispName = ""
         Dim route = ""
         Dim routeParams As New Dictionary(Of String, Object)
 
         ' zumindest der Property-Teil
-        For Each prop In perts
+        For Each prop In parts
             ' Each key=value pair overwrites linktype and hidorrkvid. A pair with more than
             ' one "=" is ignored and keeps the previous values.
             If prop.Contains("=") Then

@@ -87,8 +87,8 @@ Namespace WebFunctions
                     Next
 
                     For Each keyValue In layerAddInfos
-                        Dim sdada = GetWebPlanFeatureLayerDOXData(ds, doxInf, security, doku360Info, viewInfo, keyValue.Value, webPlan)
-                        dtLayers.Add(keyValue.Key.ToString(), sdada)
+                        Dim layerElements = GetWebPlanFeatureLayerDOXData(ds, doxInf, security, doku360Info, viewInfo, keyValue.Value, webPlan)
+                        dtLayers.Add(keyValue.Key.ToString(), layerElements)
                     Next
                 End If
             End If
@@ -504,12 +504,12 @@ Namespace WebFunctions
                     If Not IsDBNull(row("AutoID")) Then
                         Dim docs_log = FMProzessDokumente.GetDokumente(ds, 1360, row("rkvid"), 11, row("reportid"))
 
-                        For Each row1 In docs_log.Rows
+                        For Each docRow In docs_log.Rows
                             Dim p As Dictionary(Of String, Object) = New Dictionary(Of String, Object)
                             For Each col As DataColumn In docs_log.Columns
-                                p.Add(col.ColumnName, row1(col))
+                                p.Add(col.ColumnName, docRow(col))
                             Next
-                            verts.Add(row1("DocId"), p)
+                            verts.Add(docRow("DocId"), p)
                         Next
                     End If
 

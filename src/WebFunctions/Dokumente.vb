@@ -269,10 +269,10 @@ Namespace WebFunctions
 
                     If schlagwort?.Count > 0 Then
                         Dim SchlagwortIstVorhanden As Boolean = False
-                        For Each Schlagwort1 In schlagwort
+                        For Each gesuchtesSchlagwort In schlagwort
                             Dim alleSchlagworte As String() = dr("Schlagwoerter").ToString.Split(";".ToCharArray, StringSplitOptions.RemoveEmptyEntries)
                             For Each vorhandenesSchlagwort In alleSchlagworte
-                                If Schlagwort1 = vorhandenesSchlagwort.ToString Then
+                                If gesuchtesSchlagwort = vorhandenesSchlagwort.ToString Then
                                     SchlagwortIstVorhanden = True
                                     Exit For
                                 End If

@@ -167,12 +167,12 @@ Public Class Plan
 
       ' combine base and dynamic properties in one dictionary source
       If dynamicProps?.Count > 0 Then
-         For Each kvProp1 As KeyValuePair(Of String, List(Of DataProvider.PropertyValue)) In dynamicProps
-            If kvProp1.Value?.Count > 0 Then
-               If Not baseProps.ContainsKey(kvProp1.Key) Then
-                  baseProps.Add(kvProp1.Key, New List(Of PropertyValue))
+         For Each kvProp As KeyValuePair(Of String, List(Of DataProvider.PropertyValue)) In dynamicProps
+            If kvProp.Value?.Count > 0 Then
+               If Not baseProps.ContainsKey(kvProp.Key) Then
+                  baseProps.Add(kvProp.Key, New List(Of PropertyValue))
                End If
-               baseProps(kvProp1.Key).AddRange(kvProp1.Value)
+               baseProps(kvProp.Key).AddRange(kvProp.Value)
             End If
          Next
 
