@@ -98,17 +98,13 @@ Public Class IFC
                     left join fmsProjectIfcProjectAssign ifcAssign on ifcAssign.IFC_PROJECT_ID = ifcModel.IFC_PROJECT_ID
 
                     where ifcAssign.FMS_PROJECT_ID = @projectId order by IS_VISIBLE desc"
-        Dim res = ds.RunQuery(sql, {ds.GetNewParameter("@projectId", projectId)})
-
-        Return res
+        Return ds.RunQuery(sql, {ds.GetNewParameter("@projectId", projectId)})
     End Function
 
     <WebFunction("ifc", requestType:=WebFunction.RequestTypes.GET, exportType:=WebFunction.JSExportType.OBJECT)>
     Public Shared Function GetCadPointForWebPlanCoordinate(ds As TORTERIODataSource, security As SecVB.SecurityProviderBase, mangelCoordy As Double, mangelCoordx As Double, viewInfos As String)
         Dim planViewInfo = Newtonsoft.Json.JsonConvert.DeserializeObject(Of ViewInfo)(viewInfos)
-        Dim reversePoint = planViewInfo.GetReversePlanPoint(New TORTERIO.TORTERIOGeometrics.TORTERIOPoint(mangelCoordy, mangelCoordx))
-
-        Return reversePoint
+        Return planViewInfo.GetReversePlanPoint(New TORTERIO.TORTERIOGeometrics.TORTERIOPoint(mangelCoordy, mangelCoordx))
     End Function
 
 End Class

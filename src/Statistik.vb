@@ -152,8 +152,7 @@ Public Class Statistik
         Dim json = JsonConvert.SerializeXNode(xml, Formatting.None, True)
         ' The JSON built from XML carries every value as a string, so Json.NET has to convert each
         ' one into the property's type. A value it cannot convert throws here.
-        Dim stat = JsonConvert.DeserializeObject(Of T)(json)
-        Return stat
+        Return JsonConvert.DeserializeObject(Of T)(json)
     End Function
 
     <WebFunction("statistik")>
@@ -162,8 +161,7 @@ Public Class Statistik
         ' The window is the last 30 days up to the server's local time, and only the 5 slowest
         ' entries grouped by PC are kept. Now is read twice, so the two ends are taken a moment
         ' apart.
-        Dim topPcReports = DWFLogParser.GetSlowestEntries(parser.GetStatistics(Now - New TimeSpan(30, 0, 0, 0), Now), DWFLogParser.LoadTimeGrouping.PC, 5)
-        Return topPcReports
+        Return DWFLogParser.GetSlowestEntries(parser.GetStatistics(Now - New TimeSpan(30, 0, 0, 0), Now), DWFLogParser.LoadTimeGrouping.PC, 5)
     End Function
     <WebFunction("statistik")>
     Public Shared Function GetDatabasePerformanceAllStatistik(ds As TORTERIODataSource, security As Secure.Interface.SecurityProviderBase, datefrom As String, dateTo As String) As Object
@@ -234,8 +232,7 @@ Public Class Statistik
         Dim logStats = parser.GetStatistics(Now - New TimeSpan(30, 0, 0, 0), Now)
         Dim topReports = DWFLogParser.GetSlowestEntries(logStats, DWFLogParser.LoadTimeGrouping.Reportname, 5)
         ' Ascending order puts the slowest report last.
-        Dim temp = From report In topReports Order By report.AverageTime Ascending
-        Return temp
+        Return From report In topReports Order By report.AverageTime Ascending
     End Function
 
     <WebFunction("statistik")>
@@ -245,8 +242,7 @@ Public Class Statistik
         Dim stats = parser.GetStatistics(Now - New TimeSpan(30, 0, 0, 0), Now)
         ' Matching is case-insensitive on the file name ending. Load times are returned oldest
         ' first.
-        Dim temp = (From loadTime In stats.LoadTimes Where loadTime.DWF.ToLower().EndsWith("startplan.dwf") Order By loadTime.TimeStamp).ToList()
-        Return temp
+        Return (From loadTime In stats.LoadTimes Where loadTime.DWF.ToLower().EndsWith("startplan.dwf") Order By loadTime.TimeStamp).ToList()
     End Function
 
     <WebFunction("statistik")>

@@ -481,7 +481,7 @@ Public Class TORTERIOModul
     ''' the cached module stays unchanged.
     ''' </summary>
     Public Function CloneWithNewSubRoutes(subRoutes As Dictionary(Of String, String)) As TORTERIOModul
-        Dim cloned As New TORTERIOModul(
+        Return New TORTERIOModul(
                 m_ModuleName,
                 m_ProvidedName,
                 m_DisplayName,
@@ -493,7 +493,6 @@ Public Class TORTERIOModul
                 subRoutes,
                 m_GermanDisplayName
             )
-        Return cloned
     End Function
 
 End Class

@@ -627,8 +627,7 @@ WHERE INTEND = 2"
 					where fmsPlan.PROJECT_ID = @projectID and doc.ID is not null and docbin.Thumbnail is not null"
 
 
-                Dim dt = ds.RunQuery(sqlSelect, ds.GetNewParameter("@projectID", projectId))
-                Return dt
+                Return ds.RunQuery(sqlSelect, ds.GetNewParameter("@projectID", projectId))
             End If
 
             Return Nothing

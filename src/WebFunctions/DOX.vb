@@ -101,7 +101,6 @@ Namespace WebFunctions
 
             If layerParams Is Nothing Then layerParams = New Dictionary(Of String, String)
             Dim queryHidFilter As Object = If(layerParams.ContainsKey(AdditionalLayerParams.HidFilter.ToString().ToLower()), layerParams(AdditionalLayerParams.HidFilter.ToString().ToLower()), DBNull.Value)
-            Dim valHid = queryHidFilter
             Dim transformViewInfo As Boolean = If(layerParams.ContainsKey(AdditionalLayerParams.TransformViewInfo.ToString().ToLower()), layerParams(AdditionalLayerParams.TransformViewInfo.ToString().ToLower()), True)
 
             Dim queryString = "select 
@@ -119,7 +118,7 @@ Namespace WebFunctions
 														order by DWF_NAME
 												"
 
-            Dim elementsForLayer As DataTable = ds.RunQuery(queryString, ds.GetNewParameter("@hidFilter", valHid))
+            Dim elementsForLayer As DataTable = ds.RunQuery(queryString, ds.GetNewParameter("@hidFilter", queryHidFilter))
             If elementsForLayer?.Rows.Count > 0 Then
 
                 Dim rPositions As New Dictionary(Of String, DataRow)
@@ -1154,8 +1153,7 @@ where elem.INVENTORY_UID =   @invUID", ds.GetNewParameter("@invUID", invUID))
                 End If
                 query += "order by GIDAT asc
 "
-                Dim dt As DataTable = ds.RunQuery(query)
-                Return dt
+                Return ds.RunQuery(query)
             End If
             Return Nothing
         End Function
@@ -1185,8 +1183,7 @@ where elem.INVENTORY_UID =   @invUID", ds.GetNewParameter("@invUID", invUID))
 "
                 End If
 
-                Dim dt As DataTable = ds.RunQuery(query, ds.GetNewParameter("@headUID", headerUID))
-                Return dt
+                Return ds.RunQuery(query, ds.GetNewParameter("@headUID", headerUID))
             End If
             Return Nothing
         End Function

@@ -47,10 +47,9 @@ Public Class Comments
             Dim key As Object = comment("key")
             Dim msg As Object = comment("msg")
             Dim assignType As Object = comment("assignType")
-            Dim userId As Object = security.CurrentUser.ID
             Dim creationdate As Date = Date.Parse(comment("crdat"), Nothing, System.Globalization.DateTimeStyles.RoundtripKind)
 
-            TORTERIO.BLL.Documents.Comments.SaveComment(ds, CInt(userId), CType(CInt(assignType), DocumentAssignType), CStr(key), CStr(msg), Nothing, creationdate)
+            TORTERIO.BLL.Documents.Comments.SaveComment(ds, security.CurrentUser.ID, CType(CInt(assignType), DocumentAssignType), CStr(key), CStr(msg), Nothing, creationdate)
         Next
 
         Return New TORTERIOWebResponse(Net.HttpStatusCode.OK)
