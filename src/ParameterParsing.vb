@@ -45,7 +45,7 @@ Public Class ParameterParsing
             ' Tables are wrapped as {"table": ...}.
             Return "{""table"":" & Newtonsoft.Json.JsonConvert.SerializeObject(FMWebLayer.PrepareDataTable(DirectCast(data, DataTable))) & "}"
         ElseIf TypeOf data Is DataRow Then
-            Return Newtonsoft.Json.JsonConvert.SerializeObject(DirectCast(FMWebLayer.PrepareDataRow(DirectCast(data, DataRow)), Dictionary(Of String, Object)))
+            Return Newtonsoft.Json.JsonConvert.SerializeObject(FMWebLayer.PrepareDataRow(DirectCast(data, DataRow)))
         ElseIf SimpleTypeHandler.CanHandle(data.GetType) Then
             Return SimpleTypeHandler.Serialize(data)
         Else

@@ -697,7 +697,7 @@ WHERE INTEND = 2"
                         End If
 
                         If dr("RAUMNUTZUNG").ToString() <> String.Empty Then
-                            titel &= CStr(IIf(String.IsNullOrWhiteSpace(titel), "", " ")) & dr("RAUMNUTZUNG").ToString()
+                            titel &= If(String.IsNullOrWhiteSpace(titel), "", " ") & dr("RAUMNUTZUNG").ToString()
                         End If
 
                         dr("DWG_Path") = IO.Path.GetDirectoryName(dr("DWG_NAME").ToString.Replace("\"c, "/"c))?.Replace("/"c, "\"c)

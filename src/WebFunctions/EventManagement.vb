@@ -76,7 +76,7 @@ Namespace WebFunctions
 
                         ' ToString on a DBNull value gives an empty string, so an absent day row
                         ' yields "" and the entry falls back to the TerminVon/TerminBis range.
-                        Dim tag_id As String = CStr(DataUtils.DBNullToDefault(row("tage_AutoID").ToString, Nothing))
+                        Dim tag_id As String = row("tage_AutoID").ToString
                         Dim tag_datum As Date = CDate(DataUtils.DBNullToDefault(row("tage_Datum"), New Date(1, 1, 1, 8, 0, 0)))
                         ' All times are set to 08:00 on their own day, e.g. a start at 14:30
                         ' becomes 08:00 that day; a missing day date becomes 1/1/0001 08:00.
