@@ -235,7 +235,7 @@ Public Class TORTERIOModul
             "~/Icons/Inventarmanagement.svg",
             False,
             "inventar",
-            New Guid?(New Guid("32796D50-26BC-4308-A3C6-0FCA33DF33D9")),
+            WebFunctions.DOX.AppspaceIDInventar,
             Nothing
         ))
         m_AlleModule.TryAdd(

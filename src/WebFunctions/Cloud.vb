@@ -295,7 +295,7 @@ WHERE INTEND = 2"
                 bsp.Ext = IO.Path.GetExtension(fileName)
                 bsp.FileSize = fileData.Length
                 bsp.SourceFile = fileName
-                bsp.KeyType = 0
+                bsp.KeyType = DocumentHelper.DocumentKeyType.RKVID
 
                 Dim docId As Integer = AddDocumentFromWeb(ds, security, bsp)
                 If docId > -1 Then

@@ -17,7 +17,7 @@ Namespace WebFunctions
                     If Not dtInstances Is Nothing AndAlso dtInstances.Rows.Count > 0 Then
                         Return Nothing
                     Else
-                        Return DBLayerWI.InsertMaintainInstance(ds, assignUid, pidxHID, Nothing, dateMaintain, dateRemind, String.Empty, String.Empty, String.Empty, 0, "MAN", 0, security.CurrentUser.ID)
+                        Return DBLayerWI.InsertMaintainInstance(ds, assignUid, pidxHID, Nothing, dateMaintain, dateRemind, String.Empty, String.Empty, String.Empty, MTStates.Pending, "MAN", 0, security.CurrentUser.ID)
                     End If
                 End If
             Next

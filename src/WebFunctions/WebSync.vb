@@ -33,7 +33,7 @@ Public Class WebSync
 
             Dim DAL As InsertUpateManager = New InsertUpateManager(ds, "T_WEB_SYNC_SESSION")
             DAL.AddDataParameter("SESSION_UID", sessionUid)
-            DAL.AddDataParameter("SESSION_STATE", "BEGIN")
+            DAL.AddDataParameter("SESSION_STATE", SessionState.BEGIN)
             DAL.AddDataParameter("SESSION_TYPE", sessionType)
             DAL.AddDataParameter("CHUID", Security.CurrentUser.ID)
             DAL.AddDataParameter("CHDAT", Now)
