@@ -20,7 +20,7 @@ Namespace Global.TORTERIO
             Dim text = $"{DateTime.Now:yyyy-MM-dd HH:mm:ss,fff}, {level}, {message} ({source.Name}){Environment.NewLine}"
             If ex IsNot Nothing Then text &= ex.ToString() & Environment.NewLine
             SyncLock m_Lock
-                File.AppendAllText(Path.Combine(BLL.WebServerInteractions.WebServerPath, "DefaultLog.txt"), text)
+                File.AppendAllText(Path.Combine(BLL.WebServerInteractions.WebServerPath, Global.WebApi.WebCore.DefaultLog), text)
             End SyncLock
         End Sub
     End Class

@@ -35,9 +35,9 @@ Public Class SignInHandler
         End If
     End Sub
 
-    ' Runs one statement on the connection string "TORTERIO"; a select gives its first value (Nothing when no row).
+    ' Runs one statement on the connection string of TORTERIODataSource; a select gives its first value (Nothing when no row).
     Private Shared Function Db(sql As String, ParamArray nameValues As Object()) As Object
-        Dim cs = ConfigurationManager.ConnectionStrings("TORTERIO")
+        Dim cs = ConfigurationManager.ConnectionStrings(TORTERIO.XMLStructure.TORTERIODataSource.ConnectionStringName)
         Using con = DbProviderFactories.GetFactory(cs.ProviderName).CreateConnection()
             con.ConnectionString = cs.ConnectionString
             con.Open()
