@@ -451,11 +451,9 @@ Public Class WebCore
             Using fs As New IO.FileStream(path, IO.FileMode.Open, IO.FileAccess.Read, IO.FileShare.ReadWrite)
                 Using sr As New IO.StreamReader(fs)
                     Dim lastItem As DefaultLogEntry = Nothing
-                    Dim aLine As String = String.Empty
+                    Dim aLine As String = sr.ReadLine()
 
-                    ' VB has no assignment expression, so the helper lets the read and the
-                    ' end-of-file test sit in the loop condition.
-                    Do Until (InlineAssignHelper(aLine, sr.ReadLine())) Is Nothing
+                    Do Until aLine Is Nothing
                         ' A line starting with the time stamp is a new entry: an error of the
                         ' range opens an item, any other entry closes the open one. Every other
                         ' line is appended to the open entry as a continuation.
@@ -484,6 +482,7 @@ Public Class WebCore
                         ElseIf lastItem IsNot Nothing Then
                             lastItem.ErrorMessage &= Environment.NewLine & aLine.Trim
                         End If
+                        aLine = sr.ReadLine()
                     Loop
 
                     If lastItem IsNot Nothing Then
@@ -494,11 +493,6 @@ Public Class WebCore
         End If
 
         Return ret
-    End Function
-
-    Private Shared Function InlineAssignHelper(Of T)(ByRef target As T, ByVal value As T) As T
-        target = value
-        Return value
     End Function
 
     <WebDataType>
