@@ -201,6 +201,7 @@ Public Class DocumentsTests
         Dim rows = Table("comments/GetCommentsForUID?assignType=1&key=M-7")
         Assert.Equal({"offline:7:User anna", "Hallo:7:User anna", "Mit Bild:7:User anna"}, rows.Select(Function(r) $"{r("msg")}:{r("cruid")}:{r("username")}"))
         Assert.Equal("M-7:bild:jpg", String.Join(":", m_Site.Sql("select RKVID, Name, Ext from ixDoc where ID = @p0", CInt(rows(2)("docId"))).Rows(0).ItemArray))
+        Assert.Equal(HttpStatusCode.OK, Fetch("dokumente/GetThumbnail?docId=" & CInt(rows(2)("docId")), "bert").StatusCode)
         Assert.Equal(2, Table("comments/GetCommentsForUID?assignType=1&key=M-7&fromDate=2024-01-01").Count())
 
         Dim perKey = JObject.Parse(Post("comments/GetCommentsBulk", TestSite.Json("{""assignType"":1,""keys"":[""M-7"",""M-none""]}")).Content.ReadAsStringAsync().Result)

@@ -156,7 +156,7 @@ Namespace WebFunctions
             docId As Integer) As TORTERIOWebResponse
 
             Dim doc = TORTERIO.BLL.Documents.DocumentHelper.LoadDocumentWithoutData(docId, ds)
-            If doc IsNot Nothing AndAlso Not IsDocumentAllowed(ds, secure, doxInv, doc) Then
+            If doc IsNot Nothing AndAlso Not IsDocumentAllowed(ds, secure, doxInv, doc) AndAlso ds.GetValue("select DocID from T_DOC_COMMENT where DocID = @docId", ds.GetNewParameter("@docId", docId)) Is Nothing Then
                 Return New TORTERIOWebResponse(HttpStatusCode.Forbidden)
             ElseIf doc IsNot Nothing AndAlso doc.Thumbnail IsNot Nothing Then
                 Return New TORTERIOWebResponse(doc.MimeType, doc.Thumbnail, $"{doc.Label}.{doc.Ext}", True, HttpStatusCode.OK)
